@@ -10,6 +10,7 @@ namespace SyveTo.Browser.Extension
         private static log4net.ILog log = log4net.LogManager.GetLogger(typeof(Program));
 
 
+        [STAThread]
         static int Main(string[] args)
         {
 

@@ -183,6 +183,7 @@ namespace SyveTo.Browser.Extension
 
 
                     this.stop.Set();
+                    continue;
                 }
 
                 SyveToHostExtension.log.Debug("run(): -- msg retorno = " + reply);
