@@ -586,6 +586,7 @@ namespace SBCMS
             DigestAlgorithm = State.DigestAlgorithm;
             if (!Verify(cert, tbs, State.SignatureValue)) throw new SBUtils.ESecureBlackboxError("The asynchronous signature does not verify");
             SetSigner(cert);
+            foreach (var c in State.Chain) { var x = new TElX509Certificate(); x.LoadFromBuffer(c); owner.Certificates.Add(x, false); }
             signature = State.SignatureValue;
         }
 
@@ -707,14 +708,16 @@ namespace SBDC
     /// <summary>
     /// State of a split signature, as XML (TElDCXMLEncoding):
     /// &lt;DCAsyncState DigestAlgorithm="28932"&gt;&lt;ToBeSigned&gt;base64 DER of the signed attributes&lt;/ToBeSigned&gt;
-    /// &lt;Certificate&gt;base64 DER&lt;/Certificate&gt;&lt;SignatureValue&gt;base64&lt;/SignatureValue&gt;&lt;/DCAsyncState&gt;.
-    /// InitiateAsyncSign writes DigestAlgorithm and ToBeSigned; the signing side adds Certificate and
-    /// SignatureValue (a PKCS#1 v1.5 signature of ToBeSigned with that digest); CompleteAsyncSign reads them.
+    /// &lt;Certificate&gt;base64 DER&lt;/Certificate&gt;&lt;ChainCertificate&gt;…&lt;/ChainCertificate&gt;&lt;SignatureValue&gt;base64&lt;/SignatureValue&gt;&lt;/DCAsyncState&gt;.
+    /// InitiateAsyncSign writes DigestAlgorithm and ToBeSigned; the signing side (TElDCStandardServer.Process)
+    /// adds the certificates and SignatureValue (a PKCS#1 v1.5 signature of ToBeSigned with that digest);
+    /// CompleteAsyncSign reads them.
     /// </summary>
     public class TElDCAsyncState : IDisposable
     {
         internal int DigestAlgorithm = 28932;
         internal byte[] ToBeSigned, Certificate, SignatureValue;
+        internal List<byte[]> Chain = new List<byte[]>();
 
         public void SaveToStream(Stream Dest, TElDCXMLEncoding Encoding) => (Encoding ?? new TElDCXMLEncoding()).Write(this, Dest);
         public void LoadFromStream(Stream Source, TElDCXMLEncoding Encoding) => (Encoding ?? new TElDCXMLEncoding()).Read(this, Source);
@@ -729,7 +732,9 @@ namespace SBDC
             var root = doc.AppendChild(doc.CreateElement("DCAsyncState")) as XmlElement;
             root.SetAttribute("DigestAlgorithm", s.DigestAlgorithm.ToString());
             void Add(string n, byte[] v) { if (v != null) root.AppendChild(doc.CreateElement(n)).InnerText = Convert.ToBase64String(v); }
-            Add("ToBeSigned", s.ToBeSigned); Add("Certificate", s.Certificate); Add("SignatureValue", s.SignatureValue);
+            Add("ToBeSigned", s.ToBeSigned); Add("Certificate", s.Certificate);
+            foreach (var c in s.Chain) Add("ChainCertificate", c);
+            Add("SignatureValue", s.SignatureValue);
             var w = XmlWriter.Create(dest, new XmlWriterSettings { Encoding = new UTF8Encoding(false), CloseOutput = false });
             doc.Save(w); w.Flush();
         }
@@ -744,15 +749,49 @@ namespace SBDC
             s.DigestAlgorithm = int.Parse(root.GetAttribute("DigestAlgorithm"));
             byte[] Get(string n) { var e = root[n]; return e == null ? null : Convert.FromBase64String(e.InnerText); }
             s.ToBeSigned = Get("ToBeSigned"); s.Certificate = Get("Certificate"); s.SignatureValue = Get("SignatureValue");
+            s.Chain = root.GetElementsByTagName("ChainCertificate").Cast<XmlNode>().Select(n => Convert.FromBase64String(n.InnerText)).ToList();
         }
 
         public void Dispose() { }
     }
 
-    /// <summary>Declared by 001 (Assinardistribuido) and never used.</summary>
-    public class TElDCStandardServer { }
-    /// <summary>Declared by 001 (Assinardistribuido) and never used.</summary>
-    public class TElDCX509SignOperationHandler { }
+    /// <summary>The signing side of a split signature: signs what a request asks with the handler's certificate.</summary>
+    public class TElDCStandardServer : IDisposable
+    {
+        readonly List<TElDCX509SignOperationHandler> handlers = new List<TElDCX509SignOperationHandler>();
+
+        public void AddOperationHandler(TElDCX509SignOperationHandler Handler) => handlers.Add(Handler);
+
+        /// <summary>Reads a state written by InitiateAsyncSign from Input, signs it and writes the completed state to Output.</summary>
+        public void Process(Stream Input, Stream Output, TElDCXMLEncoding InputEncoding, TElDCXMLEncoding OutputEncoding)
+        {
+            var state = new TElDCAsyncState();
+            state.LoadFromStream(Input, InputEncoding);
+            if (state.ToBeSigned == null) throw new SBUtils.ESecureBlackboxError("The request carries nothing to sign");
+            var storage = handlers.Select(h => h.CertStorage).FirstOrDefault(c => c != null && c.list.Any(x => x.PrivateKeyExists))
+                          ?? throw new SBUtils.ESecureBlackboxError("No operation handler with a private key");
+            var cert = storage.list.First(x => x.PrivateKeyExists);
+            try
+            {
+                var s = SignerUtilities.GetSigner(Alg.DigestName(state.DigestAlgorithm) + (cert.PrivateKey is ECKeyParameters ? "withECDSA" : "withRSA"));
+                s.Init(true, cert.PrivateKey);
+                s.BlockUpdate(state.ToBeSigned, 0, state.ToBeSigned.Length);
+                state.SignatureValue = s.GenerateSignature();
+            }
+            catch (Exception e) { throw new SBUtils.ESecureBlackboxError("Signing failed: " + e.Message, e); }
+            state.Certificate = cert.CertificateBinary;
+            state.Chain = storage.list.Where(x => x != cert).Select(x => x.CertificateBinary).ToList();
+            state.SaveToStream(Output, OutputEncoding);
+        }
+
+        public void Dispose() { }
+    }
+
+    public class TElDCX509SignOperationHandler : IDisposable
+    {
+        public TElMemoryCertStorage CertStorage { get; set; }
+        public void Dispose() { }
+    }
 }
 
 namespace SBDCClient { public sealed class SBDCClientInfo { } }

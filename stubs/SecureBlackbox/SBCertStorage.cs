@@ -91,8 +91,6 @@ namespace SBWinCertStorage
     /// </summary>
     public class TElWinCertStorage : SBCustomCertStorage.TElCustomCertStorage
     {
-        string storeName;
-
         public static string RootFolder
         {
             get
@@ -103,35 +101,34 @@ namespace SBWinCertStorage
             }
         }
 
-        /// <summary>The store name ("MY", "AddressBook", …); setting it loads that folder.</summary>
-        public string SystemStores
+        /// <summary>Names of the opened stores ("MY", "AddressBook", …); Add loads that folder's certificates.</summary>
+        public TElStoreNames SystemStores { get; }
+
+        public TElWinCertStorage() { SystemStores = new TElStoreNames(this); }
+
+        internal void Load(string name)
         {
-            get => storeName;
-            set
+            string dir = Path.Combine(RootFolder, name);
+            if (!Directory.Exists(dir)) return;
+            foreach (string f in Directory.GetFiles(dir).OrderBy(f => f, StringComparer.Ordinal))
             {
-                storeName = value; list.Clear();
-                string dir = Path.Combine(RootFolder, value);
-                if (!Directory.Exists(dir)) return;
-                foreach (string f in Directory.GetFiles(dir).OrderBy(f => f, StringComparer.Ordinal))
+                var c = new TElX509Certificate();
+                try
                 {
-                    var c = new TElX509Certificate();
-                    try
-                    {
-                        if (f.EndsWith(".pfx", StringComparison.OrdinalIgnoreCase)) c.LoadFromPfx(File.ReadAllBytes(f), "");
-                        else if (f.EndsWith(".cer", StringComparison.OrdinalIgnoreCase)) c.LoadFromBuffer(File.ReadAllBytes(f));
-                        else continue;
-                    }
-                    catch (Exception) { continue; }
-                    list.Add(c);
+                    if (f.EndsWith(".pfx", StringComparison.OrdinalIgnoreCase)) c.LoadFromPfx(File.ReadAllBytes(f), "");
+                    else if (f.EndsWith(".cer", StringComparison.OrdinalIgnoreCase)) c.LoadFromBuffer(File.ReadAllBytes(f));
+                    else continue;
                 }
+                catch (Exception) { continue; }
+                list.Add(c);
             }
         }
 
         /// <summary>Adds Cert to the open store and writes its file there.</summary>
         public override int Add(TElX509Certificate Cert, bool CopyPrivateKey)
         {
-            if (storeName == null) throw new SBUtils.ESecureBlackboxError("No store open");
-            string dir = Path.Combine(RootFolder, storeName);
+            if (SystemStores.Count == 0) throw new SBUtils.ESecureBlackboxError("No store open");
+            string dir = Path.Combine(RootFolder, SystemStores[0]);
             Directory.CreateDirectory(dir);
             string thumb = SBUtils.__Global.DigestToStr160(Cert.GetHashSHA1());
             if (CopyPrivateKey && Cert.PrivateKey != null)
@@ -143,5 +140,16 @@ namespace SBWinCertStorage
             else File.WriteAllBytes(Path.Combine(dir, thumb + ".cer"), Cert.CertificateBinary);
             return base.Add(Cert, CopyPrivateKey);
         }
+    }
+
+    public class TElStoreNames
+    {
+        readonly TElWinCertStorage owner;
+        readonly List<string> names = new List<string>();
+        internal TElStoreNames(TElWinCertStorage o) { owner = o; }
+
+        public int Add(string Name) { names.Add(Name); owner.Load(Name); return names.Count - 1; }
+        public int Count => names.Count;
+        public string this[int i] => names[i];
     }
 }
