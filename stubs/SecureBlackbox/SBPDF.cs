@@ -129,7 +129,8 @@ namespace SBPDF
             var exc = new System.util.NullValueDictionary<PdfName, int>();
             exc[PdfName.Contents] = reserved * 2 + 2;
             sap.PreClose(exc);
-            var range = new MemoryStream(); sap.RangeStream.CopyTo(range);
+            var range = new MemoryStream(); var rs = sap.RangeStream; var buf = new byte[8192]; int n;
+            while ((n = rs.Read(buf, 0, buf.Length)) > 0) range.Write(buf, 0, n);   // returns -1 at the end
 
             var cms = new TElSignedCMSMessage();
             byte[] data = range.ToArray();
