@@ -513,11 +513,11 @@ namespace SBCMS
             if (cert != null)
             {
                 var issuerSerial = new IssuerSerial(new GeneralNames(new GeneralName(cert.Cert.IssuerDN)), new DerInteger(cert.Cert.SerialNumber));
-                if (DigestAlgorithm == 28929)
+                if (FingerprintAlgorithm == 28929)
                     v.Add(Attr(Oids.SigningCert, new DerSequence(new DerSequence(new DerSequence(new DerOctetString(Alg.Hash(28929, cert.CertificateBinary)), issuerSerial)))));
                 else
                     v.Add(Attr(Oids.SigningCertV2, new DerSequence(new DerSequence(new DerSequence(
-                        new AlgorithmIdentifier(Oids.O(Alg.Oid(DigestAlgorithm))), new DerOctetString(Alg.Hash(DigestAlgorithm, cert.CertificateBinary)), issuerSerial)))));
+                        new AlgorithmIdentifier(Oids.O(Alg.Oid(FingerprintAlgorithm))), new DerOctetString(Alg.Hash(FingerprintAlgorithm, cert.CertificateBinary)), issuerSerial)))));
                 SigningCertificate.Included = SigningCertificate.Signed = true;
             }
             v.AddRange(CadesAttrs(true));

@@ -17,7 +17,7 @@ namespace SBUtils
     [StandardModule]
     public static class __Global
     {
-        public static string LicenseKey;
+        internal static string LicenseKey;
         public static void SetLicenseKey(string Key) { LicenseKey = Key; }
 
         public static string BinaryToString(byte[] Data) => Data == null ? "" : BitConverter.ToString(Data).Replace("-", "");
