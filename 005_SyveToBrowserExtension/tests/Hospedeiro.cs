@@ -24,7 +24,7 @@ namespace SyveToBrowserExtension.Tests
         public static readonly string IdCertificado = CriarCertificado();
         readonly Process processo;
 
-        public Hospedeiro(string home = null)
+        public Hospedeiro(string home = null, string display = null)
         {
             var info = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyveToBrowserExtension.exe") + "\"")
             {
@@ -32,6 +32,7 @@ namespace SyveToBrowserExtension.Tests
             };
             info.EnvironmentVariables["DESKSIGNER_CERTSTORE"] = Path.Combine(Pasta, "certstore");
             if (home != null) info.EnvironmentVariables["HOME"] = home;
+            if (display != null) info.EnvironmentVariables["DISPLAY"] = display;
             processo = Process.Start(info);
         }
 

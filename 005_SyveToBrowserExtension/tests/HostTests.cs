@@ -38,9 +38,11 @@ namespace SyveToBrowserExtension.Tests
             Assert.Contains(detalhe, (string)r["listErrors"][0]["detail"]);
         }
 
-        static void Xdotool(string argumentos)
+        static void Xdotool(string display, string argumentos)
         {
-            using (Process p = Process.Start(new ProcessStartInfo("xdotool", argumentos) { UseShellExecute = false }))
+            var info = new ProcessStartInfo("xdotool", argumentos) { UseShellExecute = false };
+            info.EnvironmentVariables["DISPLAY"] = display;
+            using (Process p = Process.Start(info))
                 Assert.True(p.WaitForExit(30000) && p.ExitCode == 0, "xdotool " + argumentos);
         }
 
@@ -145,25 +147,35 @@ namespace SyveToBrowserExtension.Tests
         {
             string casa = Pasta("casa"), arquivo = Path.Combine(casa, "escolhido.txt");
             File.WriteAllText(arquivo, "x");
-            using (var h = new Hospedeiro(casa))
+            // A display of its own: no other test's window can take the keys.
+            using (Process xvfb = Process.Start(new ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1280x1024x24") { UseShellExecute = false, RedirectStandardOutput = true }))
+            try
             {
-                h.Enviar(Comando("EscolherArquivo"));
-                Xdotool("search --sync --name ^Open$");
-                Thread.Sleep(1000);
-                Xdotool("type --delay 20 " + arquivo);
-                Xdotool("key Return");
-                JObject r = h.Ler();
-                Sucesso(r, "EscolherArquivo");
-                Assert.Equal(arquivo, (string)r["pnde_response"]);
+                string d = ":" + xvfb.StandardOutput.ReadLine();
+                using (var h = new Hospedeiro(casa, d))
+                {
+                    h.Enviar(Comando("EscolherArquivo"));
+                    Xdotool(d, "search --sync --name ^Open$");
+                    Thread.Sleep(1000);
+                    Xdotool(d, "type --delay 20 " + arquivo);
+                    Xdotool(d, "key Return");
+                    JObject r = h.Ler();
+                    Sucesso(r, "EscolherArquivo");
+                    Assert.Equal(arquivo, (string)r["pnde_response"]);
 
-                h.Enviar(Comando("EscolherDiretorio"));
-                Xdotool("search --sync --name \"Browse For Folder\"");
-                Thread.Sleep(1000);
-                Xdotool("key Tab Down Down Return");
-                r = h.Ler();
-                Sucesso(r, "EscolherDiretorio");
-                Assert.Equal(casa, (string)r["pnde_response"]);
-                Assert.Empty(h.Encerrar());
+                    h.Enviar(Comando("EscolherDiretorio"));
+                    Xdotool(d, "search --sync --name \"Browse For Folder\"");
+                    Thread.Sleep(1000);
+                    Xdotool(d, "key Tab Down Down Return");
+                    r = h.Ler();
+                    Sucesso(r, "EscolherDiretorio");
+                    Assert.Equal(casa, (string)r["pnde_response"]);
+                    Assert.Empty(h.Encerrar());
+                }
+            }
+            finally
+            {
+                xvfb.Kill();
             }
         }
 
