@@ -66,7 +66,7 @@ namespace SBPKCS7Utils
         {
             Count++;
             types[Count - 1] = SecureBlackbox.Der.Contents(a.AttrType.GetEncoded());
-            foreach (Asn1Encodable v in a.AttrValues) values[Count - 1].Add(v.GetEncoded(Asn1Encodable.Der));
+            foreach (Asn1Encodable v in a.AttrValues) values[Count - 1].Add(v.GetEncoded(Asn1Encodable.DL));
         }
 
         internal IEnumerable<Attribute> ToAsn1()
@@ -207,8 +207,10 @@ namespace SBCMS
             foreach (var d in sigs.Select(s => s.DigestAlgorithm).Distinct()) digests.Add(new AlgorithmIdentifier(Oids.O(Alg.Oid(d)), DerNull.Instance));
             var encap = new ContentInfo(Oids.O(Oids.Data), Detached || Content.ContentIsHash ? null : new DerOctetString(Content.data));
             var certs = Certificates.Count == 0 ? null : new DerSet(Certificates.list.Select(c => (Asn1Encodable)c.Cert.CertificateStructure).ToArray());
-            var sd = new SignedData(new DerSet(digests), encap, certs, crls, new DerSet(sigs.Select(s => (Asn1Encodable)s.ToSignerInfo()).ToArray()));
-            byte[] der = new ContentInfo(Oids.O(Oids.SignedData), sd).GetEncoded(Asn1Encodable.Der);
+            // a DL set keeps the signers in their order (a DER set would sort them)
+            var signers = DLSet.FromVector(new Asn1EncodableVector(sigs.Select(s => (Asn1Encodable)s.ToSignerInfo()).ToArray()));
+            var sd = new SignedData(new DerSet(digests), encap, certs, crls, signers);
+            byte[] der = new ContentInfo(Oids.O(Oids.SignedData), sd).GetEncoded(Asn1Encodable.DL);
             Dest.Write(der, 0, der.Length);
             return 0;
         }
@@ -549,7 +551,7 @@ namespace SBCMS
                 signedAttrs = BuildSignedAttrs(Cert);
                 var s = SignerUtilities.GetSigner(SignerAlgorithm(Cert.PrivateKey));
                 s.Init(true, Cert.PrivateKey);
-                byte[] tbs = signedAttrs.GetEncoded(Asn1Encodable.Der);
+                byte[] tbs = signedAttrs.GetEncoded(Asn1Encodable.DL);
                 s.BlockUpdate(tbs, 0, tbs.Length);
                 signature = s.GenerateSignature();
             }
@@ -572,7 +574,7 @@ namespace SBCMS
             if (!owner.HasContent) throw new SBUtils.ESecureBlackboxError("No content to sign");
             signedAttrs = BuildSignedAttrs(null);
             signature = new byte[0];
-            State = new TElDCAsyncState { DigestAlgorithm = DigestAlgorithm, ToBeSigned = signedAttrs.GetEncoded(Asn1Encodable.Der) };
+            State = new TElDCAsyncState { DigestAlgorithm = DigestAlgorithm, ToBeSigned = signedAttrs.GetEncoded(Asn1Encodable.DL) };
         }
 
         /// <summary>Puts the remote signer's certificate and signature value (from State) into this pending signature.</summary>
@@ -580,7 +582,7 @@ namespace SBCMS
         {
             if (signedAttrs == null || signature == null || signature.Length > 0) throw new SBUtils.ESecureBlackboxError("This signature is not waiting for an asynchronous signature");
             if (State?.Certificate == null || State.SignatureValue == null) throw new SBUtils.ESecureBlackboxError("The asynchronous state carries no signature");
-            byte[] tbs = signedAttrs.GetEncoded(Asn1Encodable.Der);
+            byte[] tbs = signedAttrs.GetEncoded(Asn1Encodable.DL);
             if (State.ToBeSigned == null || !State.ToBeSigned.SequenceEqual(tbs)) throw new SBUtils.ESecureBlackboxError("The asynchronous state belongs to another signature");
             var cert = new TElX509Certificate(); cert.LoadFromBuffer(State.Certificate);
             DigestAlgorithm = State.DigestAlgorithm;
@@ -611,7 +613,7 @@ namespace SBCMS
                 if (signedAttrs != null)
                 {
                     if (owner.HasContent && !owner.ContentDigest(DigestAlgorithm).SequenceEqual(MessageDigest)) return TSBCMSAdvancedSignatureValidity.casvSignatureCorrupted;
-                    tbs = signedAttrs.GetEncoded(Asn1Encodable.Der);
+                    tbs = signedAttrs.GetEncoded(Asn1Encodable.DL);
                 }
                 else tbs = owner.Content.data;
                 if (!Verify(cert, tbs, signature)) return TSBCMSAdvancedSignatureValidity.casvSignatureCorrupted;
@@ -669,7 +671,7 @@ namespace SBCMS
                 case Oids.ArchiveTimestamp2:
                     if (!signed)
                     {
-                        foreach (Asn1Encodable t in a.AttrValues) timestamps.Add(new TElCMSTimestamp(a.AttrType.Id, t.GetEncoded(Asn1Encodable.Der), signature));
+                        foreach (Asn1Encodable t in a.AttrValues) timestamps.Add(new TElCMSTimestamp(a.AttrType.Id, t.GetEncoded(Asn1Encodable.DL), signature));
                         return;
                     }
                     break;
