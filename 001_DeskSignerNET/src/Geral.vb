@@ -848,6 +848,8 @@ Module Geral
             Dim includeSigningTime As Boolean = True
 
             oCMS.Detached = Detached
+            oCMS.DescricaoAssinatura = Descricao
+            oCMS.NomeArquivoAssinado = NomeArquivo
 
             If (Not IsNothing(strOIDHash) AndAlso strOIDHash.Length > 0) Then
 
@@ -1589,7 +1591,7 @@ Module Geral
                 idCertificado = thumbPrintCert
             End If
             Try
-                RetornaCertificado(thumbPrintCert, tempChain)
+                Certificados.RetornaCertificadoPessoal(thumbPrintCert, tempChain)
             Catch ex As Exception
 
                 Log.TRACE("RetornarDadosCertificado - certificado nao instalado no windows ID=" & thumbPrintCert)
@@ -1696,6 +1698,14 @@ Module Geral
 
         Try
             priraVik.ValidarCMS(FCMSStream, FCMS)
+
+            ' The original document, when given, becomes the content of a detached package, which
+            ' is then checked as an attached one.
+            If Not IsNothing(DocumentoOriginal) AndAlso FCMS.Detached Then
+                DocumentoOriginal.Position = 0
+                FCMS.Content.Init(DocumentoOriginal, 0, DocumentoOriginal.Length)
+                FCMS.Detached = False
+            End If
 
             Dim conteudoAssinado As Byte() = Nothing
             Dim hashDocsha256 As String = Nothing
@@ -2283,31 +2293,6 @@ Module Geral
         SignedCmsPacoteAssinadoPrincipal = Nothing
 
     End Sub
-
-    Public Class QSException
-        Inherits Exception
-
-        Public CodErro As Integer
-        Public MsgErro As String
-
-        Public Sub New(ByVal MensagemErro As String, ByVal CodigoErro As Integer)
-            MyBase.New(MensagemErro)
-            CodErro = CodigoErro
-            MsgErro = MensagemErro
-        End Sub
-
-        Public Sub New(ByVal CodigoErro As Integer, ByVal MensagemErro As String)
-            MyBase.New(MensagemErro)
-            CodErro = CodigoErro
-            MsgErro = MensagemErro
-        End Sub
-
-        Public Sub New(ByVal MensagemErro As String, ByVal CodigoErro As Integer, ByVal Erro As Exception)
-            MyBase.New(MensagemErro, Erro)
-            CodErro = CodigoErro
-            MsgErro = MensagemErro
-        End Sub
-    End Class
 
     Public Class ParamsStruct
 

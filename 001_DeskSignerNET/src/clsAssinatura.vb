@@ -321,14 +321,14 @@ Imports SBCMS
                 L_Stream.Position = 0
                 Return L_Stream.ToArray
             Else
-                Log.EscreveLOG(-1, ErroMsgs.ASSINATURA_DISTRIBUIDO_CERTIFICADO_NAO_PASSADO, Nothing)
+                Log.EscreveLOG(-1, ERRO_PARAMETRO_FUNCAO_MSG & " Parametro IDCertificadoAssinatura nulo", Nothing)
                 Return Nothing
             End If
         Catch ex As QSException
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Nothing
         Catch ex As Exception
-            Log.EscreveLOG(ErroCodigos.ERRO_GENERICO, ErroMsgs.ERRO_MSG_GENERICA, ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Nothing
         Finally
             Geral.LiberarZerar(L_CMSAssinaturaDist)

@@ -18,7 +18,7 @@ Public Class clsAssinaturaHash
 
     Property Autorizacao As String
         Get
-            Return m_LicencaDevel
+            Return Nothing
         End Get
         Set(value As String)
             m_Licenca = value

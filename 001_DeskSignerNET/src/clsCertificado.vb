@@ -202,7 +202,7 @@ Public Class clsCertificado
             If objCryptUI.MostrarCertificado(IDcertificado, IntPtr.Zero) Then
                 Call objXMLOut.MontarInfo()
             Else
-                Call objXMLOut.MontarInfo(Assinador.QSReasons.UserCancel, "Erro ao visualizar certificado")
+                Call objXMLOut.MontarInfo(ERRO_USUARIO_CANCELOU, "Erro ao visualizar certificado")
             End If
 
             Call objXMLOut.RetornaXMLSaida(XMLstring)
@@ -455,8 +455,7 @@ Public Class clsCertificado
         End Try
     End Function
     ''' <summary>
-    ''' Decodes a Base64 certificate and echoes its data back. StoreName is only written into the
-    ''' STORE tag.
+    ''' Decodes a Base64 certificate, adds it to the store StoreName and echoes its data back.
     ''' </summary>
     Public Function ImportarCertificado(CertificadoB64 As String, StoreName As String, VisualizarCertificado As Boolean) As String Implements IclsCertificado.ImportarCertificado
         Dim Erro As PRIRAVIK.QSException
@@ -478,6 +477,7 @@ Public Class clsCertificado
             ' Text that is not valid Base64 throws here and is reported through the generic
             ' handler with code -1.
             Call myCertificado.LoadFromBuffer(Convert.FromBase64String(CertificadoB64))
+            Call Certificados.RetornarTodosCertificados(StoreName).Add(myCertificado, False)
 
             ' When no viewer is requested, the call succeeds without showing any window.
             If VisualizarCertificado Then
@@ -487,7 +487,7 @@ Public Class clsCertificado
                 Else
                     ' After the viewer is cancelled, the certificate's data is still appended
                     ' below the UserCancel info block.
-                    Call objXMLOut.MontarInfo(Assinador.QSReasons.UserCancel, "Erro ao visualizar certificado")
+                    Call objXMLOut.MontarInfo(ERRO_USUARIO_CANCELOU, "Erro ao visualizar certificado")
                 End If
             Else
                 Call objXMLOut.MontarInfo()

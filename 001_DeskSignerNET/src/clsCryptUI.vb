@@ -46,7 +46,7 @@ Class clsCryptUI
             ' only at run time.
             QSCertificado = CreateObject("desksignercom.clscertificado")
             QSCertificado.autorizacao = "YOUR_LICENSE_KEY"
-            QSCertificado.VisualizarCertificado(ID)
+            MostrarCertificado = QSCertificado.VisualizarCertificado(ID)
         Catch ex As Exception
             Call Log.EscreveLOG(-1, "Erro generico", ex)
             Throw ex

@@ -127,20 +127,37 @@ Friend Class QSException
     Inherits Exception
 
     Public CodErro As Integer
-    Public MsgErro As String
+
+    ''' <summary>
+    ''' The message is the exception's own Message.
+    ''' </summary>
+    Public ReadOnly Property MsgErro As String
+        Get
+            Return Message
+        End Get
+    End Property
 
     Public Sub New(ByVal CodigoErro As Integer, ByVal MensagemErro As String)
         MyBase.New(MensagemErro)
 
         CodErro = CodigoErro
-        MsgErro = MensagemErro
     End Sub
 
     Public Sub New(ByVal CodigoErro As Integer, ByVal MensagemErro As String, ByVal Erro As Exception)
         MyBase.New(MensagemErro, Erro)
 
         CodErro = CodigoErro
-        MsgErro = MensagemErro
+    End Sub
+
+    Public Sub New(ByVal MensagemErro As String, ByVal CodigoErro As Integer)
+        Me.New(CodigoErro, MensagemErro)
+    End Sub
+
+    ''' <summary>
+    ''' Wraps any other exception as the generic error (-1), keeping its message.
+    ''' </summary>
+    Public Sub New(ByVal Erro As Exception)
+        Me.New(CodErroGenerico, Erro.Message, Erro)
     End Sub
 
 End Class

@@ -13,6 +13,10 @@ Class clsXMLParam
         ' or an empty element throws instead of returning "".
         Return docPtr.SelectSingleNode("//" & NomeTAG).FirstChild.InnerText.Replace(vbCrLf, "")
     End Function
+    Public Function RetornaXMLNode(NomeTAG As String) As XmlNode
+        ' Nothing when the tag is absent.
+        Return docPtr.SelectSingleNode("//" & NomeTAG)
+    End Function
     Public Function LerAtributoTAG(NomeTAG As String, NomeAtributo As String) As String
         ' A missing tag or attribute throws instead of returning "".
         Return docPtr.SelectSingleNode("//" & NomeTAG).Attributes(NomeAtributo).InnerText.Replace(vbCrLf, "")

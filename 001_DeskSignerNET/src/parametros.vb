@@ -1,162 +1,91 @@
+Imports System.Collections.Generic
+Imports System.Web
+Imports DeskSignerNET.PRIRAVIK
+
+'Definição de Parâmetros e sua recuperação
 Friend Module parametros
 
-    Public Function Param_Detached(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_Detached = False
+    Function Param_Detached(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("DETACHED")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_Detached = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            ' Only the exact, case-sensitive text "SIM" gives True; "sim" or "S" gives False.
+            ' DETACHED is required, so a read failure raises instead of defaulting to False.
+            Param_Detached = IIf(qsParam.LerValorTAG("DETACHED") = "SIM", True, False)
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro DETACHED")
         End Try
 
     End Function
 
-    Public Function Param_OIDHash(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_OIDHash = Nothing
+    Function Param_OIDHash(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("OIDHASH")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_OIDHash = UCase(Node.InnerText)
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_OIDHash = qsParam.LerValorTAG("HASH_OID")
+        Catch ex As Exception
+            Return Nothing
         End Try
 
     End Function
-    Public Function Param_RevocationRef_parametros(ByVal objParam As clsXMLParam, ByRef colecao As List(Of KeyValuePair(Of String, String))) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_RevocationRef_parametros = False
+    ''' <summary>
+    ''' RevocationRef entries are read into a list of pairs, which allows repeated keys, and must
+    ''' come in groups of four: 8 entries pass, 6 are rejected, an empty list is accepted. The Catch
+    ''' below also catches the multiple-of-4 exception, so the caller receives the general
+    ''' RevocationRef message.
+    ''' </summary>
+    Function Param_RevocationRef_parametros(ByVal qsParam As clsXMLParam, ByRef inparam As List(Of System.Collections.Generic.KeyValuePair(Of String, String))) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("REVOCATIONREFS_PARAMETROS")
-
-            If (Not IsNothing(Node)) Then
-
-                Dim i As Integer = 0
-                If (Node.ChildNodes.Count > 0) Then
-                    Dim paramNode As Xml.XmlNode = Nothing
-                    For i = 0 To Node.ChildNodes.Count - 1
-
-                        paramNode = Node.ChildNodes(i)
-                        colecao.Add(New KeyValuePair(Of String, String)(UCase(paramNode.LocalName), UCase(paramNode.InnerText)))
-                    Next
+            inparam.Clear()
+            qsParam.LerTodasTAGsVALOR("RevocationRef", inparam)
+            If inparam.Count > 0 Then
+                If ((inparam.Count Mod 4) <> 0) Then
+                    Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro RevocationRef nao é multiplo de 4")
                 End If
             End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro RevocationRef")
         End Try
 
     End Function
 
-    Public Function Param_MIME(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_MIME = False
+    Function Param_MIME(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("INCLUIRMIME")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_MIME = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            ' Unlike the other SIM flags, this one is compared case-insensitively, so "sim" also
+            ' enables it.
+            Param_MIME = IIf(UCase(qsParam.LerValorTAG("CODIFICAR_CONTEUDO_MIME")) = "SIM", True, False)
+        Catch ex As Exception
+            Return False
         End Try
 
     End Function
 
-    Public Function Param_ArquivoSaida(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_ArquivoSaida = Nothing
+    Function Param_ArquivoSaida(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("ARQUIVOSAIDA")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_ArquivoSaida = UCase(Node.InnerText)
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_ArquivoSaida = qsParam.LerValorTAG("ARQUIVO_SAIDA")
+        Catch ex As Exception
+            Return Nothing
         End Try
 
     End Function
 
-    Public Function Param_PFX(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_PFX = Nothing
+    Function Param_PFX(ByVal qsParam As clsXMLParam) As String
 
         Try
-            Node = objParam.RetornaXMLNode("ARQUIVOPFX")
-            If (Not IsNothing(Node)) Then
-                Param_PFX = Node.InnerText
-            End If
-
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_PFX = qsParam.LerValorTAG("PFX")
+        Catch ex As Exception
+            Return Nothing
         End Try
 
     End Function
 
-    Public Function Param_PFX_PASS(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_PFX_PASS = Nothing
+    Function Param_PFX_PASS(ByVal qsParam As clsXMLParam) As String
 
         Try
-            Node = objParam.RetornaXMLNode("ARQUIVOPFXPASSPHRASE")
-            If (Not IsNothing(Node)) Then
-                Param_PFX_PASS = Node.InnerText
-            End If
-
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_PFX_PASS = qsParam.LerValorTAG("PFX_PASS")
+        Catch ex As Exception
+            Return Nothing
         End Try
 
     End Function
@@ -219,290 +148,127 @@ Friend Module parametros
 #Region "Parametros PDF"
 
 
-    Public Function Param_oidSignaturePolicyIdentifier(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_oidSignaturePolicyIdentifier = Nothing
+    Function Param_oidSignaturePolicyIdentifier(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNATUREPOLICYIDENTIFIER_OID")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_oidSignaturePolicyIdentifier = UCase(Node.InnerText)
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            ' The OID is read from the tag path, while the Incluir and Assinar flags are read from
+            ' the SignaturePolicyIdentifier tag itself; CommitmentTypeIndication and
+            ' SignerLocation use the same layout.
+            Param_oidSignaturePolicyIdentifier = qsParam.LerValorTAG("SignaturePolicyIdentifier/OID")
+        Catch ex As Exception
+            Return Nothing
         End Try
-
 
     End Function
 
-    Public Function Param_IncluirSignaturePolicyIdentifier(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_IncluirSignaturePolicyIdentifier = False
+    Function Param_IncluirSignaturePolicyIdentifier(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNATUREPOLICYIDENTIFIER_INCLUIR")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_IncluirSignaturePolicyIdentifier = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            ' Incluir and Assinar are independent flags, each True only for the exact "SIM"; a
+            ' failed read gives False rather than an error.
+            Param_IncluirSignaturePolicyIdentifier = IIf(qsParam.LerAtributoTAG("SignaturePolicyIdentifier", "Incluir") = "SIM", True, False)
+        Catch ex As Exception
+            Return False
         End Try
-
 
     End Function
 
-    Public Function Param_AssinarSignaturePolicyIdentifier(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_AssinarSignaturePolicyIdentifier = False
+    Function Param_AssinarSignaturePolicyIdentifier(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNATUREPOLICYIDENTIFIER_ASSINAR")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_AssinarSignaturePolicyIdentifier = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_AssinarSignaturePolicyIdentifier = IIf(qsParam.LerAtributoTAG("SignaturePolicyIdentifier", "Assinar") = "SIM", True, False)
+        Catch ex As Exception
+            Return False
         End Try
-
 
     End Function
 
-    Public Function Param_HashPolicySignaturePolicyIdentifier(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_HashPolicySignaturePolicyIdentifier = Nothing
+    Function Param_HashPolicySignaturePolicyIdentifier(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNATUREPOLICYIDENTIFIER_HASHPOLICY")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_HashPolicySignaturePolicyIdentifier = UCase(Node.InnerText)
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_HashPolicySignaturePolicyIdentifier = qsParam.LerValorTAG("SignaturePolicyIdentifier/HashPolicy")
+        Catch ex As Exception
+            Return Nothing
         End Try
-
 
     End Function
-    Public Function Param_URLPolicySignaturePolicyIdentifier(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_URLPolicySignaturePolicyIdentifier = Nothing
+    Function Param_URLPolicySignaturePolicyIdentifier(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNATUREPOLICYIDENTIFIER_URLPOLICY")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_URLPolicySignaturePolicyIdentifier = UCase(Node.InnerText)
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_URLPolicySignaturePolicyIdentifier = qsParam.LerValorTAG("SignaturePolicyIdentifier/URLPolicy")
+        Catch ex As Exception
+            Return Nothing
         End Try
-
 
     End Function
 
-    Public Function Param_oidCommitmentTypeIndication(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_oidCommitmentTypeIndication = Nothing
+    Function Param_oidCommitmentTypeIndication(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("COMMITMENTTYPEINDICATION_OID")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_oidCommitmentTypeIndication = UCase(Node.InnerText)
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_oidCommitmentTypeIndication = qsParam.LerValorTAG("CommitmentTypeIndication/OID")
+        Catch ex As Exception
+            Return Nothing
         End Try
-
 
     End Function
 
-    Public Function Param_IncluirCommitmentTypeIndication(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_IncluirCommitmentTypeIndication = False
+    Function Param_IncluirCommitmentTypeIndication(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("COMMITMENTTYPEINDICATION_INCLUIR")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_IncluirCommitmentTypeIndication = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_IncluirCommitmentTypeIndication = IIf(qsParam.LerAtributoTAG("CommitmentTypeIndication", "Incluir") = "SIM", True, False)
+        Catch ex As Exception
+            Return False
         End Try
-
 
     End Function
 
-    Public Function Param_AssinarCommitmentTypeIndication(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_AssinarCommitmentTypeIndication = False
+    Function Param_AssinarCommitmentTypeIndication(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("COMMITMENTTYPEINDICATION_ASSINAR")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_AssinarCommitmentTypeIndication = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_AssinarCommitmentTypeIndication = IIf(qsParam.LerAtributoTAG("CommitmentTypeIndication", "Assinar") = "SIM", True, False)
+        Catch ex As Exception
+            Return False
         End Try
-
 
     End Function
 
-    Public Function Param_PaisSignerLocation(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_PaisSignerLocation = Nothing
+    Function Param_PaisSignerLocation(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNERLOCATION_PAIS")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_PaisSignerLocation = Node.InnerText
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_PaisSignerLocation = qsParam.LerValorTAG("SignerLocation/PAIS")
+        Catch ex As Exception
+            Return Nothing
         End Try
-
 
     End Function
 
-    Public Function Param_LocalidadeSignerLocation(ByVal objParam As clsXMLParam) As String
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_LocalidadeSignerLocation = Nothing
+    Function Param_LocalidadeSignerLocation(ByVal qsParam As clsXMLParam) As String
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNERLOCATION_LOCALIDADE")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_LocalidadeSignerLocation = Node.InnerText
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_LocalidadeSignerLocation = qsParam.LerValorTAG("SignerLocation/LOCALIDADE")
+        Catch ex As Exception
+            Return Nothing
         End Try
-
 
     End Function
 
-    Public Function Param_IncluirSignerLocation(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_IncluirSignerLocation = False
+    Function Param_IncluirSignerLocation(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNERLOCATION_INCLUIR")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_IncluirSignerLocation = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_IncluirSignerLocation = IIf(qsParam.LerAtributoTAG("SignerLocation", "Incluir") = "SIM", True, False)
+        Catch ex As Exception
+            Return False
         End Try
-
 
     End Function
 
-    Public Function Param_AssinarSignerLocation(ByVal objParam As clsXMLParam) As Boolean
-
-        Dim Node As Xml.XmlNode = Nothing
-
-        Param_AssinarSignerLocation = False
+    Function Param_AssinarSignerLocation(ByVal qsParam As clsXMLParam) As Boolean
 
         Try
-
-            Node = objParam.RetornaXMLNode("SIGNERLOCATION_ASSINAR")
-
-            If (Not IsNothing(Node)) Then
-
-                Param_AssinarSignerLocation = (UCase(Node.InnerText) = "TRUE")
-
-            End If
-
-        Finally
-            LiberarZerar(objParam)
-            LiberarZerar(Node)
+            Param_AssinarSignerLocation = IIf(qsParam.LerAtributoTAG("SignerLocation", "Assinar") = "SIM", True, False)
+        Catch ex As Exception
+            Return False
         End Try
-
 
     End Function
 
@@ -811,4 +577,163 @@ Friend Module parametros
 
 #End Region
 
+    ''' <summary>
+    ''' Accessors for the XML parameter document. When LerValorTAG or LerAtributoTAG throws,
+    ''' optional strings yield Nothing and flags False; required values raise QSException 11 naming
+    ''' the parameter instead. These functions neither trim nor validate what they read.
+    ''' </summary>
+    Function Param_AssinaDetached(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_AssinaDetached = qsParam.LerValorTAG("ASSINA_DETACHED")
+        Catch ex As Exception
+            Return Nothing
+        End Try
+
+    End Function
+
+    Function Param_NomeArquivoAssinado(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_NomeArquivoAssinado = qsParam.LerValorTAG("NOME_ARQUIVO_ASSINADO")
+        Catch ex As Exception
+            Return Nothing
+        End Try
+
+    End Function
+
+    Function Param_URL_CARIMBO_TEMPO(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            ' All timestamp server settings are required: URL, port, policy OID and hash OID each
+            ' raise QSException 11 when the read fails. The port is returned as a string.
+            Param_URL_CARIMBO_TEMPO = qsParam.LerValorTAG("URL_CARIMBO_TEMPO")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro URL_CARIMBO_TEMPO")
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' A second, separately configured timestamp server with the same four required settings.
+    ''' </summary>
+    Function Param_URL_CARIMBO_TEMPO_THALES_NCHIPER(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_URL_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("URL_CARIMBO_TEMPO_THALES_NCHIPER")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro URL_CARIMBO_TEMPO_THALES_NCHIPER")
+        End Try
+
+    End Function
+
+    Function Param_porta_CARIMBO_TEMPO_THALES_NCHIPER(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_porta_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("PORTA_CARIMBO_TEMPO_THALES_NCHIPER")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro PORTA_CARIMBO_TEMPO_THALES_NCHIPER")
+        End Try
+
+    End Function
+
+    Function Param_policyoid_CARIMBO_TEMPO_THALES_NCHIPER(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_policyoid_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("POLICYOID_CARIMBO_TEMPO_THALES_NCHIPER")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro POLICYOID_CARIMBO_TEMPO_THALES_NCHIPER")
+        End Try
+
+    End Function
+
+    Function Param_hashoid_CARIMBO_TEMPO_THALES_NCHIPER(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_hashoid_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("HASHOID_CARIMBO_TEMPO_THALES_NCHIPER")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro HASHOID_CARIMBO_TEMPO_THALES_NCHIPER")
+        End Try
+
+    End Function
+
+    Function Param_porta_CARIMBO_TEMPO(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_porta_CARIMBO_TEMPO = qsParam.LerValorTAG("PORTA_CARIMBO_TEMPO")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro PORTA_CARIMBO_TEMPO")
+        End Try
+
+    End Function
+
+    Function Param_policyoid_CARIMBO_TEMPO(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_policyoid_CARIMBO_TEMPO = qsParam.LerValorTAG("POLICYOID_CARIMBO_TEMPO")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro POLICYOID_CARIMBO_TEMPO")
+        End Try
+
+    End Function
+
+    Function Param_hashoid_CARIMBO_TEMPO(ByVal qsParam As clsXMLParam) As String
+
+        Try
+            Param_hashoid_CARIMBO_TEMPO = qsParam.LerValorTAG("HASHOID_CARIMBO_TEMPO")
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro HASHOID_CARIMBO_TEMPO")
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' The dictionary is cleared before reading, so it holds only entries under
+    ''' MULTIPART_CARIMBO_TEMPO, and it has already been emptied when a read fails.
+    ''' </summary>
+    Function Param_MULTIPART_CARIMBO_TEMPO_parametros(ByVal qsParam As clsXMLParam, ByRef inparam As Dictionary(Of String, String)) As Boolean
+
+        Try
+            inparam.Clear()
+            qsParam.LerTAGsVALOR("MULTIPART_CARIMBO_TEMPO", inparam)
+        Catch ex As Exception
+            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro MULTIPART_CARIMBO_TEMPO")
+        End Try
+
+    End Function
+
+    Function Param_THUMBPRINTCERT(ByVal qsParam As clsXMLParam) As String
+        Try
+            ' Upper-cased so the value does not depend on the letter case used in the parameter
+            ' document.
+            Param_THUMBPRINTCERT = UCase(qsParam.LerValorTAG("THUMBPRINTCERT"))
+        Catch ex As Exception
+            Return Nothing
+        End Try
+
+    End Function
+
+    Function Param_TodosCertificados(ByVal qsParam As clsXMLParam) As Boolean
+
+        Try
+            ' Exact "SIM" only; anything else, or a failed read, gives False.
+            Param_TodosCertificados = IIf(qsParam.LerValorTAG("LISTARTODOSCERTIFICADOS") = "SIM", True, False)
+        Catch ex As Exception
+            Return False
+        End Try
+
+    End Function
+
 End Module
+
+Namespace XMLParam
+    Public Class SignatureProductionPlace
+        Public City, State, Country, PostalCode As String
+    End Class
+    Public Class Vizualize
+        Public X1, X2, Y1, Y2 As String
+    End Class
+    Public Class Impressao
+        Public Copias, Automatico As String
+    End Class
+End Namespace

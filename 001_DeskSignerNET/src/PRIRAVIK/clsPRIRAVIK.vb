@@ -327,7 +327,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
 
                 ' Options differ from the 3 + 4 + 16 used by the split-signing methods, so the two
                 ' paths do not produce identically shaped signatures.
-                FCMS.Signatures(i).SigningOptions = 3 + 4 + 16 + 32 + 128
+                FCMS.Signatures(i).SigningOptions = qsParametrosGerais.QSOpcoesAssinatura
 
                 ' Every signed attribute (policy, commitment, time, location) has to be set before
                 ' this call, because the signature value is computed here.
@@ -1060,7 +1060,23 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
 
             Try
                 SetarLicencaELDOS()
-                Exit Sub
+                ' The server signs the request with the certificate's key and includes its
+                ' chain, then writes the answer the assembly step loads.
+                chain = New TElMemoryCertStorage
+                chain.Add(certificadoAssinador, True)
+                If Not cadeiaAssinador Is Nothing Then
+                    For i As Integer = 0 To cadeiaAssinador.Count - 1
+                        chain.Add(cadeiaAssinador.Certificates(i), False)
+                    Next
+                End If
+                cert = New TElDCX509SignOperationHandler
+                cert.CertStorage = chain
+                sig = New TElDCStandardServer
+                sig.AddOperationHandler(cert)
+                solicitacaoAssinatura.Position = 0
+                sig.Process(solicitacaoAssinatura, assinaturaDistribuida, New TElDCXMLEncoding, New TElDCXMLEncoding)
+                assinaturaDistribuida.Position = 0
+                SerialCertif = HexEncode(certificadoAssinador.SerialNumber)
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw New QSException(57, "Erro ao assinar", ex)
