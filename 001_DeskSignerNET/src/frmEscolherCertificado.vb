@@ -33,9 +33,9 @@ Friend Class frmEscolherCertificado
         Me.lvCertificados.FullRowSelect = True
         Me.lvCertificados.MultiSelect = False
         Me.lvCertificados.HideSelection = False
-        Me.lvCertificados.Columns.Add("Emitido para", 180)
-        Me.lvCertificados.Columns.Add("Emitido por", 160)
-        Me.lvCertificados.Columns.Add("Válido até", 120)
+        Me.lvCertificados.Columns.Add("Emitido para", 170)
+        Me.lvCertificados.Columns.Add("Emitido por", 150)
+        Me.lvCertificados.Columns.Add("Válido até", 130)
         Me.lvCertificados.Location = New Point(12, 12)
         Me.lvCertificados.Size = New Size(470, 200)
         Me.btnOK.Text = "OK"
