@@ -88,7 +88,8 @@ namespace SBTSPClient
     {
         public byte[] ReqPolicy { get; set; }
         public int HashAlgorithm { get; set; } = 28932;
-        public bool IncludeCertificates { get; set; }
+        /// <summary>Asks the TSA to embed its certificate (on unless turned off: GerarCarimboTempo reads it back without setting this).</summary>
+        public bool IncludeCertificates { get; set; } = true;
         public TElClientTSPInfo TSPInfo { get; private set; } = new TElClientTSPInfo();
 
         /// <summary>Gets a token for HashedData (already hashed with HashAlgorithm). ServerResult and FailureInfo 0 mean success.</summary>
