@@ -35,10 +35,11 @@ namespace SBPDF
 
         public void Open(Stream Source)
         {
-            stream = Source; sigs.Clear();
+            stream = Source; sigs.Clear(); Encrypted = false;
             var ms = new MemoryStream(); Source.Position = 0; Source.CopyTo(ms); original = ms.ToArray();
             PdfReader reader;
             try { reader = new PdfReader(original); }
+            catch (iTextSharp.text.pdf.BadPasswordException) { Encrypted = true; return; }
             catch (Exception e) { throw new SBUtils.ESecureBlackboxError("Invalid PDF: " + e.Message, e); }
             try
             {
