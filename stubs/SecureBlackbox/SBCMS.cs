@@ -459,7 +459,8 @@ namespace SBCMS
             {
                 if (!Info.VerifyToken()) return false;
                 if (attrOid != Oids.SigTimestamp || stamped == null) return true;
-                return Alg.Hash(Info.HashAlgorithm, stamped).SequenceEqual(Info.HashedData);
+                try { return Alg.Hash(Info.HashAlgorithm, stamped).SequenceEqual(Info.HashedData); }
+                catch (SBUtils.ESecureBlackboxError) { return false; }   // imprint made with a digest not known here
             }
         }
     }
