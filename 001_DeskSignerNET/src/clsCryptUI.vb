@@ -68,8 +68,7 @@ Class clsCryptUI
             If qsCert.CertHandle = IntPtr.Zero Then
                 Log.EscreveLOG(-1, "MostrarCertificado erro qsCert.CertHandle = 0", Nothing)
 
-                MSCert = New System.Security.Cryptography.X509Certificates.X509Certificate
-                MSCert.Import(qsCert.CertificateBinary)
+                MSCert = New System.Security.Cryptography.X509Certificates.X509Certificate(qsCert.CertificateBinary)
                 Log.EscreveLOG(-1, "MostrarCertificado erro qsMScert.Handle = " & MSCert.Handle.ToString(), Nothing)
                 ' MSCert owns this context, so it is released only in Finally, after the dialog
                 ' has closed.
