@@ -238,7 +238,7 @@ namespace SBCMS
             if (sid.IsTagged)
             {
                 IssuerType = TSBPKCS7IssuerType.itSubjectKeyIdentifier;
-                SubjectKeyIdentifier = Asn1OctetString.GetInstance((Asn1TaggedObject)sid.ID, false).GetOctets();
+                SubjectKeyIdentifier = Asn1OctetString.GetInstance(sid.ID).GetOctets();
             }
             else
             {
@@ -390,7 +390,7 @@ namespace SBCMS
 
         internal Asn1Encodable ToAsn1() => new DerSequence(
             CRLHash.HashAlgorithm == 28929 ? new DerOctetString(CRLHash.HashValue ?? new byte[0]) : CRLHash.ToAsn1(),
-            new DerSequence(CRLIdentifier.Issuer.ToX509Name(), new DerUtcTime(CRLIdentifier.Time.ToUniversalTime(), 2049), new DerInteger(CRLIdentifier.Number)));
+            new DerSequence(CRLIdentifier.Issuer.ToX509Name(), new DerUtcTime(CRLIdentifier.Time.ToUniversalTime(), 2049), DerInteger.ValueOf(CRLIdentifier.Number)));
     }
 
     public class TElCMSRevocationRef
@@ -643,7 +643,7 @@ namespace SBCMS
             var s = new TElCMSSignature(m);
             s.Signer.From(si.SignerID);
             s.DigestAlgorithm = s.FingerprintAlgorithm = Alg.ByOid(si.DigestAlgorithm.Algorithm.Id);
-            s.signature = si.EncryptedDigest.GetOctets();
+            s.signature = si.Signature.GetOctets();
             s.signedAttrs = si.SignedAttrs;
             if (si.SignedAttrs != null)
                 foreach (Asn1Encodable e in si.SignedAttrs) s.ReadAttr(Attribute.GetInstance(e), true);
@@ -689,7 +689,7 @@ namespace SBCMS
             foreach (var g in timestamps.GroupBy(t => t.attrOid))
                 unsigned.Add(new Attribute(Oids.O(g.Key), new DerSet(g.Select(t => (Asn1Encodable)Asn1Object.FromByteArray(t.token)).ToArray())));
             SignerIdentifier sid = Signer.IssuerType == TSBPKCS7IssuerType.itSubjectKeyIdentifier
-                ? new SignerIdentifier(new DerOctetString(Signer.SubjectKeyIdentifier))
+                ? new SignerIdentifier(new Org.BouncyCastle.Asn1.X509.SubjectKeyIdentifier(Signer.SubjectKeyIdentifier))
                 : new SignerIdentifier(new IssuerAndSerialNumber(Signer.Issuer.ToX509Name(), new DerInteger(new Org.BouncyCastle.Math.BigInteger(1, Signer.SerialNumber))));
             string sigAlg = PublicKeyAlgorithmOid();
             return new SignerInfo(sid, new AlgorithmIdentifier(Oids.O(Alg.Oid(DigestAlgorithm)), DerNull.Instance), signedAttrs,

@@ -148,7 +148,7 @@ namespace SBX509
         public TElBasicConstraintsExtension BasicConstraints => new TElBasicConstraintsExtension(c.GetBasicConstraints() >= 0);
         public TElAuthorityKeyIdentifierExtension AuthorityKeyIdentifier
         {
-            get { var o = Ext(X509Extensions.AuthorityKeyIdentifier); return new TElAuthorityKeyIdentifierExtension(o == null ? new byte[0] : Org.BouncyCastle.Asn1.X509.AuthorityKeyIdentifier.GetInstance(o).GetKeyIdentifier() ?? new byte[0]); }
+            get { var o = Ext(X509Extensions.AuthorityKeyIdentifier); return new TElAuthorityKeyIdentifierExtension(o == null ? new byte[0] : Org.BouncyCastle.Asn1.X509.AuthorityKeyIdentifier.GetInstance(o).KeyIdentifier?.GetOctets() ?? new byte[0]); }
         }
         public TElSubjectKeyIdentifierExtension SubjectKeyIdentifier
         {
