@@ -372,7 +372,6 @@ Public Class clsCarimboTempo
                 AddHandler FlsHTTPSClient.OnCertificateValidate, AddressOf OnCertificateValidate
                 HTTPTSPClien.HTTPClient = FlsHTTPSClient
                 HTTPTSPClien.URL = Param_URL_CARIMBO_TEMPO
-                HTTPTSPClien.IncludeCertificates = True
                 If Param_policyoid_CARIMBO_TEMPO.Length > 0 Then
                     HTTPTSPClien.ReqPolicy = StrToOID(Param_policyoid_CARIMBO_TEMPO)
                 End If
