@@ -22,7 +22,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro AssinarICP comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");                
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");                
                 return ret;
             }
 
@@ -57,7 +57,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro AssinarHashICP comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");
                 return ret;
             }
 
@@ -92,7 +92,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro ConferirPKCS7 comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");                
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");                
                 return ret;
             }
 
@@ -146,7 +146,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro AssinarStringLogin comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");                
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");                
                 return ret;
             }
 
@@ -181,7 +181,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro AssinarStringLogin comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");                
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");                
                 return ret;
             }
 
@@ -215,7 +215,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro EscolherDocumento comandoEntrada NULO");                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");                
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");                
                 return ret;
             }
 
@@ -249,7 +249,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro MostrarCertificado comandoEntrada NULO");
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");                
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");                
                 return ret;
             }
 
@@ -305,7 +305,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro AssinarPDFB64 comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");                
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");                
                 return ret;
             }
 
@@ -357,7 +357,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro SalvarPKCSBACENDiretorio comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");
                 return ret;
             }
 
@@ -389,7 +389,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro SalvarArquivoDiretorio comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");
                 return ret;
             }
 
@@ -421,7 +421,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro EscolherDocumentoGrandeAlgoritmo comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");
                 return ret;
             }
 
@@ -453,7 +453,7 @@ namespace SyveTo.Browser.Extension
             if (comandoEntrada == null)
             {
                 log.Error("erro ConferirAutenticidade comandoEntrada NULO");                                                
-                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, 0, "", valorRetornado, "");
+                ret = SyveToHostExtension.getOutputErrortoString(clsOutputError.PARAMETERS_ERROR.Code, clsOutputError.PARAMETERS_ERROR.Description, clsOutputError.PARAMETERS_ERROR.ErrorKey, comandoEntrada.tabId, comandoEntrada.inputCommand, valorRetornado, "");
                 return ret;
             }
 
