@@ -495,7 +495,9 @@ Public Class FrmDigitalizaDoc
         Try
             Dim auxstrFileName As String = String.Format("img_{0}_{1}.tif", Format(Now, "hh") + "_" + Format(Now, "MM"), Format(Now, "dd_mm_yyyy"))
 
-            SaveImage(Path.Combine(strfoldername, auxstrFileName))
+            ' SaveImage needs GDI+ SaveAdd, which Mono's libgdiplus does not implement; the viewer
+            ' saves all pages to one TIF, as in SaveToWeb.
+            Me.PageViewer.Save(Path.Combine(strfoldername, auxstrFileName))
 
             Me.strFileName = Path.Combine(strfoldername, auxstrFileName)
             nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
@@ -808,6 +810,8 @@ Public Class FrmDigitalizaDoc
                     FsArquivo.Dispose()
                     Exit Sub
                 End If
+                'PDF inválido: nada a importar
+                Exit Sub
 
             End If
 

@@ -4,7 +4,8 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
-using System.Linq;
+using System.Runtime.InteropServices;
+using BitMiracle.LibTiff.Classic;
 using System.Windows.Forms;
 
 namespace DTI.ImageMan.Winforms
@@ -50,24 +51,37 @@ namespace DTI.ImageMan.Winforms
             using (var fs = File.OpenRead(path)) Load(fs);
         }
 
-        /// <summary>Saves all pages to one (multi-page) TIFF file.</summary>
+        /// <summary>Saves all pages to one multi-page TIFF file (RGB, LZW), written by LibTiff.Net since libgdiplus cannot add pages.</summary>
         public void Save(string path)
         {
             if (Images.Count == 0) throw new InvalidOperationException("No image to save.");
-            var tif = ImageCodecInfo.GetImageEncoders().First(c => c.MimeType == "image/tiff");
-            var p = new EncoderParameters(1);
-            p.Param[0] = new EncoderParameter(Encoder.SaveFlag, (long)EncoderValue.MultiFrame);
-            using (var first = Images[0].GetBitmapImage())
+            using (var tif = Tiff.Open(path, "w"))
             {
-                first.Save(path, tif, p);
-                for (int i = 1; i < Images.Count; i++)
-                    using (var page = Images[i].GetBitmapImage())
+                for (int i = 0; i < Images.Count; i++)
+                    using (var page = new Bitmap(Images[i].Bitmap.Width, Images[i].Bitmap.Height, PixelFormat.Format24bppRgb))
                     {
-                        p.Param[0] = new EncoderParameter(Encoder.SaveFlag, (long)EncoderValue.FrameDimensionPage);
-                        first.SaveAdd(page, p);
+                        using (var g = Graphics.FromImage(page)) g.DrawImage(Images[i].Bitmap, 0, 0, page.Width, page.Height);
+                        tif.SetField(TiffTag.IMAGEWIDTH, page.Width);
+                        tif.SetField(TiffTag.IMAGELENGTH, page.Height);
+                        tif.SetField(TiffTag.SAMPLESPERPIXEL, 3);
+                        tif.SetField(TiffTag.BITSPERSAMPLE, 8);
+                        tif.SetField(TiffTag.PHOTOMETRIC, Photometric.RGB);
+                        tif.SetField(TiffTag.PLANARCONFIG, PlanarConfig.CONTIG);
+                        tif.SetField(TiffTag.COMPRESSION, Compression.LZW);
+                        tif.SetField(TiffTag.ROWSPERSTRIP, page.Height);
+                        tif.SetField(TiffTag.SUBFILETYPE, FileType.PAGE);
+                        tif.SetField(TiffTag.PAGENUMBER, i, Images.Count);
+                        var data = page.LockBits(new Rectangle(0, 0, page.Width, page.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
+                        var row = new byte[page.Width * 3];
+                        for (int y = 0; y < page.Height; y++)
+                        {
+                            Marshal.Copy(data.Scan0 + y * data.Stride, row, 0, row.Length);
+                            for (int x = 0; x < row.Length; x += 3) { byte b = row[x]; row[x] = row[x + 2]; row[x + 2] = b; }
+                            tif.WriteScanline(row, y);
+                        }
+                        page.UnlockBits(data);
+                        tif.WriteDirectory();
                     }
-                p.Param[0] = new EncoderParameter(Encoder.SaveFlag, (long)EncoderValue.Flush);
-                first.SaveAdd(p);
             }
         }
 
