@@ -13,7 +13,7 @@ Imports Xunit
 Public Class FrmDigitalizaDocTests
     Implements IDisposable
 
-    Private ReadOnly pasta As String = Path.Combine(Path.GetTempPath(), "qsdd_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly pasta As String = Path.Combine(Path.GetTempPath(), "qsdd" & Guid.NewGuid().ToString("N"))
     Private ReadOnly saida As String = Path.Combine(pasta, "saida")
     Private ReadOnly scanner As String = Path.Combine(pasta, "scanner", "Scanner1")
     Private frm As FrmDigitalizaDoc
@@ -59,19 +59,20 @@ Public Class FrmDigitalizaDocTests
     End Sub
 
     Private Shared Function Xdotool(ByVal args As String) As String
-        Using p As Process = Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Using p As Process = Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
             Dim saida As String = p.StandardOutput.ReadToEnd()
+            p.StandardError.ReadToEnd()
             p.WaitForExit()
             Return saida
         End Using
     End Function
 
     Private Shared Function Janelas(ByVal titulo As String) As String()
-        Return Xdotool("search --onlyvisible --name " & titulo).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Return Xdotool("search --onlyvisible --name """ & titulo & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
     'Responde à próxima janela com esse título: digita o texto (o nome do arquivo), se houver, e tecla Return.
-    'Sem gerenciador de janelas, as teclas vão à janela sob o ponteiro: na caixa de arquivo, a lista de arquivos.
+    'As teclas vão direto à janela (XSendEvent), sem modificadores: os caminhos digitados ficam em minúsculas.
     Private Shared Sub Responder(ByVal titulo As String, Optional ByVal texto As String = Nothing)
         Dim antes As String() = Janelas(titulo)
         Task.Run(Sub()
@@ -79,8 +80,8 @@ Public Class FrmDigitalizaDocTests
                          Dim nova As String = Janelas(titulo).Except(antes).FirstOrDefault()
                          If nova IsNot Nothing Then
                              Thread.Sleep(500)
-                             Xdotool("mousemove --window " & nova & If(texto Is Nothing, " 10 10", " 300 100 type --delay 5 " & texto))
-                             Xdotool("key Return")
+                             If texto IsNot Nothing Then Xdotool("type --window " & nova & " --delay 5 " & texto)
+                             Xdotool("key --window " & nova & " Return")
                              Exit For
                          End If
                          Thread.Sleep(100)
@@ -137,7 +138,7 @@ Public Class FrmDigitalizaDocTests
             b.Save(jpg, Imaging.ImageFormat.Jpeg)
         End Using
         Abrir(clQSDigitalizaMode.FileMode, clQSDigitalizaSaveTypeMode.OnlyTIF)
-        Responder("Importar", jpg)
+        Responder("Importar Imagem", jpg)
         frm.btnImportar.PerformClick()
 
         Assert.Equal(1, frm.CurrentView.Images.Count)
@@ -164,14 +165,14 @@ Public Class FrmDigitalizaDocTests
         Abrir(clQSDigitalizaMode.FileMode, clQSDigitalizaSaveTypeMode.OnlyPDF)
 
         For Each arquivo As String In {tif, pdf}
-            Responder("Importar", arquivo)
+            Responder("Importar Imagem", arquivo)
             frm.btnImportar.PerformClick()
             Assert.Equal(File.ReadAllBytes(arquivo), frm.ArquivoPDF)
             Assert.Equal(Path.GetExtension(arquivo), frm.ArquivoExtensao)
             Assert.Equal(1, frm.PageViewer.Images.Count)
         Next
 
-        Responder("Importar", falso)
+        Responder("Importar Imagem", falso)
         frm.btnImportar.PerformClick()
         Assert.Null(frm.ArquivoPDF)
         Assert.Equal(0, frm.PageViewer.Images.Count)
