@@ -12,7 +12,6 @@ using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.Cms;
 using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Crypto;
-using Org.BouncyCastle.Crypto.Parameters;
 using Org.BouncyCastle.Security;
 using SBCustomCertStorage;
 using SBDC;
@@ -73,7 +72,7 @@ namespace SBPKCS7Utils
         {
             for (int i = 0; i < types.Count; i++)
                 if (types[i].Length > 0)
-                    yield return new Attribute(new DerObjectIdentifier(SBStrUtils.__Global.OIDToStr(types[i])),
+                    yield return new Attribute(DerObjectIdentifier.FromContents(types[i]),
                         new DerSet(values[i].items.Select(b => (Asn1Encodable)Asn1Object.FromByteArray(b)).ToArray()));
         }
     }
@@ -115,7 +114,7 @@ namespace SBCMS
         public const string SpqUri = "1.2.840.113549.1.9.16.5.1", SpqUnotice = "1.2.840.113549.1.9.16.5.2";
         public static DerObjectIdentifier O(string s) => new DerObjectIdentifier(s);
         public static byte[] Bytes(DerObjectIdentifier o) => SecureBlackbox.Der.Contents(o.GetEncoded());
-        public static DerObjectIdentifier FromBytes(byte[] b) => new DerObjectIdentifier(SBStrUtils.__Global.OIDToStr(b));
+        public static DerObjectIdentifier FromBytes(byte[] b) => DerObjectIdentifier.FromContents(b);
     }
 
     /// <summary>The encapsulated content (or, with ContentIsHash, the precomputed digest).</summary>
@@ -538,9 +537,6 @@ namespace SBCMS
                 yield return Attr(Oids.Location, SignerLocation.ToAsn1());
         }
 
-        string SignerAlgorithm(AsymmetricKeyParameter key) =>
-            Alg.DigestName(DigestAlgorithm) + (key is ECKeyParameters ? "withECDSA" : "withRSA");
-
         /// <summary>Signs with Cert's private key; Cert and Chain are added to the message's certificates.</summary>
         public int Sign(TElX509Certificate Cert, TElMemoryCertStorage Chain)
         {
@@ -550,7 +546,7 @@ namespace SBCMS
             {
                 SetSigner(Cert);
                 signedAttrs = BuildSignedAttrs(Cert);
-                var s = SignerUtilities.GetSigner(SignerAlgorithm(Cert.PrivateKey));
+                var s = SignerUtilities.GetSigner(Alg.SignerName(DigestAlgorithm, Cert.PrivateKey));
                 s.Init(true, Cert.PrivateKey);
                 byte[] tbs = signedAttrs.GetEncoded(Asn1Encodable.DL);
                 s.BlockUpdate(tbs, 0, tbs.Length);
@@ -596,7 +592,7 @@ namespace SBCMS
         bool Verify(TElX509Certificate cert, byte[] data, byte[] sig)
         {
             var key = cert.Cert.GetPublicKey();
-            var v = SignerUtilities.GetSigner(SignerAlgorithm(key));
+            var v = SignerUtilities.GetSigner(Alg.SignerName(DigestAlgorithm, key));
             v.Init(false, key);
             v.BlockUpdate(data, 0, data.Length);
             return v.VerifySignature(sig);
@@ -700,8 +696,7 @@ namespace SBCMS
         string PublicKeyAlgorithmOid()
         {
             int idx = owner.Certificates.FindFirst(Signer.Lookup());
-            string keyAlg = idx >= 0 ? owner.Certificates.list[idx].Cert.CertificateStructure.SubjectPublicKeyInfo.Algorithm.Algorithm.Id : "1.2.840.113549.1.1.1";
-            return keyAlg == "1.2.840.113549.1.1.1" ? "1.2.840.113549.1.1.1" : keyAlg;
+            return idx >= 0 ? owner.Certificates.list[idx].Cert.CertificateStructure.SubjectPublicKeyInfo.Algorithm.Algorithm.Id : "1.2.840.113549.1.1.1";
         }
     }
 }
@@ -776,7 +771,7 @@ namespace SBDC
             var cert = storage.list.First(x => x.PrivateKeyExists);
             try
             {
-                var s = SignerUtilities.GetSigner(Alg.DigestName(state.DigestAlgorithm) + (cert.PrivateKey is ECKeyParameters ? "withECDSA" : "withRSA"));
+                var s = SignerUtilities.GetSigner(Alg.SignerName(state.DigestAlgorithm, cert.PrivateKey));
                 s.Init(true, cert.PrivateKey);
                 s.BlockUpdate(state.ToBeSigned, 0, state.ToBeSigned.Length);
                 state.SignatureValue = s.GenerateSignature();

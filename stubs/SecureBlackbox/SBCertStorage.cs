@@ -8,8 +8,6 @@ using System.Linq;
 using Microsoft.VisualBasic.CompilerServices;
 using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Math;
-using Org.BouncyCastle.Pkcs;
-using Org.BouncyCastle.Security;
 using SBRDN;
 using SBX509;
 
@@ -131,12 +129,7 @@ namespace SBWinCertStorage
             string dir = Path.Combine(RootFolder, SystemStores[0]);
             Directory.CreateDirectory(dir);
             string thumb = SBUtils.__Global.DigestToStr160(Cert.GetHashSHA1());
-            if (CopyPrivateKey && Cert.PrivateKey != null)
-            {
-                var store = new Pkcs12StoreBuilder().Build();
-                store.SetKeyEntry(thumb, new AsymmetricKeyEntry(Cert.PrivateKey), new[] { new X509CertificateEntry(Cert.Cert) });
-                using (var fs = File.Create(Path.Combine(dir, thumb + ".pfx"))) store.Save(fs, new char[0], new SecureRandom());
-            }
+            if (CopyPrivateKey && Cert.PrivateKey != null) File.WriteAllBytes(Path.Combine(dir, thumb + ".pfx"), Cert.SaveToPfx());
             else File.WriteAllBytes(Path.Combine(dir, thumb + ".cer"), Cert.CertificateBinary);
             return base.Add(Cert, CopyPrivateKey);
         }

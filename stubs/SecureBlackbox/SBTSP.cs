@@ -9,7 +9,6 @@ using System.Security.Cryptography.X509Certificates;
 using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Cms;
 using Org.BouncyCastle.Math;
-using Org.BouncyCastle.Pkcs;
 using Org.BouncyCastle.Security;
 using Org.BouncyCastle.Tsp;
 using SBCustomCertStorage;
@@ -110,7 +109,7 @@ namespace SBHTTPTSPClient
         {
             var gen = new TimeStampRequestGenerator();
             gen.SetCertReq(IncludeCertificates);
-            if (ReqPolicy != null && ReqPolicy.Length > 0) gen.SetReqPolicy(new DerObjectIdentifier(SBStrUtils.__Global.OIDToStr(ReqPolicy)));
+            if (ReqPolicy != null && ReqPolicy.Length > 0) gen.SetReqPolicy(DerObjectIdentifier.FromContents(ReqPolicy));
             var nonce = new BigInteger(63, new SecureRandom());
             var req = gen.Generate(SecureBlackbox.Alg.Oid(HashAlgorithm), HashedData, nonce);
             byte[] body = (HTTPClient ?? new SBHTTPSClient.TElHTTPSClient()).Post(URL, "application/timestamp-query", req.GetEncoded());
@@ -160,12 +159,7 @@ namespace SBHTTPSClient
                 };
                 if (ClientCertStorage != null)
                     foreach (var c in ClientCertStorage.list.Where(c => c.PrivateKeyExists))
-                    {
-                        var p12 = new Pkcs12StoreBuilder().Build();
-                        p12.SetKeyEntry("k", new AsymmetricKeyEntry(c.PrivateKey), new[] { new X509CertificateEntry(c.Cert) });
-                        var ms = new MemoryStream(); p12.Save(ms, new char[0], new SecureRandom());
-                        r.ClientCertificates.Add(new X509Certificate2(ms.ToArray(), "", X509KeyStorageFlags.Exportable));
-                    }
+                        r.ClientCertificates.Add(new X509Certificate2(c.SaveToPfx(), "", X509KeyStorageFlags.Exportable));
                 using (var s = r.GetRequestStream()) s.Write(data, 0, data.Length);
                 using (var resp = r.GetResponse())
                 using (var rs = resp.GetResponseStream())

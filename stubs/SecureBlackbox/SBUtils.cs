@@ -4,6 +4,8 @@ using System;
 using System.Text;
 using Microsoft.VisualBasic.CompilerServices;
 using Org.BouncyCastle.Asn1;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Parameters;
 using Org.BouncyCastle.Security;
 
 namespace SBUtils
@@ -88,7 +90,7 @@ namespace SBStrUtils
         public static string OIDToStr(byte[] OID)
         {
             if (OID == null || OID.Length == 0) return "";
-            return ((DerObjectIdentifier)Asn1Object.FromByteArray(SecureBlackbox.Der.Wrap(0x06, OID))).Id;
+            return DerObjectIdentifier.FromContents(OID).Id;
         }
     }
 }
@@ -120,7 +122,7 @@ namespace SBHashFunction
 {
     public class TElHashFunction
     {
-        public static byte[] Hash(int Algorithm, byte[] Data) => DigestUtilities.CalculateDigest(SecureBlackbox.Alg.DigestName(Algorithm), Data);
+        public static byte[] Hash(int Algorithm, byte[] Data) => SecureBlackbox.Alg.Hash(Algorithm, Data);
     }
 }
 
@@ -147,23 +149,6 @@ namespace SecureBlackbox
             byte[] r = new byte[len];
             Array.Copy(d, p, r, 0, len);
             return r;
-        }
-
-        public static byte[] Wrap(byte tag, byte[] content)
-        {
-            var ms = new System.IO.MemoryStream();
-            ms.WriteByte(tag);
-            int l = content.Length;
-            if (l < 128) ms.WriteByte((byte)l);
-            else
-            {
-                var lb = new System.Collections.Generic.List<byte>();
-                while (l > 0) { lb.Insert(0, (byte)(l & 0xFF)); l >>= 8; }
-                ms.WriteByte((byte)(0x80 | lb.Count));
-                ms.Write(lb.ToArray(), 0, lb.Count);
-            }
-            ms.Write(content, 0, content.Length);
-            return ms.ToArray();
         }
     }
 
@@ -204,6 +189,9 @@ namespace SecureBlackbox
         }
 
         public static byte[] Hash(int id, byte[] data) => DigestUtilities.CalculateDigest(DigestName(id), data);
+
+        /// <summary>BouncyCastle's name of the signature algorithm for this digest and key (RSA or ECDSA).</summary>
+        public static string SignerName(int id, AsymmetricKeyParameter key) => DigestName(id) + (key is ECKeyParameters ? "withECDSA" : "withRSA");
     }
 }
 

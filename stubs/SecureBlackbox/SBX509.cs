@@ -74,6 +74,16 @@ namespace SBX509
             Load(store.GetCertificate(alias).Certificate, store.IsKeyEntry(alias) ? store.GetKey(alias).Key : null);
         }
 
+        /// <summary>The certificate and its private key as PKCS#12 with an empty password.</summary>
+        internal byte[] SaveToPfx()
+        {
+            var store = new Pkcs12StoreBuilder().Build();
+            store.SetKeyEntry(SBUtils.__Global.DigestToStr160(GetHashSHA1()), new AsymmetricKeyEntry(PrivateKey), new[] { new X509CertificateEntry(C) });
+            var ms = new MemoryStream();
+            store.Save(ms, new char[0], new SecureRandom());
+            return ms.ToArray();
+        }
+
         public bool PrivateKeyExists => PrivateKey != null;
 
         public bool SelfSigned
@@ -332,7 +342,7 @@ namespace SBRDN
         internal X509Name ToX509Name()
         {
             var ol = new List<DerObjectIdentifier>(); var vl = new List<string>();
-            for (int i = 0; i < oids.Count; i++) { ol.Add(new DerObjectIdentifier(SBStrUtils.__Global.OIDToStr(oids[i]))); vl.Add(Encoding.UTF8.GetString(values[i])); }
+            for (int i = 0; i < oids.Count; i++) { ol.Add(DerObjectIdentifier.FromContents(oids[i])); vl.Add(Encoding.UTF8.GetString(values[i])); }
             return new X509Name(ol, vl);
         }
 
