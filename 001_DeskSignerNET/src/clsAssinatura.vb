@@ -193,7 +193,7 @@ Imports SBCMS
             'transformar Conteudo em Stream
             Dim bytesConteudo() As Byte = Encoding.ASCII.GetBytes(Conteudo)
             Try
-                L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length - 1)
+                L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
                 L_Stream.Position = 0
                 If Not L_Stream.CanRead Then Throw New QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
@@ -239,7 +239,7 @@ Imports SBCMS
             'transformar Conteudo em Stream
             Dim bytesConteudo() As Byte = Encoding.ASCII.GetBytes(Conteudo)
             Try
-                L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length - 1)
+                L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
                 L_Stream.Position = 0
                 If Not L_Stream.CanRead Then Throw New QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
