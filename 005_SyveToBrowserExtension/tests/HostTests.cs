@@ -59,9 +59,11 @@ namespace SyveToBrowserExtension.Tests
         public void Licensed_commands_answer_the_licence_refusal_inside_the_reply()
         {
             List<JObject> r = Conversar(Comando("ListarCertificadosPessoais"),
-                Comando("AssinarICP", new { TextoDocumento = "texto a assinar", Declaracao_Intencao = "concordo", IDcertificado = IdCertificado }));
+                Comando("AssinarICP", new { TextoDocumento = "texto a assinar", Declaracao_Intencao = "concordo", IDcertificado = IdCertificado }),
+                Comando("AssinarICP", new { Ass_Assinatura = Convert.ToBase64String(new byte[] { 0x30, 0x80 }), Docto_Hash = Convert.ToBase64String(new byte[32]), IDcertificado = IdCertificado }));
             Sucesso(r[0], "ListarCertificadosPessoais");
             Sucesso(r[1], "AssinarICP");
+            Sucesso(r[2], "AssinarICP");
             foreach (JObject x in r)
                 Assert.Contains("CodErroAplicacao=\"9999\"", (string)x["pnde_response"]);
         }

@@ -72,15 +72,15 @@ namespace QSDEClienteLibLib
         public string AssinarICP(string texto, string hash, string dataHoraServidor, string gravar, int tolerancia, string assinatura, string caminho, string declaracao, string id, string cades)
         {
             bool temCaminho = !string.IsNullOrEmpty(caminho);
-            byte[] documento = temCaminho ? File.ReadAllBytes(caminho) : Encoding.UTF8.GetBytes(texto);
-            if (!string.IsNullOrEmpty(hash) && hash != Convert.ToBase64String(SHA256.Create().ComputeHash(documento)))
+            byte[] documento = temCaminho ? File.ReadAllBytes(caminho) : texto == null ? null : Encoding.UTF8.GetBytes(texto);
+            if (documento != null && !string.IsNullOrEmpty(hash) && hash != Convert.ToBase64String(SHA256.Create().ComputeHash(documento)))
                 throw new Exception("Hash do pacote assinado diferente do calculado.");
             if (!string.IsNullOrEmpty(dataHoraServidor) && Math.Abs((DateTime.Now - DateTime.Parse(dataHoraServidor, CultureInfo.InvariantCulture)).TotalMinutes) > tolerancia)
                 throw new Exception("Relogio local fora da tolerancia: " + dataHoraServidor);
             string parametros = Parametros("NAO", Politica(cades) + (gravar == "SIM" && temCaminho ? "<ARQUIVO_SAIDA>" + SecurityElement.Escape(caminho) + ".p7s</ARQUIVO_SAIDA>" : ""));
             if (!string.IsNullOrEmpty(assinatura))
                 return new clsCOAssinatura { Autorizacao = licenca }.CoAssinar(assinatura, declaracao, id, parametros);
-            return new clsAssinatura { Autorizacao = licenca }.Assinar(temCaminho ? caminho : texto, declaracao, id, parametros);
+            return new clsAssinatura { Autorizacao = licenca }.Assinar(temCaminho ? caminho : Convert.ToBase64String(documento), declaracao, id, parametros);
         }
 
         public string ConferirPKCS7(string caminho)
