@@ -23,8 +23,8 @@ Public Class FrmDigitalizaDoc
     Private enumWorkMode As clQSDigitalizaMode 'Pode ser um arquivo (FileMode) ou um arquivo enviado por uma requisição web (WebMode)
     Private enumSaveTypeMode As clQSDigitalizaSaveTypeMode 'Pode ser apenas uma imagem em TIF (OnlyTIF), um arquivo PDF (OnlyPdf) ou escolher qual será salvo(TIFOrPDF)
     ''' <summary>
-    ''' Counts pages added by scanning or by "&gt;&gt;". Page buttons and Confirma are enabled only
-    ''' while it is above zero.
+    ''' Counts pages added by scanning or by "&gt;&gt;". Page buttons and Confirma are enabled
+    ''' while it is above zero; Confirma also once a PDF or multi-page TIF is imported.
     ''' </summary>
     Private imgCounter As Integer 'Contador da quantidade de paginas
 #End Region
@@ -782,6 +782,7 @@ Public Class FrmDigitalizaDoc
                 FsArquivo.Close()
                 'Destruindo o objeto
                 FsArquivo.Dispose()
+                btnConfirma.Enabled = True
                 Exit Sub
 
             ElseIf strExtension = ".pdf" Then
@@ -808,6 +809,7 @@ Public Class FrmDigitalizaDoc
                     FsArquivo.Close()
                     'Destruindo o objeto
                     FsArquivo.Dispose()
+                    btnConfirma.Enabled = True
                     Exit Sub
                 End If
                 'PDF inválido: nada a importar

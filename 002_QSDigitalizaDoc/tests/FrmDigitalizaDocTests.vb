@@ -94,6 +94,17 @@ Public Class FrmDigitalizaDocTests
         Return c.R = c.G AndAlso c.G = c.B
     End Function
 
+    'Um PDF de verdade, feito pelo conversor
+    Private Function PdfDeVerdade() As String
+        Dim jpg As String = Path.Combine(pasta, "p.jpg"), pdf As String = Path.Combine(pasta, "doc.pdf")
+        Using b As New Bitmap(30, 40)
+            b.Save(jpg, Imaging.ImageFormat.Jpeg)
+        End Using
+        File.WriteAllText(Path.Combine(pasta, "doc.htm"), "<img src=""" & jpg & """>")
+        Call New Winnovative.WnvHtmlConvert.PdfConverter().SavePdfFromHtmlFileToFile(Path.Combine(pasta, "doc.htm"), pdf)
+        Return pdf
+    End Function
+
     Private Shared Function PortaLivre() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
@@ -156,10 +167,7 @@ Public Class FrmDigitalizaDocTests
         v.Load(Path.Combine(scanner, "pagina_1.png"))
         v.Load(Path.Combine(scanner, "pagina_2.png"))
         v.Save(tif)
-        Dim pdf As String = Path.Combine(pasta, "doc.pdf")
-        v.Images(0).GetBitmapImage().Save(Path.Combine(pasta, "p.jpg"), Imaging.ImageFormat.Jpeg)
-        File.WriteAllText(Path.Combine(pasta, "doc.htm"), "<img src=""" & Path.Combine(pasta, "p.jpg") & """>")
-        Call New Winnovative.WnvHtmlConvert.PdfConverter().SavePdfFromHtmlFileToFile(Path.Combine(pasta, "doc.htm"), pdf)
+        Dim pdf As String = PdfDeVerdade()
         Dim falso As String = Path.Combine(pasta, "falso.pdf")
         File.WriteAllText(falso, "isto" & vbLf & "nao e" & vbLf & "um" & vbLf & "pdf" & vbLf)
         Abrir(clQSDigitalizaMode.FileMode, clQSDigitalizaSaveTypeMode.OnlyPDF)
@@ -170,6 +178,7 @@ Public Class FrmDigitalizaDocTests
             Assert.Equal(File.ReadAllBytes(arquivo), frm.ArquivoPDF)
             Assert.Equal(Path.GetExtension(arquivo), frm.ArquivoExtensao)
             Assert.Equal(1, frm.PageViewer.Images.Count)
+            Assert.True(frm.btnConfirma.Enabled)
         Next
 
         Responder("Importar Imagem", falso)
@@ -177,6 +186,20 @@ Public Class FrmDigitalizaDocTests
         Assert.Null(frm.ArquivoPDF)
         Assert.Equal(0, frm.PageViewer.Images.Count)
         Assert.Equal(0, frm.CurrentView.Images.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ImportaPdfComScannerEConfirma()
+        Dim pdf As String = PdfDeVerdade()
+        Abrir(clQSDigitalizaMode.FileMode, clQSDigitalizaSaveTypeMode.OnlyPDF)
+        Assert.False(frm.btnConfirma.Enabled)
+        Responder("Importar Imagem", pdf)
+        frm.btnImportar.PerformClick()
+        Assert.True(frm.btnConfirma.Enabled)
+        frm.btnConfirma.PerformClick()
+
+        Assert.Equal(clQSDigitalizaDocRetornoEnum.AllDone, CType(frm.Retorno, clQSDigitalizaDocRetornoEnum))
+        Assert.Equal(Convert.ToBase64String(File.ReadAllBytes(pdf)), frm.Conteudo)
     End Sub
 
     <Fact>
