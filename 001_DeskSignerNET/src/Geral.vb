@@ -434,6 +434,7 @@ Module Geral
                     End Select
 
                     Log.TRACE("assinatura invalida. sigValidation = " & statusAssinatura & " sigType  = " & strTipoAssinatura)
+                    m_CurrDoc.Close(False)
                     Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
 
                 Else
@@ -449,6 +450,7 @@ Module Geral
                 strTipoAssinatura = "Unknown"
                 Log.TRACE("assinatura do pdf nao é PAdES e nem standart")
 
+                m_CurrDoc.Close(False)
                 Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
 
             End If
@@ -497,6 +499,7 @@ Module Geral
             Else
                 Log.TRACE("assinatura do pdf nao é PAdES e nem standart")
 
+                m_CurrDoc.Close(False)
                 Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
 
             End If
@@ -513,6 +516,7 @@ Module Geral
             descricaoAssinatura = ""
 
         Next
+        m_CurrDoc.Close(False)
 
         obj.RetornaXMLSaida(OutXML)
 
@@ -2249,6 +2253,7 @@ Module Geral
                     Log.TRACE("Helena - adiciona certificado " & contador.ToString)
                     SignedCmsPacoteAssinadoPrincipal.Certificates.Add(SignedCmsPacoteAssinadoSecundario.Certificates.Certificates(contador), True)
                 Next
+                fileStreamPacoteSecundario.Close()
 
 
             Next
@@ -2258,6 +2263,7 @@ Module Geral
 
             SignedCmsPacoteAssinadoPrincipal.Close()
             fileStreamPacoteAcumulado.Close()
+            fileStreamPacoteAssinado.Close()
 
             SignedCmsPacoteAssinadoPrincipal = Nothing
             fileStreamPacoteAcumulado = Nothing
@@ -2286,10 +2292,13 @@ Module Geral
 
         ' SALVA COMO NOVO PACOTE
         Dim fileStreamPacoteAssinadoAtached As New System.IO.FileStream(caminhoCompletoPacoteAssinadoAtached, IO.FileMode.Create)
-        SignedCmsPacoteAssinadoPrincipal.Save(fileStreamPacoteAssinadoAtached)
-        SignedCmsPacoteAssinadoPrincipal.Close()
-
-        fileStreamPacoteAssinadoAtached.Close()
+        Try
+            SignedCmsPacoteAssinadoPrincipal.Save(fileStreamPacoteAssinadoAtached)
+            SignedCmsPacoteAssinadoPrincipal.Close()
+        Finally
+            fileStreamPacoteAssinadoAtached.Close()
+            fileStreamPacoteAssinadoDetached.Close()
+        End Try
         SignedCmsPacoteAssinadoPrincipal = Nothing
 
     End Sub

@@ -71,11 +71,14 @@ Public Class clsVerificaPDF
             Geral.SetarLicencaELDOS()
             Dim retorno As String = Nothing
             Dim s As New IO.FileStream(CaminhoArquivoPDFAssinado, FileMode.Open, FileAccess.Read)
-            retorno = Geral.VerificarGERALPDF(s)
             Try
-                s.Close()
-            Catch ex As Exception
+                retorno = Geral.VerificarGERALPDF(s)
+            Finally
+                Try
+                    s.Close()
+                Catch ex As Exception
 
+                End Try
             End Try
             s = Nothing
             VerificarPDF = retorno
