@@ -178,6 +178,7 @@ Module Log
             Dim retorna As String = String.Empty
             retorna = CStr(valreg)
 
+            regKey.Close()
             regKey = Nothing
             GC.Collect()
 

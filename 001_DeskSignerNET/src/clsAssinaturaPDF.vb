@@ -70,6 +70,7 @@ Public Class clsAssinaturaPDF
             If fs IsNot Nothing Then
                 Call IO.File.Delete(arqTemp)
             Else
+                Call IO.File.Delete(arqTemp)
                 Return SaidaB64
             End If
 
@@ -106,6 +107,7 @@ Public Class clsAssinaturaPDF
                 fs.Close()
                 fs = Nothing
             Else
+                Call IO.File.Delete(path)
                 Return Saida
             End If
 

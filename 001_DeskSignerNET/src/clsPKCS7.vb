@@ -95,10 +95,12 @@ Public Class clsPKCS7
             Dim oFile As New System.IO.FileStream(CaminhoPKCS, System.IO.FileMode.Create)
             Dim oWriter As New System.IO.BinaryWriter(oFile)
 
-            oWriter.Write(bSinal)
-
-            oWriter.Close()
-            oFile.Close()
+            Try
+                oWriter.Write(bSinal)
+            Finally
+                oWriter.Close()
+                oFile.Close()
+            End Try
 
             clsSaida.MontarInfo()
 

@@ -1106,7 +1106,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                                                    ByRef pacoteAssinadoCMS As Stream)
             Dim ds As TElDCAsyncState = Nothing
             Dim enc As TElDCXMLEncoding = Nothing
-            Dim FCMS As TElSignedCMSMessage
+            Dim FCMS As TElSignedCMSMessage = Nothing
             Try
                 SetarLicencaELDOS()
                 ds = New TElDCAsyncState
@@ -1123,6 +1123,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 FCMS.Signatures(indiceAssinatura).CompleteAsyncSign(ds)
                 FCMS.Save(pacoteAssinadoCMS)
                 pacoteAssinadoCMS.Position = 0
+                FCMS.Close()
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw New QSException(57, "Erro ao assinar", ex)
@@ -1138,6 +1139,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
             Finally
                 LiberarZerar(enc)
                 LiberarZerar(ds)
+                LiberarZerar(FCMS)
             End Try
         End Sub
 
@@ -1386,6 +1388,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 Throw ex
             Finally
                 LiberarZerar(streamArquivoOriginal)
+                LiberarZerar(caminhoPacoteAssinado)
                 LiberarZerar(preAssinatura)
                 LiberarZerar(solicitacaoAssinatura)
             End Try
