@@ -561,8 +561,8 @@ Module Geral
                     Throw New PRIRAVIK.QSException(65, "Hash invalido. - " & strOIDHash)
                 End Try
             Else
-                strOIDHash = "1.3.14.3.2.26"
-                intHashAlg = SBConstants.SB_ALGORITHM_DGST_SHA1
+                strOIDHash = "2.16.840.1.101.3.4.2.1"
+                intHashAlg = SBConstants.SB_ALGORITHM_DGST_SHA256
             End If
 
             'Busca o Certificado
@@ -637,7 +637,7 @@ Module Geral
             SignHandler.SignatureType = SBPDFSecurity.TSBPDFPublicKeySignatureType.pstCAdES
             SignHandler.CustomName = "Adobe.PPKMS"
             SignHandler.TSPClient = Nothing
-            SignHandler.HashAlgorithm = SBConstants.SB_ALGORITHM_DGST_SHA256
+            SignHandler.HashAlgorithm = intHashAlg
 
             sig.SigningTime = DateTime.UtcNow
             sig.Reason = Descricao
