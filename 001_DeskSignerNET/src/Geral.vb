@@ -485,7 +485,7 @@ Module Geral
                 Handler = m_CurrDoc.Signatures(x).Handler
                 tempCerthASH = Handler.GetSignerCertificate()
 
-                tempRootCerthash = RetornaCertificadoROOTdoAssinador(Handler.CMS, x)
+                tempRootCerthash = RetornaCertificadoROOTdoAssinador(Handler.CMS, 0)
 
                 dataAssinatura2 = sig.SigningTime
                 descricao = sig.Reason
@@ -1604,7 +1604,7 @@ Module Geral
                 tempChain = New SBX509.TElX509CertificateChain
                 tempChain.Add(tempCert)
             End Try
-            atributos.Add("IDCERTIFICADO", idCertificado)
+            atributos.Add("IDCERTIFICADO", thumbPrintCert)
 
             If (tempChain.Count >= 2) Then
                 thumbPrintAC = SBUtils.DigestToStr160(tempChain.Certificates(1).GetHashSHA1)
