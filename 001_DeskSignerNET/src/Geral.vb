@@ -288,7 +288,7 @@ Module Geral
             Dim ind As Integer
             For x = 0 To qsRDN.Count - 1
                 ind = objCodificações.IndexOf(StringOfBytes(qsRDN.OIDs(x)))
-                _ret &= objDNs.Item(ind) & "=" & StringOfBytes(qsRDN.Values(x)) & ","
+                _ret &= If(ind >= 0, objDNs.Item(ind), SBStrUtils.OIDToStr(qsRDN.OIDs(x))) & "=" & StringOfBytes(qsRDN.Values(x)) & ","
             Next
 
             If _ret(_ret.Length - 1) = "," Then
