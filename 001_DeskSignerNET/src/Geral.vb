@@ -2442,7 +2442,7 @@ Module Geral
                 End Select
             Next
 
-            linhas(posicao) = strBoundary
+            linhas(posicao) = strBoundary & "--"
             posicao += 1
             Return String.Join(vbCrLf, linhas)
         End Function
