@@ -739,7 +739,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 KEY_USAGE = KEY_USAGE & "CERT_DIGITAL_SIGNATURE_KEY_USAGE;" '4
             End If
             If (Certificado.Extensions.KeyUsage.EncipherOnly = True) Then
-                KEY_USAGE = KEY_USAGE & "CERT_DATA_ENCIPHERMENT_KEY_USAGE;" '5
+                KEY_USAGE = KEY_USAGE & "CERT_ENCIPHERONLY_KEY_USAGE;" '5
             End If
             If (Certificado.Extensions.KeyUsage.KeyAgreement = True) Then
                 KEY_USAGE = KEY_USAGE & "CERT_KEY_AGREEMENT_KEY_USAGE;" '6
