@@ -1444,7 +1444,6 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                                    SerialCertif,
                                    CertificadoB64)
                 assinaturaDistribuidaB64 = Convert.ToBase64String(assinaturaDistribuida.ToArray())
-                SerialCertif = ""
                 CertificadoB64 = ""
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
