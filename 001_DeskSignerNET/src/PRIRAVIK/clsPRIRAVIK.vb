@@ -801,7 +801,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
             Catch ex As Exception
                 Return False
             Finally
-                FCMS.Close()
+                If Not FCMS Is Nothing Then FCMS.Close()
                 LiberarZerar(FCMS)
             End Try
         End Function
