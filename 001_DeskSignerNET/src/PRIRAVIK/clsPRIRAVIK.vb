@@ -569,7 +569,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
 
                 For i = 0 To FCMS.SignatureCount - 1
                     cert = RetornaCertificadodoAssinador(FCMS, i)
-                    If ThumbPrintCert = "***TODOS***" Or ThumbPrintCert.Length = 0 Or UCase(DigestToStr160(cert.GetHashSHA1, False)) = UCase(ThumbPrintCert) Then
+                    If ThumbPrintCert = "***TODOS***" OrElse ThumbPrintCert.Length = 0 OrElse (Not IsNothing(cert) AndAlso UCase(DigestToStr160(cert.GetHashSHA1, False)) = UCase(ThumbPrintCert)) Then
                         Try
                             If ThumbPrintCert.Length > 0 And ThumbPrintCert <> "***TODOS***" Then
                                 Exit For
