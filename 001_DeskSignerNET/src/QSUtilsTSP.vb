@@ -85,6 +85,7 @@ Public Class QSTSPClientNCHIPER
             Log.EscreveLOG(-1, "Erro generico", ex)
             ServerResult = -1
             FailureInfo = -1
+            Timestamp = -1
             ReplyCMS = Nothing          '' Preenchimento default do array de retorno (utilizado em caso de exceção)
         Finally
             LiberarZerar(objQSCarTempo)
