@@ -29,17 +29,16 @@ Public Class clsPDFCreator
 #Region "Implementação IObjectSafety"
 
     Public Function GetInterfaceSafetyOptions(ByRef riid As System.Guid, <Out()> ByRef supportedOpts As IObjectSafetyOpts, <Out()> ByRef enabledOpts As IObjectSafetyOpts) As IObjectSafetyRetVals Implements IObjectSafety.GetInterfaceSafetyOptions
-        supportedOpts = IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER Or IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_DATA
-        enabledOpts = IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER Or IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_DATA
+        supportedOpts = 0
+        enabledOpts = 0
 
         Return IObjectSafetyRetVals.S_OK
     End Function
 
     Public Function SetInterfaceSafetyOptions(ByRef riid As System.Guid, ByVal optsMask As IObjectSafetyOpts, ByVal enabledOpts As IObjectSafetyOpts) As IObjectSafetyRetVals Implements IObjectSafety.SetInterfaceSafetyOptions
 
-        ' Como não implementamos uma interface custom, 
-        ' não há nada a setar quanto a safety...
-        Return IObjectSafetyRetVals.S_OK
+        ' Lê, grava, apaga e imprime arquivos locais: não é seguro para chamadores nem dados não confiáveis
+        Return IObjectSafetyRetVals.E_NOINTERFACE
     End Function
 
 #End Region

@@ -17,6 +17,18 @@ Public Class clsPDFCreatorTests
     End Function
 
     <Fact>
+    Public Sub NaoSeDeclaraSeguroParaChamadorOuDadosNaoConfiaveis()
+        Dim iidIDispatch As New Guid("00020400-0000-0000-C000-000000000046")
+        Dim suportadas, ativas As clsPDFCreator.IObjectSafetyOpts
+        Using gerador As New clsPDFCreator
+            Dim seguranca As clsPDFCreator.IObjectSafety = gerador
+            seguranca.GetInterfaceSafetyOptions(iidIDispatch, suportadas, ativas)
+            Assert.Equal(0, CInt(suportadas Or ativas))
+            Assert.NotEqual(clsPDFCreator.IObjectSafetyRetVals.S_OK, seguranca.SetInterfaceSafetyOptions(iidIDispatch, clsPDFCreator.IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER, clsPDFCreator.IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GerarPDF_JuntaOsDocumentosEmUmPDF()
         Dim saida As String = Path.Combine(pasta, "saida.pdf")
         Using gerador As New clsPDFCreator
