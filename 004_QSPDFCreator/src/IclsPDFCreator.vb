@@ -9,7 +9,7 @@ Public Interface IclsPDFCreator
     ''' <summary>
     ''' Lê um arquivo de entradas "nome|base64;", grava cada documento na pasta temporária e gera o PDF
     ''' </summary>
-    ''' <param name="CaminhoBase64">Caminho do arquivo de entradas</param>
+    ''' <param name="CaminhoBase64">Caminho do arquivo de entradas, na pasta temporária</param>
     ''' <param name="saida">Saída</param>
     ''' <returns>XML do resultado de GerarPDF, ou False</returns>
     Function geraArquivoEntrada(ByVal CaminhoBase64 As String, ByVal saida As String) As String

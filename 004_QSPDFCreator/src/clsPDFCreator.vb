@@ -348,7 +348,7 @@ Public Class clsPDFCreator
             Dim listaConversao As String = ""
             Dim strDir As String = Path.GetTempPath() & ""
             ' objeto que irá encontrar o feijão
-            If Not System.IO.File.Exists(entrada) Then
+            If Not System.IO.File.Exists(entrada) OrElse Not CaminhoDentroDaPasta(Path.GetFullPath(entrada), strDir) Then
                 Return CStr(False)
             End If
             ' atribui o feijão no StreamReader para ler

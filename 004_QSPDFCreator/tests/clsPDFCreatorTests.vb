@@ -67,7 +67,7 @@ Public Class clsPDFCreatorTests
     End Sub
 
     <Fact>
-    Public Sub GeraArquivoEntrada_RecusaNomeForaDaPastaTemporaria()
+    Public Sub GeraArquivoEntrada_RecusaNomeOuEntradaForaDaPastaTemporaria()
         Dim fora As String = "qspdf-" & Guid.NewGuid().ToString("N") & ".txt"
         File.WriteAllText(Path.Combine(pasta, "entrada.txt"), "../" & fora & "|" & Convert.ToBase64String(Encoding.UTF8.GetBytes("x")) & ";")
         Using gerador As New clsPDFCreator
@@ -75,5 +75,17 @@ Public Class clsPDFCreatorTests
         End Using
         Assert.False(File.Exists(Path.GetFullPath(Path.Combine(Path.GetTempPath(), "..", fora))))
         Assert.False(File.Exists(Path.Combine(pasta, "Petição.pdf")))
+
+        ' O próprio arquivo de entradas também fica na pasta temporária: fora dela não é lido nem apagado
+        Dim entradaFora As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fora)
+        File.WriteAllText(entradaFora, fora & "|" & Convert.ToBase64String(Encoding.UTF8.GetBytes("x")) & ";")
+        Try
+            Using gerador As New clsPDFCreator
+                Assert.Equal("False", gerador.geraArquivoEntrada(entradaFora, ""))
+            End Using
+            Assert.True(File.Exists(entradaFora))
+        Finally
+            File.Delete(entradaFora)
+        End Try
     End Sub
 End Class
