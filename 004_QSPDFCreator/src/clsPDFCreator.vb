@@ -103,6 +103,7 @@ Public Class clsPDFCreator
 #Region "Métodos e Funções"
 
     Public Function GerarPDF(ByVal CaminhoArquivosEntrada As String, ByVal CaminhoArquivoSaida As String) As String Implements IclsPDFCreator.GerarPDF
+        Dim DefaultPrinter As String = Nothing
         Try
 
             Dim nTiff As Long = 0
@@ -178,7 +179,7 @@ Public Class clsPDFCreator
             _PDFCreator.cOptions = config
 
             _PDFCreator.cClearCache()
-            Dim DefaultPrinter As String = _PDFCreator.cDefaultPrinter
+            DefaultPrinter = _PDFCreator.cDefaultPrinter
             _PDFCreator.cDefaultPrinter = "PDFCreator"
             _PDFCreator.cPrinterStop = True
 
@@ -252,13 +253,16 @@ Public Class clsPDFCreator
             System.Threading.Thread.Sleep(1000)
             _PDFCreator.cPrinterStop = True
 
-            _PDFCreator.cDefaultPrinter = DefaultPrinter
             config = Nothing
             EscreveLOGMsg("clsPDFCreator - gerarPDF - saindo")
             Return RetornaXMLErro("0", "Petição gerada com sucesso em " & CaminhoArquivoSaida)
         Catch ex As Exception
             EscreveLOG(ex)
             Return RetornaXMLErro(ex)
+        Finally
+            If Not IsNothing(DefaultPrinter) Then
+                _PDFCreator.cDefaultPrinter = DefaultPrinter
+            End If
         End Try
     End Function
 

@@ -58,11 +58,14 @@ Public Class clsPDFCreatorTests
     End Sub
 
     <Fact>
-    Public Sub GerarPDF_RecusaEntradaAusenteESaidaSemAcesso()
+    Public Sub GerarPDF_RecusaEntradaAusenteOuSemProgramaESaidaSemAcesso()
+        Dim impressora As New Global.PDFCreator.StandIn.PDFCreatorPrinter With {.cDefaultPrinter = "Impressora do escritorio"}
         Using gerador As New clsPDFCreator
             Assert.Equal("8", Codigo(gerador.GerarPDF(Documento("a.txt") & ";" & Path.Combine(pasta, "falta.txt"), Path.Combine(pasta, "saida.pdf"))))
             Assert.Equal("9", Codigo(gerador.GerarPDF(Documento("a.txt"), Path.Combine(pasta, "nao", "existe", "saida.pdf"))))
+            Assert.Equal("6", Codigo(gerador.GerarPDF(Documento("a.txt") & ";" & Documento("sem_extensao"), Path.Combine(pasta, "saida.pdf"))))
         End Using
+        Assert.Equal("Impressora do escritorio", impressora.cDefaultPrinter)
         Assert.False(File.Exists(Path.Combine(pasta, "saida.pdf")))
     End Sub
 

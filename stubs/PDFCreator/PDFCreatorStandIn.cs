@@ -2,7 +2,9 @@
 // It takes the place of the two COM classes QSPDFCreator creates by ProgId: documents sent to
 // print wait in a queue while the printer is stopped; when printing is released the queue is
 // written to AutosaveDirectory/AutosaveFilename as one small PDF, one page per document naming it
-// (or one PDF per document when the queue was not combined), and eReady is raised.
+// (or one PDF per document when the queue was not combined), and eReady is raised. As on Windows,
+// the default printer is the system's, one for every instance, and a file with no extension has
+// no program to print it.
 namespace PDFCreator.StandIn
 {
     using System;
@@ -39,7 +41,8 @@ namespace PDFCreator.StandIn
 
         public clsPDFCreatorError cError { get; } = new PDFCreatorError();
         public clsPDFCreatorOptions cOptions { get; set; } = new PDFCreatorOptions();
-        public string cDefaultPrinter { get; set; } = "";
+        private static string impressoraPadrao = "";
+        public string cDefaultPrinter { get => impressoraPadrao; set => impressoraPadrao = value; }
         public bool cProgramIsRunning { get; private set; }
 
         public bool cStart(string Params = "", bool ForceInitialize = false)
@@ -60,7 +63,7 @@ namespace PDFCreator.StandIn
             combinada = false;
         }
 
-        public bool cIsPrintable(string filename) => File.Exists(filename);
+        public bool cIsPrintable(string filename) => File.Exists(filename) && Path.HasExtension(filename);
 
         public void cPrintFile(string filename)
         {
