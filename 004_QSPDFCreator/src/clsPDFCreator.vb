@@ -250,8 +250,16 @@ Public Class clsPDFCreator
 
             Application.DoEvents()
             Application.DoEvents()
-            System.Threading.Thread.Sleep(1000)
+            Dim x As Integer = 0
+            While Not ReadyState And x <= 600
+                Application.DoEvents()
+                System.Threading.Thread.Sleep(100)
+                x += 1
+            End While
             _PDFCreator.cPrinterStop = True
+            If Not ReadyState Then
+                Return RetornaXMLErro("-1", "PDFCreator não concluiu o PDF. Documento = " & CaminhoArquivoSaida)
+            End If
 
             config = Nothing
             EscreveLOGMsg("clsPDFCreator - gerarPDF - saindo")

@@ -2,7 +2,8 @@
 // It takes the place of the two COM classes QSPDFCreator creates by ProgId: documents sent to
 // print wait in a queue while the printer is stopped; when printing is released the queue is
 // written to AutosaveDirectory/AutosaveFilename as one small PDF, one page per document naming it
-// (or one PDF per document when the queue was not combined), and eReady is raised. As on Windows,
+// (or one PDF per document when the queue was not combined), a second per document after release,
+// as the program converts in its own process, and then eReady is raised. As on Windows,
 // the default printer is the system's, one for every instance, and a file with no extension has
 // no program to print it.
 namespace PDFCreator.StandIn
@@ -12,6 +13,7 @@ namespace PDFCreator.StandIn
     using System.IO;
     using System.Runtime.InteropServices;
     using System.Text;
+    using System.Threading;
 
     [ProgId("PDFCreator.clsPDFCreatorError")]
     public class PDFCreatorError : clsPDFCreatorError
@@ -87,23 +89,28 @@ namespace PDFCreator.StandIn
         {
             var documentos = new List<string>(fila);
             fila.Clear();
+            var juntar = combinada;
+            combinada = false;
             var saida = Path.Combine(cOptions.AutosaveDirectory, cOptions.AutosaveFilename);
-            try
+            new Thread(() =>
             {
-                if (combinada)
-                    File.WriteAllBytes(saida, EscreverPDF(documentos));
-                else
-                    foreach (var documento in documentos)
-                        File.WriteAllBytes(saida, EscreverPDF(new List<string> { documento }));
-                combinada = false;
-            }
-            catch (Exception ex)
-            {
-                cError.Description = ex.Message;
-                eError?.Invoke();
-                return;
-            }
-            eReady?.Invoke();
+                Thread.Sleep(1000 * documentos.Count);
+                try
+                {
+                    if (juntar)
+                        File.WriteAllBytes(saida, EscreverPDF(documentos));
+                    else
+                        foreach (var documento in documentos)
+                            File.WriteAllBytes(saida, EscreverPDF(new List<string> { documento }));
+                }
+                catch (Exception ex)
+                {
+                    cError.Description = ex.Message;
+                    eError?.Invoke();
+                    return;
+                }
+                eReady?.Invoke();
+            }) { IsBackground = true }.Start();
         }
 
         // A PDF 1.4 file: catalog, page tree, one page per document with its name in Helvetica.
