@@ -327,6 +327,7 @@ Public Class clsPDFCreator
                 If Not _PDFCreator.cStart(cStartUp, False) Then
                     EscreveLOGMsg("clsPDFCreator - InicializaPDFCREATOR - erro ao inicializar")
                     bSucesso = False
+                    _PDFCreator = Nothing
                     Return RetornaXMLErro("1", "PDFCreator não instalado.")
                 End If
                 bSucesso = True
@@ -342,6 +343,7 @@ Public Class clsPDFCreator
         Catch ex As Exception
             EscreveLOG(ex)
             bSucesso = False
+            _PDFCreator = Nothing
             Return RetornaXMLErro("2", "Erro ao inicializar PDFCreator.")
         End Try
     End Function
