@@ -351,6 +351,7 @@ Public Class clsPDFCreator
 
     Public Function geraArquivoEntrada(ByVal CaminhoBase64 As String, ByVal saida As String) As String Implements IclsPDFCreator.geraArquivoEntrada
 
+        Dim listaConversao As String = ""
         Try
             Dim indice As Integer
             Dim caminhoArquivo As String
@@ -359,7 +360,6 @@ Public Class clsPDFCreator
             'Variáveis
             'Caminho base64 é a string que vai conter o arquivo do feijão
             Dim entrada As String = CStr(CaminhoBase64)
-            Dim listaConversao As String = ""
             Dim strDir As String = Path.GetTempPath() & ""
             ' objeto que irá encontrar o feijão
             If Not System.IO.File.Exists(entrada) OrElse Not CaminhoDentroDaPasta(Path.GetFullPath(entrada), strDir) Then
@@ -403,7 +403,7 @@ Public Class clsPDFCreator
             Dim splitCaminho As String() = Split(manipulaArquivo, "\")
             For i = 0 To splitCaminho.Length - 1
                 If i + 1 = splitCaminho.Length Then
-                    manipulaArquivo = manipulaArquivo.Replace(splitCaminho(i), "")
+                    manipulaArquivo = manipulaArquivo.Substring(0, manipulaArquivo.Length - splitCaminho(i).Length)
                 End If
             Next
             EscreveLOGMsg("clsPDFCreator - geraArquivoEntrada - deleta arquivo" & manipulaArquivo)
@@ -415,6 +415,9 @@ Public Class clsPDFCreator
             Return documento
         Catch ex As Exception
             EscreveLOG(ex)
+            For Each arquivo As String In Split(listaConversao, ";")
+                If arquivo <> "" Then System.IO.File.Delete(arquivo)
+            Next
             Return False
         Finally
 
@@ -428,10 +431,11 @@ Public Class clsPDFCreator
         Return caminhoCompleto.Length > baseCompleta.Length AndAlso caminhoCompleto.StartsWith(baseCompleta, StringComparison.OrdinalIgnoreCase)
     End Function
     Private Sub appendInBinFile(ByVal caminho As String, ByVal value As Object)
+        Dim writer As FileStream = Nothing
         Try
 
             EscreveLOGMsg("clsPDFCreator - appendInBinFile caminho = " & caminho)
-            Dim writer As New FileStream(caminho, FileMode.Create)
+            writer = New FileStream(caminho, FileMode.Create)
             Dim binw As New BinaryWriter(writer)
             binw.Write(value)
             writer.Close()
@@ -439,6 +443,9 @@ Public Class clsPDFCreator
             EscreveLOGMsg("clsPDFCreator - appendInBinFile sucesso")
         Catch ex As Exception
             EscreveLOG(ex)
+            Throw
+        Finally
+            LiberarZerar(writer)
         End Try
     End Sub
 
