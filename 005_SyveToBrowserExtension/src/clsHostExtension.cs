@@ -10,12 +10,6 @@ namespace SyveTo.Browser.Extension
 
         public string AssinarICP(Input.InputCommand comandoEntrada)
         {
-            DeskSignerNET.clsAssinatura assinatura =  new DeskSignerNET.clsAssinatura() {
-                Autorizacao = "YOUR_DESKSIGNER_AUTHORIZATION"
-            };
-            string configuracao = null;
-            configuracao = "<?xml version=\"1.0\" encoding=\"ISO-8859-1\"?><SYVETOER><DETACHED>FALSE</DETACHED><HASH_OID>1.3.14.3.2.26</HASH_OID><CODIFICACAO>HEXENCODED</CODIFICACAO><ARQUIVO_SAIDA>c:\\teste.p7s</ARQUIVO_SAIDA><PFX></PFX><PFX_PASS></PFX_PASS></SYVETOER>";
-            string resultado = assinatura.Assinar (@"c:\temp\meleca.html", "teste","f1df0dcd5708b3dda3e202aeeeb77c04e4fbd2af",configuracao);
             string ret = "";
             string valorRetornado = "";
             string versao = "0";

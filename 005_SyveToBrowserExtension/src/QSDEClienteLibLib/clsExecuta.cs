@@ -17,7 +17,7 @@ namespace QSDEClienteLibLib
     {
         private static readonly string licenca = ConfigurationManager.AppSettings["Autorizacao"];
 
-        // Same shape as the host's own signing parameters (clsHostExtension.AssinarICP).
+        // The XMLParametros handed to DeskSignerNET: DETACHED, the SHA-256 hash OID, then the extra tags.
         private static string Parametros(string detached, string extra)
         {
             return "<?xml version=\"1.0\" encoding=\"ISO-8859-1\"?><SYVETOER><DETACHED>" + detached + "</DETACHED><HASH_OID>2.16.840.1.101.3.4.2.1</HASH_OID>" + extra + "</SYVETOER>";
