@@ -172,6 +172,7 @@ namespace SyveTo.Browser.Extension
                     catch (Exception ex)
                     {
                         SyveToHostExtension.log.Error("extensao ERRO", ex);
+                        reply = getOutputErrortoString(clsOutputError.GENERIC_ERROR.Code, clsOutputError.GENERIC_ERROR.Description, clsOutputError.GENERIC_ERROR.ErrorKey, command.tabId, command.inputCommand, "", "", ex);
 
 
                         this.stop.Set();
