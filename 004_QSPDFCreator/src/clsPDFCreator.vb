@@ -29,17 +29,16 @@ Public Class clsPDFCreator
 #Region "Implementação IObjectSafety"
 
     Public Function GetInterfaceSafetyOptions(ByRef riid As System.Guid, <Out()> ByRef supportedOpts As IObjectSafetyOpts, <Out()> ByRef enabledOpts As IObjectSafetyOpts) As IObjectSafetyRetVals Implements IObjectSafety.GetInterfaceSafetyOptions
-        supportedOpts = IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER Or IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_DATA
-        enabledOpts = IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER Or IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_DATA
+        supportedOpts = 0
+        enabledOpts = 0
 
         Return IObjectSafetyRetVals.S_OK
     End Function
 
     Public Function SetInterfaceSafetyOptions(ByRef riid As System.Guid, ByVal optsMask As IObjectSafetyOpts, ByVal enabledOpts As IObjectSafetyOpts) As IObjectSafetyRetVals Implements IObjectSafety.SetInterfaceSafetyOptions
 
-        ' Como não implementamos uma interface custom, 
-        ' não há nada a setar quanto a safety...
-        Return IObjectSafetyRetVals.S_OK
+        ' Lê, grava, apaga e imprime arquivos locais: não é seguro para chamadores nem dados não confiáveis
+        Return IObjectSafetyRetVals.E_NOINTERFACE
     End Function
 
 #End Region
@@ -104,6 +103,7 @@ Public Class clsPDFCreator
 #Region "Métodos e Funções"
 
     Public Function GerarPDF(ByVal CaminhoArquivosEntrada As String, ByVal CaminhoArquivoSaida As String) As String Implements IclsPDFCreator.GerarPDF
+        Dim DefaultPrinter As String = Nothing
         Try
 
             Dim nTiff As Long = 0
@@ -179,7 +179,7 @@ Public Class clsPDFCreator
             _PDFCreator.cOptions = config
 
             _PDFCreator.cClearCache()
-            Dim DefaultPrinter As String = _PDFCreator.cDefaultPrinter
+            DefaultPrinter = _PDFCreator.cDefaultPrinter
             _PDFCreator.cDefaultPrinter = "PDFCreator"
             _PDFCreator.cPrinterStop = True
 
@@ -250,16 +250,27 @@ Public Class clsPDFCreator
 
             Application.DoEvents()
             Application.DoEvents()
-            System.Threading.Thread.Sleep(1000)
+            Dim x As Integer = 0
+            While Not ReadyState And x <= 600
+                Application.DoEvents()
+                System.Threading.Thread.Sleep(100)
+                x += 1
+            End While
             _PDFCreator.cPrinterStop = True
+            If Not ReadyState Then
+                Return RetornaXMLErro("-1", "PDFCreator não concluiu o PDF. Documento = " & CaminhoArquivoSaida)
+            End If
 
-            _PDFCreator.cDefaultPrinter = DefaultPrinter
             config = Nothing
             EscreveLOGMsg("clsPDFCreator - gerarPDF - saindo")
             Return RetornaXMLErro("0", "Petição gerada com sucesso em " & CaminhoArquivoSaida)
         Catch ex As Exception
             EscreveLOG(ex)
             Return RetornaXMLErro(ex)
+        Finally
+            If Not IsNothing(DefaultPrinter) Then
+                _PDFCreator.cDefaultPrinter = DefaultPrinter
+            End If
         End Try
     End Function
 
@@ -316,6 +327,7 @@ Public Class clsPDFCreator
                 If Not _PDFCreator.cStart(cStartUp, False) Then
                     EscreveLOGMsg("clsPDFCreator - InicializaPDFCREATOR - erro ao inicializar")
                     bSucesso = False
+                    _PDFCreator = Nothing
                     Return RetornaXMLErro("1", "PDFCreator não instalado.")
                 End If
                 bSucesso = True
@@ -331,6 +343,7 @@ Public Class clsPDFCreator
         Catch ex As Exception
             EscreveLOG(ex)
             bSucesso = False
+            _PDFCreator = Nothing
             Return RetornaXMLErro("2", "Erro ao inicializar PDFCreator.")
         End Try
     End Function
@@ -338,6 +351,7 @@ Public Class clsPDFCreator
 
     Public Function geraArquivoEntrada(ByVal CaminhoBase64 As String, ByVal saida As String) As String Implements IclsPDFCreator.geraArquivoEntrada
 
+        Dim listaConversao As String = ""
         Try
             Dim indice As Integer
             Dim caminhoArquivo As String
@@ -346,10 +360,9 @@ Public Class clsPDFCreator
             'Variáveis
             'Caminho base64 é a string que vai conter o arquivo do feijão
             Dim entrada As String = CStr(CaminhoBase64)
-            Dim listaConversao As String = ""
             Dim strDir As String = Path.GetTempPath() & ""
             ' objeto que irá encontrar o feijão
-            If Not System.IO.File.Exists(entrada) Then
+            If Not System.IO.File.Exists(entrada) OrElse Not CaminhoDentroDaPasta(Path.GetFullPath(entrada), strDir) Then
                 Return CStr(False)
             End If
             ' atribui o feijão no StreamReader para ler
@@ -390,7 +403,7 @@ Public Class clsPDFCreator
             Dim splitCaminho As String() = Split(manipulaArquivo, "\")
             For i = 0 To splitCaminho.Length - 1
                 If i + 1 = splitCaminho.Length Then
-                    manipulaArquivo = manipulaArquivo.Replace(splitCaminho(i), "")
+                    manipulaArquivo = manipulaArquivo.Substring(0, manipulaArquivo.Length - splitCaminho(i).Length)
                 End If
             Next
             EscreveLOGMsg("clsPDFCreator - geraArquivoEntrada - deleta arquivo" & manipulaArquivo)
@@ -402,6 +415,9 @@ Public Class clsPDFCreator
             Return documento
         Catch ex As Exception
             EscreveLOG(ex)
+            For Each arquivo As String In Split(listaConversao, ";")
+                If arquivo <> "" Then System.IO.File.Delete(arquivo)
+            Next
             Return False
         Finally
 
@@ -415,10 +431,11 @@ Public Class clsPDFCreator
         Return caminhoCompleto.Length > baseCompleta.Length AndAlso caminhoCompleto.StartsWith(baseCompleta, StringComparison.OrdinalIgnoreCase)
     End Function
     Private Sub appendInBinFile(ByVal caminho As String, ByVal value As Object)
+        Dim writer As FileStream = Nothing
         Try
 
             EscreveLOGMsg("clsPDFCreator - appendInBinFile caminho = " & caminho)
-            Dim writer As New FileStream(caminho, FileMode.Create)
+            writer = New FileStream(caminho, FileMode.Create)
             Dim binw As New BinaryWriter(writer)
             binw.Write(value)
             writer.Close()
@@ -426,6 +443,9 @@ Public Class clsPDFCreator
             EscreveLOGMsg("clsPDFCreator - appendInBinFile sucesso")
         Catch ex As Exception
             EscreveLOG(ex)
+            Throw
+        Finally
+            LiberarZerar(writer)
         End Try
     End Sub
 

@@ -17,6 +17,18 @@ Public Class clsPDFCreatorTests
     End Function
 
     <Fact>
+    Public Sub NaoSeDeclaraSeguroParaChamadorOuDadosNaoConfiaveis()
+        Dim iidIDispatch As New Guid("00020400-0000-0000-C000-000000000046")
+        Dim suportadas, ativas As clsPDFCreator.IObjectSafetyOpts
+        Using gerador As New clsPDFCreator
+            Dim seguranca As clsPDFCreator.IObjectSafety = gerador
+            seguranca.GetInterfaceSafetyOptions(iidIDispatch, suportadas, ativas)
+            Assert.Equal(0, CInt(suportadas Or ativas))
+            Assert.NotEqual(clsPDFCreator.IObjectSafetyRetVals.S_OK, seguranca.SetInterfaceSafetyOptions(iidIDispatch, clsPDFCreator.IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER, clsPDFCreator.IObjectSafetyOpts.INTERFACESAFE_FOR_UNTRUSTED_CALLER))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GerarPDF_JuntaOsDocumentosEmUmPDF()
         Dim saida As String = Path.Combine(pasta, "saida.pdf")
         Using gerador As New clsPDFCreator
@@ -46,16 +58,19 @@ Public Class clsPDFCreatorTests
     End Sub
 
     <Fact>
-    Public Sub GerarPDF_RecusaEntradaAusenteESaidaSemAcesso()
+    Public Sub GerarPDF_RecusaEntradaAusenteOuSemProgramaESaidaSemAcesso()
+        Dim impressora As New Global.PDFCreator.StandIn.PDFCreatorPrinter With {.cDefaultPrinter = "Impressora do escritorio"}
         Using gerador As New clsPDFCreator
             Assert.Equal("8", Codigo(gerador.GerarPDF(Documento("a.txt") & ";" & Path.Combine(pasta, "falta.txt"), Path.Combine(pasta, "saida.pdf"))))
             Assert.Equal("9", Codigo(gerador.GerarPDF(Documento("a.txt"), Path.Combine(pasta, "nao", "existe", "saida.pdf"))))
+            Assert.Equal("6", Codigo(gerador.GerarPDF(Documento("a.txt") & ";" & Documento("sem_extensao"), Path.Combine(pasta, "saida.pdf"))))
         End Using
+        Assert.Equal("Impressora do escritorio", impressora.cDefaultPrinter)
         Assert.False(File.Exists(Path.Combine(pasta, "saida.pdf")))
     End Sub
 
     <Fact>
-    Public Sub GeraArquivoEntrada_RecusaNomeForaDaPastaTemporaria()
+    Public Sub GeraArquivoEntrada_RecusaNomeOuEntradaForaDaPastaTemporaria()
         Dim fora As String = "qspdf-" & Guid.NewGuid().ToString("N") & ".txt"
         File.WriteAllText(Path.Combine(pasta, "entrada.txt"), "../" & fora & "|" & Convert.ToBase64String(Encoding.UTF8.GetBytes("x")) & ";")
         Using gerador As New clsPDFCreator
@@ -63,5 +78,17 @@ Public Class clsPDFCreatorTests
         End Using
         Assert.False(File.Exists(Path.GetFullPath(Path.Combine(Path.GetTempPath(), "..", fora))))
         Assert.False(File.Exists(Path.Combine(pasta, "Petição.pdf")))
+
+        ' O próprio arquivo de entradas também fica na pasta temporária: fora dela não é lido nem apagado
+        Dim entradaFora As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fora)
+        File.WriteAllText(entradaFora, fora & "|" & Convert.ToBase64String(Encoding.UTF8.GetBytes("x")) & ";")
+        Try
+            Using gerador As New clsPDFCreator
+                Assert.Equal("False", gerador.geraArquivoEntrada(entradaFora, ""))
+            End Using
+            Assert.True(File.Exists(entradaFora))
+        Finally
+            File.Delete(entradaFora)
+        End Try
     End Sub
 End Class
