@@ -23,8 +23,8 @@ Public Class FrmDigitalizaDoc
     Private enumWorkMode As clQSDigitalizaMode 'Pode ser um arquivo (FileMode) ou um arquivo enviado por uma requisição web (WebMode)
     Private enumSaveTypeMode As clQSDigitalizaSaveTypeMode 'Pode ser apenas uma imagem em TIF (OnlyTIF), um arquivo PDF (OnlyPdf) ou escolher qual será salvo(TIFOrPDF)
     ''' <summary>
-    ''' Counts pages added by scanning or by "&gt;&gt;". Page buttons and Confirma are enabled
-    ''' while it is above zero; Confirma also once a PDF or multi-page TIF is imported.
+    ''' Counts the pages in PageViewer: added by scanning or by "&gt;&gt;", or the one placeholder of an
+    ''' imported PDF or multi-page TIF. Page buttons and Confirma are enabled while it is above zero.
     ''' </summary>
     Private imgCounter As Integer 'Contador da quantidade de paginas
 #End Region
@@ -495,9 +495,15 @@ Public Class FrmDigitalizaDoc
         Try
             Dim auxstrFileName As String = String.Format("img_{0}_{1}.tif", Format(Now, "hh") + "_" + Format(Now, "MM"), Format(Now, "dd_mm_yyyy"))
 
-            ' SaveImage needs GDI+ SaveAdd, which Mono's libgdiplus does not implement; the viewer
-            ' saves all pages to one TIF, as in SaveToWeb.
-            Me.PageViewer.Save(Path.Combine(strfoldername, auxstrFileName))
+            If Me.ArquivoPDF Is Nothing Then
+                ' SaveImage needs GDI+ SaveAdd, which Mono's libgdiplus does not implement; the viewer
+                ' saves all pages to one TIF, as in SaveToWeb.
+                Me.PageViewer.Save(Path.Combine(strfoldername, auxstrFileName))
+            Else
+                'Grava o pdf ou tif importado como está, com a sua extensão
+                auxstrFileName = Path.ChangeExtension(auxstrFileName, Me.ArquivoExtensao)
+                File.WriteAllBytes(Path.Combine(strfoldername, auxstrFileName), Me.ArquivoPDF)
+            End If
 
             Me.strFileName = Path.Combine(strfoldername, auxstrFileName)
             nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
@@ -743,14 +749,13 @@ Public Class FrmDigitalizaDoc
         If ofDlgImportar.ShowDialog = Windows.Forms.DialogResult.OK Then
 
             Dim strExtension As String
-            strExtension = System.IO.Path.GetExtension(ofDlgImportar.FileName)
+            strExtension = System.IO.Path.GetExtension(ofDlgImportar.FileName).ToLowerInvariant()
             ' frameCount stays 0 for anything but ".tif", so the multi-page branch below is
             ' skipped.
             Dim frameCount As Long
             Me.ArquivoExtensao = strExtension
 
-            ' The comparison is case-sensitive, so an upper-case extension takes the
-            ' Image.FromFile path.
+            ' The extension is compared in lower case, so ".PDF" and ".TIF" take the same paths.
             If strExtension = ".tif" Then
                 ' Image.FromFile keeps the file locked while the Image is alive.
                 curImage = Drawing.Image.FromFile(ofDlgImportar.FileName)
@@ -782,7 +787,10 @@ Public Class FrmDigitalizaDoc
                 FsArquivo.Close()
                 'Destruindo o objeto
                 FsArquivo.Dispose()
-                btnConfirma.Enabled = True
+                'Contador, legenda e botoes de pagina conforme o visualizador (uma pagina)
+                imgCounter = Me.PageViewer.Images.Count
+                EnabledDisablePageControls()
+                UpdategbxPages()
                 Exit Sub
 
             ElseIf strExtension = ".pdf" Then
@@ -809,10 +817,11 @@ Public Class FrmDigitalizaDoc
                     FsArquivo.Close()
                     'Destruindo o objeto
                     FsArquivo.Dispose()
-                    btnConfirma.Enabled = True
-                    Exit Sub
                 End If
-                'PDF inválido: nada a importar
+                'Contador, legenda e botoes de pagina conforme o visualizador: uma pagina, ou nenhuma se o PDF for invalido
+                imgCounter = Me.PageViewer.Images.Count
+                EnabledDisablePageControls()
+                UpdategbxPages()
                 Exit Sub
 
             End If
@@ -1034,108 +1043,114 @@ Public Class FrmDigitalizaDoc
             Throw ex
         End Try
 
-        'Pegando o numero de bytes para processar 1 char
-        readed = trFile.CurrentEncoding.GetByteCount("x")
+        Try
+            'Pegando o numero de bytes para processar 1 char
+            readed = trFile.CurrentEncoding.GetByteCount("x")
 
-        'primeira linha = %PDF-version
-        trFile.BaseStream.Seek(0, SeekOrigin.Begin)
-        ' ReadLine buffers ahead, so all later reads go through BaseStream with explicit
-        ' positioning rather than through the reader.
-        linhas(0) = trFile.ReadLine()
+            'primeira linha = %PDF-version
+            trFile.BaseStream.Seek(0, SeekOrigin.Begin)
+            ' ReadLine buffers ahead, so all later reads go through BaseStream with explicit
+            ' positioning rather than through the reader.
+            linhas(0) = trFile.ReadLine()
 
-        ' A zero-length file makes this seek land before the start of the stream, which throws
-        ' IOException.
-        trFile.BaseStream.Seek(-1, SeekOrigin.End)
-        trFile.BaseStream.Read(buf, 0, readed)
-
-        'Tentando pegar o final da ultima linha
-        Do While trFile.CurrentEncoding.GetChars(buf) = vbCr Or _
-                 trFile.CurrentEncoding.GetChars(buf) = vbLf
-            ' Read has just moved the position forward by readed bytes, so stepping back 2 *
-            ' readed lands on the previous character. With readed = 1, after reading byte p the
-            ' position is p + 1, and subtracting 2 gives p - 1.
-            trFile.BaseStream.Position -= (readed * 2)
+            ' A zero-length file makes this seek land before the start of the stream, which throws
+            ' IOException; the Catch below then answers that the file is not a PDF.
+            trFile.BaseStream.Seek(-1, SeekOrigin.End)
             trFile.BaseStream.Read(buf, 0, readed)
-        Loop
 
-        'ultima linha = %%EOF ...
-        For i As Integer = 1 To 3
-            'Lendo de trás pra frente
-            Do While Not trFile.CurrentEncoding.GetChars(buf) = vbCr And _
-                Not trFile.CurrentEncoding.GetChars(buf) = vbLf
-                ' The bytes are walked backwards, so each character is prepended to rebuild the
-                ' line in reading order.
-                linhas(i) = trFile.CurrentEncoding.GetString(buf) & linhas(i)
-                trFile.BaseStream.Position -= (readed * 2)
-                trFile.BaseStream.Read(buf, 0, readed)
-            Loop
-
+            'Tentando pegar o final da ultima linha
             Do While trFile.CurrentEncoding.GetChars(buf) = vbCr Or _
                      trFile.CurrentEncoding.GetChars(buf) = vbLf
+                ' Read has just moved the position forward by readed bytes, so stepping back 2 *
+                ' readed lands on the previous character. With readed = 1, after reading byte p the
+                ' position is p + 1, and subtracting 2 gives p - 1.
                 trFile.BaseStream.Position -= (readed * 2)
                 trFile.BaseStream.Read(buf, 0, readed)
             Loop
-            'limpando a linha
-            linhas(i) = linhas(i).Replace(vbCr, String.Empty).Replace(vbLf, String.Empty)
-        Next
 
-        'Testando para ver se a primeira linha tem o %PDF
-        If linhas(0).IndexOf("%PDF") <> 0 Then
-            ' Closing the reader also closes the stream passed in from OpenFile, so every return
-            ' path releases it.
-            trFile.Close()
-            Return False
-        End If
+            'ultima linha = %%EOF ...
+            For i As Integer = 1 To 3
+                'Lendo de trás pra frente
+                Do While Not trFile.CurrentEncoding.GetChars(buf) = vbCr And _
+                    Not trFile.CurrentEncoding.GetChars(buf) = vbLf
+                    ' The bytes are walked backwards, so each character is prepended to rebuild the
+                    ' line in reading order.
+                    linhas(i) = trFile.CurrentEncoding.GetString(buf) & linhas(i)
+                    trFile.BaseStream.Position -= (readed * 2)
+                    trFile.BaseStream.Read(buf, 0, readed)
+                Loop
 
-        'Testando novamente para ver se a ultima linha tem o %%EOF
-        If linhas(1).IndexOf("%%EOF") <> 0 Then
-            trFile.Close()
-            Return False
-        End If
+                Do While trFile.CurrentEncoding.GetChars(buf) = vbCr Or _
+                         trFile.CurrentEncoding.GetChars(buf) = vbLf
+                    trFile.BaseStream.Position -= (readed * 2)
+                    trFile.BaseStream.Read(buf, 0, readed)
+                Loop
+                'limpando a linha
+                linhas(i) = linhas(i).Replace(vbCr, String.Empty).Replace(vbLf, String.Empty)
+            Next
 
-        'Testar para ver se a segunda linha é um número
-        If Not IsNumeric(linhas(2)) Then
-            trFile.Close()
-            Return False
-        End If
+            'Testando para ver se a primeira linha tem o %PDF
+            If linhas(0).IndexOf("%PDF") <> 0 Then
+                ' Closing the reader also closes the stream passed in from OpenFile, so every return
+                ' path releases it.
+                trFile.Close()
+                Return False
+            End If
 
-        'terceira linha do final = startxref
-        If linhas(3).IndexOf("startxref") <> 0 Then
-            trFile.Close()
-            Return False
-        End If
+            'Testando novamente para ver se a ultima linha tem o %%EOF
+            If linhas(1).IndexOf("%%EOF") <> 0 Then
+                trFile.Close()
+                Return False
+            End If
 
-        'procurando a posição do startxref
-        trFile.BaseStream.Seek(Integer.Parse(linhas(2)), SeekOrigin.Begin)
+            'Testar para ver se a segunda linha é um número
+            If Not IsNumeric(linhas(2)) Then
+                trFile.Close()
+                Return False
+            End If
 
-        'Tentando pegar o final da ultima linha
-        trFile.BaseStream.Read(buf, 0, readed)
+            'terceira linha do final = startxref
+            If linhas(3).IndexOf("startxref") <> 0 Then
+                trFile.Close()
+                Return False
+            End If
 
-        'ultima linha do final = xref
-        For i As Integer = 4 To 6 - 1
-            Do While Not trFile.CurrentEncoding.GetChars(buf) = vbCr And _
-                Not trFile.CurrentEncoding.GetChars(buf) = vbLf
-                linhas(i) &= trFile.CurrentEncoding.GetString(buf)
-                trFile.BaseStream.Read(buf, 0, readed)
-            Loop
+            'procurando a posição do startxref
+            trFile.BaseStream.Seek(Integer.Parse(linhas(2)), SeekOrigin.Begin)
 
+            'Tentando pegar o final da ultima linha
             trFile.BaseStream.Read(buf, 0, readed)
 
-            If trFile.CurrentEncoding.GetChars(buf) = vbCr Or _
-               trFile.CurrentEncoding.GetChars(buf) = vbLf Then
-                trFile.BaseStream.Read(buf, 0, readed)
-            End If
-        Next
+            'ultima linha do final = xref
+            For i As Integer = 4 To 6 - 1
+                Do While Not trFile.CurrentEncoding.GetChars(buf) = vbCr And _
+                    Not trFile.CurrentEncoding.GetChars(buf) = vbLf
+                    linhas(i) &= trFile.CurrentEncoding.GetString(buf)
+                    If trFile.BaseStream.Read(buf, 0, readed) = 0 Then Exit Do
+                Loop
 
-        'Testando novamente para ver se a ultima linha tem xref
-        If Not (linhas(4).IndexOf("xref") = 0 Or _
-            linhas(5).IndexOf("/XRef") >= 0) Then
+                trFile.BaseStream.Read(buf, 0, readed)
+
+                If trFile.CurrentEncoding.GetChars(buf) = vbCr Or _
+                   trFile.CurrentEncoding.GetChars(buf) = vbLf Then
+                    trFile.BaseStream.Read(buf, 0, readed)
+                End If
+            Next
+
+            'Testando novamente para ver se a ultima linha tem xref
+            If Not (linhas(4).IndexOf("xref") = 0 Or _
+                linhas(5).IndexOf("/XRef") >= 0) Then
+                trFile.Close()
+                Return False
+            End If
+
+            trFile.Close()
+            Return True
+        Catch ex As Exception
+            'Curto ou malformado demais para estas leituras: nao e um PDF
             trFile.Close()
             Return False
-        End If
-
-        trFile.Close()
-        Return True
+        End Try
 
     End Function
 

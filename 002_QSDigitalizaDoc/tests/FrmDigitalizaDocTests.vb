@@ -168,24 +168,43 @@ Public Class FrmDigitalizaDocTests
         v.Load(Path.Combine(scanner, "pagina_2.png"))
         v.Save(tif)
         Dim pdf As String = PdfDeVerdade()
-        Dim falso As String = Path.Combine(pasta, "falso.pdf")
+        Dim maiusculo As String = Path.Combine(pasta, "DOC.PDF")
+        File.Copy(pdf, maiusculo)
+        'Inválidos: texto, vazio, e um startxref além do fim do arquivo
+        Dim falso As String = Path.Combine(pasta, "falso.pdf"), vazio As String = Path.Combine(pasta, "vazio.pdf"), torto As String = Path.Combine(pasta, "torto.pdf")
         File.WriteAllText(falso, "isto" & vbLf & "nao e" & vbLf & "um" & vbLf & "pdf" & vbLf)
+        File.WriteAllText(vazio, "")
+        File.WriteAllText(torto, "%PDF-1.4" & vbLf & "startxref" & vbLf & "999" & vbLf & "%%EOF" & vbLf)
         Abrir(clQSDigitalizaMode.FileMode, clQSDigitalizaSaveTypeMode.OnlyPDF)
 
-        For Each arquivo As String In {tif, pdf}
-            Responder("Importar Imagem", arquivo)
+        For Each arquivo As String In {tif, pdf, maiusculo}
+            'O nome vai pronto na caixa de arquivo: digitado, sairia em minúsculas
+            frm.ofDlgImportar.FileName = arquivo
+            Responder("Importar Imagem")
             frm.btnImportar.PerformClick()
             Assert.Equal(File.ReadAllBytes(arquivo), frm.ArquivoPDF)
-            Assert.Equal(Path.GetExtension(arquivo), frm.ArquivoExtensao)
+            Assert.Equal(Path.GetExtension(arquivo).ToLower(), frm.ArquivoExtensao)
             Assert.Equal(1, frm.PageViewer.Images.Count)
+            Assert.Equal("Página: 1 de 1", frm.gbxPages.Text)
             Assert.True(frm.btnConfirma.Enabled)
         Next
 
-        Responder("Importar Imagem", falso)
+        For Each arquivo As String In {falso, vazio, torto}
+            Responder("Importar Imagem", arquivo)
+            frm.btnImportar.PerformClick()
+            Assert.Null(frm.ArquivoPDF)
+            Assert.Equal(0, frm.PageViewer.Images.Count)
+            Assert.Equal(0, frm.CurrentView.Images.Count)
+            Assert.Equal("Página: 0 de 0", frm.gbxPages.Text)
+            Assert.False(frm.btnConfirma.Enabled)
+        Next
+
+        'Em TIF, o TIF importado é gravado como está
+        frm.SaveTypeMode = clQSDigitalizaSaveTypeMode.OnlyTIF
+        Responder("Importar Imagem", tif)
         frm.btnImportar.PerformClick()
-        Assert.Null(frm.ArquivoPDF)
-        Assert.Equal(0, frm.PageViewer.Images.Count)
-        Assert.Equal(0, frm.CurrentView.Images.Count)
+        frm.btnConfirma.PerformClick()
+        Assert.Equal(File.ReadAllBytes(tif), File.ReadAllBytes(frm.NomeArquivoImagem))
     End Sub
 
     <Fact>
