@@ -493,7 +493,7 @@ Public Class FrmDigitalizaDoc
     Private Sub SaveToTIF(ByVal strfoldername As String)
 
         Try
-            Dim auxstrFileName As String = String.Format("img_{0}_{1}.tif", Format(Now, "hh") + "_" + Format(Now, "MM"), Format(Now, "dd_mm_yyyy"))
+            Dim auxstrFileName As String = String.Format("img_{0}_{1}.tif", Format(Now, "HH") + "_" + Format(Now, "mm"), Format(Now, "dd_MM_yyyy"))
 
             If Me.ArquivoPDF Is Nothing Then
                 ' SaveImage needs GDI+ SaveAdd, which Mono's libgdiplus does not implement; the viewer
@@ -596,7 +596,7 @@ Public Class FrmDigitalizaDoc
             ' ArquivoPDF is set only by importing a PDF or a multi-page TIF. In that case its
             ' bytes are passed through as they are, and PageViewer pages are not used.
             If Me.ArquivoPDF Is Nothing Then 'testa se o arquivo pdf foi carregado do file system
-                Dim strHtmFileName As String = String.Format("pdf_{0}_{1}.htm", Format(Now, "hh") + "_" + Format(Now, "MM"), Format(Now, "dd_mm_yyyy"))
+                Dim strHtmFileName As String = String.Format("pdf_{0}_{1}.htm", Format(Now, "HH") + "_" + Format(Now, "mm"), Format(Now, "dd_MM_yyyy"))
                 Dim listImageFileNames As List(Of String) = New List(Of String)
                 listImageFileNames.Clear()
                 Dim strFileBuilder As New Text.StringBuilder
@@ -663,7 +663,7 @@ Public Class FrmDigitalizaDoc
                 Kill(Me.strFileName)
             Else
                 'Consome pdf carregado do file system
-                Me.strFileName = String.Format("pdf_{0}_{1}.htm", Format(Now, "hh") + "_" + Format(Now, "MM"), Format(Now, "dd_mm_yyyy")) + Me.ArquivoExtensao
+                Me.strFileName = String.Format("pdf_{0}_{1}", Format(Now, "HH") + "_" + Format(Now, "mm"), Format(Now, "dd_MM_yyyy")) + Me.ArquivoExtensao
                 ' In the multi-page TIF case these bytes are TIF data, and ArquivoExtensao carries
                 ' ".tif" into the name.
                 base64EncodedPdf = System.Convert.ToBase64String(Me.ArquivoPDF)

@@ -242,6 +242,7 @@ Public Class FrmDigitalizaDocTests
     <Fact>
     Public Sub ConfirmaSalvaTifMultiPagina()
         Abrir(clQSDigitalizaMode.FileMode, clQSDigitalizaSaveTypeMode.OnlyTIF)
+        Dim antes As Date = Now
         Lote(3)
         frm.btnConfirma.PerformClick()
 
@@ -249,6 +250,8 @@ Public Class FrmDigitalizaDocTests
         Using tif As Image = Image.FromFile(frm.NomeArquivoImagem)
             Assert.Equal(3, tif.GetFrameCount(Imaging.FrameDimension.Page))
         End Using
+        'Hora (0 a 23) e minuto, depois dia, mês e ano
+        Assert.Contains(Path.GetFileName(frm.NomeArquivoImagem), {antes, Now}.Select(Function(t) "img_" & Format(t, "HH_mm_dd_MM_yyyy") & ".tif"))
     End Sub
 
     <Fact>
