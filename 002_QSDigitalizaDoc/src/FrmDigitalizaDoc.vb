@@ -385,7 +385,7 @@ Public Class FrmDigitalizaDoc
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
-            nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
+            nRetorno = clQSDigitalizaDocRetornoEnum.ErrAtScanningDoc
             Me.Close()
         End Try
 
@@ -610,9 +610,9 @@ Public Class FrmDigitalizaDoc
                 strFileBuilder.Append("<body>").AppendLine()
 
                 For i As Integer = 0 To Me.PageViewer.Images.Count - 1
-                    ' The names depend only on the page index, so they are the same on every run
-                    ' in the same folder.
-                    Dim strTiffFileName As String = String.Format("image_{0}.jpg", i)
+                    ' Each page goes to a temporary file of its own, so no file of the folder is
+                    ' overwritten or deleted; Path.Combine keeps this rooted path as it is.
+                    Dim strTiffFileName As String = Path.GetTempFileName()
 
                     listImageFileNames.Add(Path.Combine(strFolderName, strTiffFileName))
                     Me.PageViewer.Images.Item(i).GetBitmapImage().Save(Path.Combine(strFolderName, strTiffFileName), Imaging.ImageFormat.Jpeg)
@@ -702,6 +702,7 @@ Public Class FrmDigitalizaDoc
 
             'Criando um arquivo temporário
             tempFileName = My.Computer.FileSystem.GetTempFileName
+            File.Delete(tempFileName)
             tempFileName = Path.ChangeExtension(tempFileName, "tif")
 
             'Aplicando a função de salvar da viewer
@@ -719,10 +720,11 @@ Public Class FrmDigitalizaDoc
             'Deletando arquivo temporário
             File.Delete(tempFileName)
 
-            ' AllDone is set only after the call returns without an exception, and the temporary
-            ' file is deleted only on that path.
+            ' AllDone is set only after the call returns without an exception; on failure the
+            ' temporary file is deleted in the Catch.
             nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
         Catch ex As Exception
+            If File.Exists(tempFileName) Then File.Delete(tempFileName)
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             nRetorno = clQSDigitalizaDocRetornoEnum.ErrAtTransmitDoc
             Me.Close()
@@ -757,11 +759,11 @@ Public Class FrmDigitalizaDoc
 
             ' The extension is compared in lower case, so ".PDF" and ".TIF" take the same paths.
             If strExtension = ".tif" Then
-                ' Image.FromFile keeps the file locked while the Image is alive.
-                curImage = Drawing.Image.FromFile(ofDlgImportar.FileName)
+                ' The image is read from a copy in memory, so the file is not kept locked.
+                curImage = Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(ofDlgImportar.FileName)))
                 frameCount = curImage.GetFrameCount(Drawing.Imaging.FrameDimension.Page)
             ElseIf strExtension <> ".pdf" Then
-                curImage = Drawing.Image.FromFile(ofDlgImportar.FileName)
+                curImage = Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(ofDlgImportar.FileName)))
             End If
 
 
@@ -922,6 +924,8 @@ Public Class FrmDigitalizaDoc
     Private Sub Digita_One()
         Dim ms As MemoryStream = Nothing
         If ckbxColorido.Checked = True Then
+            'Limpa o CurrentView
+            Me.CurrentView.Images.Clear()
             'Captura a imagem
             curImage = Twain.ScanPage
         Else
@@ -973,6 +977,7 @@ Public Class FrmDigitalizaDoc
                 'Captura outra imagem, se o scanner retornou uma
                 curImage = Twain.ScanPage()
             End While
+            Twain.CloseSource()
         Else
             'Limpa o CurrentView
             Me.CurrentView.Images.Clear()
