@@ -1070,7 +1070,7 @@ Module Geral
                 Log.TRACE("RetornaValidadeCMS - FCMS.Certificates(i) " & RetornaDN(FCMS.Certificates.Certificates(ki).SubjectRDN))
             Next
 
-            If FCMS.Detached = False Then
+            If FCMS.Detached = False OrElse FCMS.Content.Size > 0 Then
 
                 For contSigner = 0 To FCMS.SignatureCount - 1
 

@@ -7,6 +7,7 @@ Imports DeskSignerNET.PRIRAVIK
 ''' </summary>
 Public Class DeskSignerNETTestes
     Private Const Params As String = "<PARAMETROS><DETACHED>NAO</DETACHED><HASH_OID>2.16.840.1.101.3.4.2.1</HASH_OID></PARAMETROS>"
+    Private Const ParamsMIME As String = "<PARAMETROS><DETACHED>NAO</DETACHED><CODIFICAR_CONTEUDO_MIME>SIM</CODIFICAR_CONTEUDO_MIME><HASH_OID>2.16.840.1.101.3.4.2.1</HASH_OID></PARAMETROS>"
     Private Const ParamsDist As String = "<DADOS><SignaturePolicyIdentifier Incluir=""NAO"" Assinar=""NAO""><OID>2.16.76.1.7.1.1.1</OID></SignaturePolicyIdentifier>" &
         "<CommitmentTypeIndication Incluir=""NAO"" Assinar=""NAO""><OID>1.2.840.113549.1.9.16.6.1</OID></CommitmentTypeIndication>" &
         "<SignerLocation Incluir=""NAO"" Assinar=""NAO""><LOCALIDADE>Brasilia</LOCALIDADE><PAIS>BR</PAIS></SignerLocation>" &
@@ -80,6 +81,17 @@ Public Class DeskSignerNETTestes
         Dim verif = Verificar(Pacote(Geral.AssinarGERAL(Nothing, "Co-assinatura", Thumb, Params, "", New MemoryStream(primeira), 1, Nothing)))
         Assert.Equal("VALIDA", Valor(verif, "//ASSINATURA"))
         Assert.Equal("2", Valor(verif, "//CERTIFICADOS_SIGNER/@QtdeRegistros"))
+
+        ' Com o conteúdo: um pacote destacado só com o documento que assina; em MIME, um pacote alterado não.
+        Dim destacado = "<PARAMETROS><DETACHED>SIM</DETACHED></PARAMETROS>"
+        primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, destacado, Nothing, Nothing, 1, Nothing))
+        Assert.Equal("0", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, destacado, "", New MemoryStream(primeira), 1, Nothing)))
+        Assert.Equal("55", Codigo(Geral.AssinarGERAL(Conteudo("Documento alterado"), "", Thumb, destacado, "", New MemoryStream(primeira), 1, Nothing)))
+        Dim latin1 = Encoding.GetEncoding(28591)
+        primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", Nothing, 1, Nothing))
+        Assert.Equal("0", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", New MemoryStream(primeira), 1, Nothing)))
+        Dim alterada = latin1.GetBytes(latin1.GetString(primeira).Replace("DESKSIGNER", "DESKSIGNEX"))
+        Assert.Equal("55", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", New MemoryStream(alterada), 1, Nothing)))
     End Sub
 
     <Fact>

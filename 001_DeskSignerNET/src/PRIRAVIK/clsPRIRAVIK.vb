@@ -143,6 +143,11 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         FCMS.Open(ConteudoCMS)
 
                         detachedCMS = FCMS.Detached
+                        ' The package is checked as it was opened, before its content is replaced
+                        ' by the new MIME encoding. An invalid one stops with code 55.
+                        If Not RetornaValidadeCMS(FCMS, False) Then
+                            Throw New QSException(55, "Assinatura inválida")
+                        End If
                         Log.TRACE("priraVik - Assinar - 12")
                         ' Content is re-supplied only when the opened message exposes a Content
                         ' object.
