@@ -379,7 +379,7 @@ Module Geral
                 Handler = m_CurrDoc.Signatures(i).Handler
 
                 Handler.AutoCollectRevocationInfo = False
-                Handler.IgnoreChainValidationErrors = True
+                Handler.IgnoreChainValidationErrors = False
 
                 Handler.ValidationMoment = sig.SigningTime
 

@@ -117,6 +117,10 @@ Public Class DeskSignerNETTestes
         Dim assinado = Path.Combine(Pasta, "assinado.pdf")
         Assert.Equal("0", Codigo(New clsAssinaturaPDF().AssinarPDF(Pdf, assinado, "Aprovado", "", ParamsPFX(Pfx))))
         Dim v As New clsVerificaPDF
+        ' A AC de teste só é confiável depois de entrar no repositório ROOT.
+        Assert.Equal("55", Codigo(v.VerificarPDF(assinado)))
+        Dim raiz = Directory.CreateDirectory(Path.Combine(Pasta, "certstore", "ROOT")).FullName
+        File.WriteAllBytes(Path.Combine(raiz, ThumbAC & ".cer"), Convert.FromBase64String(CertACB64))
         Assert.Equal("VALIDA", Valor(v.VerificarPDF(assinado), "//ASSINATURA"))
 
         Dim saida = New clsAssinaturaPDF().AssinarPDFB64(Convert.ToBase64String(File.ReadAllBytes(Pdf)), "Aprovado B64", "", ParamsPFX(Pfx))

@@ -37,6 +37,11 @@ Module Program
         Using f = File.Create(pfx)
             p12.Save(f, "1234".ToCharArray(), New SecureRandom)
         End Using
+        ' VerificarPDF só aceita uma cadeia que chega a uma raiz confiável: o certificado entra como raiz no
+        ' repositório ROOT de um DESKSIGNER_CERTSTORE próprio do exemplo.
+        Environment.SetEnvironmentVariable("DESKSIGNER_CERTSTORE", Path.Combine(pasta, "certstore"))
+        Dim raiz = Directory.CreateDirectory(Path.Combine(pasta, "certstore", "ROOT")).FullName
+        File.WriteAllBytes(Path.Combine(raiz, BitConverter.ToString(DigestUtilities.CalculateDigest("SHA1", cert.GetEncoded())).Replace("-", "") & ".cer"), cert.GetEncoded())
 
         Using f = File.Create(pdf)
             Dim doc As New iTextSharp.text.Document()

@@ -206,7 +206,35 @@ namespace SBPDFSecurity
                 return ok;
             }
             details = cms.SignatureCount == 0 ? TSBCMSAdvancedSignatureValidity.casvSignerNotFound : cms.Signatures[0].Validate();
+            if (details == TSBCMSAdvancedSignatureValidity.casvValid && this is SBPAdES.TElPDFAdvancedPublicKeySecurityHandler a && !a.IgnoreChainValidationErrors && !ChainTrusted())
+                details = TSBCMSAdvancedSignatureValidity.casvChainValidationFailed;
             return details == TSBCMSAdvancedSignatureValidity.casvValid;
+        }
+
+        /// <summary>
+        /// The signer's chain, built from the signature's certificates and the "CA" and "ROOT" stores, reaches a
+        /// certificate of the "ROOT" store (Windows' trusted roots).
+        /// </summary>
+        bool ChainTrusted()
+        {
+            var stores = new SBWinCertStorage.TElWinCertStorage();
+            stores.SystemStores.Add("ROOT");
+            var roots = stores.list.ToList();
+            stores.SystemStores.Add("CA");
+            var pool = cms.Certificates.list.Concat(stores.list).ToList();
+            var cert = GetSignerCertificate();
+            for (int n = 0; cert != null && n < 10; n++)
+            {
+                if (roots.Any(r => r.Cert.Equals(cert.Cert))) return true;
+                var c = cert;
+                cert = pool.FirstOrDefault(p => !p.Cert.Equals(c.Cert) && p.Cert.SubjectDN.Equivalent(c.Cert.IssuerDN) && Signs(p, c));
+            }
+            return false;
+        }
+
+        static bool Signs(TElX509Certificate issuer, TElX509Certificate cert)
+        {
+            try { cert.Cert.Verify(issuer.Cert.GetPublicKey()); return true; } catch (Exception) { return false; }
         }
 
         public TElX509Certificate GetSignerCertificate()
