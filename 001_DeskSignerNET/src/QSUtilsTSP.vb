@@ -30,7 +30,12 @@ Friend Class QSTSPClient
         ReplyCMS = WebRequestCustom.GetStreamAsByteArray(WebRequestCustom.ResponseStream)
         Log.TRACEcomSAIDA(Nothing, ReplyCMS, "TSPResponseStream")
         Dim ReplyCMSinfo As New TElClientTSPInfo
-        ReplyCMSinfo.ParseCMS(ReplyCMS)
+        If ReplyCMSinfo.ParseCMS(ReplyCMS) <> 0 Then
+            ServerResult = -1
+            FailureInfo = -1
+            ReplyCMS = Nothing
+            Exit Function
+        End If
         ReplyCMS = ReplyCMSinfo.CMS
         Log.TRACEcomSAIDA(Nothing, ReplyCMS, "TSPReplyCMS")
         ServerResult = 0

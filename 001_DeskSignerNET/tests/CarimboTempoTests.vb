@@ -92,6 +92,22 @@ Public Class CarimboTempoTests
         Dim saida As Stream = New MemoryStream
         Call New clsPRIRAVIK().InserirCarimboTempoAssinatura(New MemoryStream(cms), Nothing, cliente, saida)
         Assert.Equal("1", Carimbos(CType(saida, MemoryStream).ToArray()))
+
+        ' Uma página de erro no lugar do carimbo não é sucesso.
+        cliente.URL = "http://127.0.0.1:" & ServidorTSA.PortaLivre() & "/"
+        Dim pagina As New HttpListener
+        pagina.Prefixes.Add(cliente.URL)
+        pagina.Start()
+        pagina.BeginGetContext(Sub(r)
+                                   Dim resposta = pagina.EndGetContext(r).Response
+                                   resposta.OutputStream.Write(Encoding.ASCII.GetBytes("<html>erro</html>"), 0, 17)
+                                   resposta.Close()
+                               End Sub, Nothing)
+        Dim resultado, falha As Integer, token As Byte() = Nothing
+        cliente.Timestamp(New Byte(31) {}, resultado, falha, token)
+        pagina.Stop()
+        Assert.NotEqual(0, resultado)
+        Assert.Null(token)
     End Sub
 
     <Fact>
