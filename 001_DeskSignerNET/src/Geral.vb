@@ -1449,7 +1449,7 @@ Module Geral
             End If
 
 
-            conteudoDECODED = New System.IO.MemoryStream(data, 0, tamconteudoAssinado)
+            conteudoDECODED = New System.IO.MemoryStream(data, 0, dataLen)
 
             Log.TRACE("RetornarMIMEdecodedFromByte - conteudoDECODED.Length=" & conteudoDECODED.Length)
 

@@ -76,6 +76,24 @@ Public Class DeskSignerNETTestes
     End Sub
 
     <Fact>
+    Sub AssinarMIME_HashDoConteudoDecodificado()
+        Dim sha256 = Function(t As String) BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(t))).Replace("-", "")
+        Dim verif = Verificar(Pacote(Geral.AssinarGERAL(Conteudo("Documento MIME"), "", Thumb, ParamsMIME, "doc.txt", Nothing, 1, Nothing)))
+        Assert.Equal(sha256("Documento MIME"), Valor(verif, "//ASSINATURA/@HashDocumento"), ignoreCase:=True)
+
+        ' Uma segunda assinatura MIME pelo mesmo clsPRIRAVIK cobre só o novo conteúdo.
+        Dim cadeia As SBX509.TElX509CertificateChain = Nothing
+        Dim cert = Certificados.RetornaCertificadoPessoal(Thumb, cadeia)
+        Dim o As New clsPRIRAVIK With {.intHashAlg = SBConstants.SB_ALGORITHM_DGST_SHA256, .NomeArquivoAssinado = "doc.txt",
+            .SignaturePolicyIdentifier = Nothing, .CommitmentTypeIndication = Nothing, .SignerLocation = Nothing}
+        For Each texto In {"Primeiro documento, o mais longo", "Segundo"}
+            o.Conteudo = Conteudo(texto)
+            o.Assinar(cert, Nothing, True, "text/plain", Nothing)
+        Next
+        Assert.Equal(sha256("Segundo"), Valor(Verificar(o.ConteudoAssinado), "//ASSINATURA/@HashDocumento"), ignoreCase:=True)
+    End Sub
+
+    <Fact>
     Sub CoAssinar_SegundoAssinanteValido()
         Dim primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, Params, Nothing, Nothing, 1, Nothing))
         Dim verif = Verificar(Pacote(Geral.AssinarGERAL(Nothing, "Co-assinatura", Thumb, Params, "", New MemoryStream(primeira), 1, Nothing)))

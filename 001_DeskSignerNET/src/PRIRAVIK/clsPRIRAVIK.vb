@@ -840,6 +840,8 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                                           Conteudo,
                                           Conteudo.Length,
                                           True)
+                ' The stream may hold an earlier call's MIME, which must not stay before or after this one.
+                ConteudoMIME.SetLength(0)
                 Dim salvouMIME As Integer = Part.Assemble(ConteudoMIME)
                 Log.TRACE("CodificarMIME - ret=" & salvouMIME)
                 ' Any non-zero result from Assemble is treated as failure and raised as code 3.
