@@ -54,7 +54,13 @@ Public Class DeskSignerNETTestes
     Private Shared Function CompletarDistribuido(pre As String) As String
         Dim a As New clsAssinatura
         Dim assinatura = a.Assinardistribuido_EntradaIDCertificado(Thumb, Valor(pre, "//solicitacaoAssinaturaB64"))
-        Return Valor(a.MontarPacoteAssinadoDistribuido_EntradaStringB64(Valor(pre, "//preAssinaturaB64"), Valor(assinatura, "//assinaturaDistribuidaB64"), CInt(Valor(pre, "//indiceAssinatura"))), "//pacoteAssinado")
+        Dim cms = Valor(a.MontarPacoteAssinadoDistribuido_EntradaStringB64(Valor(pre, "//preAssinaturaB64"), Valor(assinatura, "//assinaturaDistribuidaB64"), CInt(Valor(pre, "//indiceAssinatura"))), "//pacoteAssinado")
+        ' Montado num arquivo que já existe e é maior, o pacote é o mesmo.
+        Dim arquivo = Path.Combine(Pasta, "distribuido.p7s")
+        File.WriteAllBytes(arquivo, New Byte(99999) {})
+        Call New clsPRIRAVIK().MontarPacoteAssinadoDistribuido_EntradaStringB64_SaidaArquivo(Valor(pre, "//preAssinaturaB64"), Valor(assinatura, "//assinaturaDistribuidaB64"), CInt(Valor(pre, "//indiceAssinatura")), arquivo)
+        Assert.Equal(cms, Convert.ToBase64String(File.ReadAllBytes(arquivo)))
+        Return cms
     End Function
 
     <Fact>

@@ -1573,7 +1573,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 preAssinatura = New MemoryStream(Convert.FromBase64String(preAssinaturaB64))
                 assinaturaDistribuida = New MemoryStream(Convert.FromBase64String(assinaturaDistribuidaB64))
                 pacoteAssinado = New FileStream(caminhoPacoteAssinadoCMS,
-                                                FileMode.OpenOrCreate,
+                                                FileMode.Create,
                                                 FileAccess.ReadWrite)
                 Me.MontarPacoteAssinadoDistribuido(preAssinatura,
                                                    assinaturaDistribuida,
