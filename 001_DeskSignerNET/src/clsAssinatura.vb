@@ -191,7 +191,7 @@ Imports SBCMS
             Geral.SetarLicencaELDOS()
 
             'transformar Conteudo em Stream
-            Dim bytesConteudo() As Byte = Encoding.ASCII.GetBytes(Conteudo)
+            Dim bytesConteudo() As Byte = Encoding.UTF8.GetBytes(Conteudo)
             Try
                 L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
@@ -237,7 +237,7 @@ Imports SBCMS
             Geral.SetarLicencaELDOS()
 
             'transformar Conteudo em Stream
-            Dim bytesConteudo() As Byte = Encoding.ASCII.GetBytes(Conteudo)
+            Dim bytesConteudo() As Byte = Encoding.UTF8.GetBytes(Conteudo)
             Try
                 L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
@@ -289,7 +289,7 @@ Imports SBCMS
 
                 'Não irei alterar o cert storage pois o certificado deve estar com chave
 
-                Dim bytesConteudo() As Byte = System.Text.Encoding.ASCII.GetBytes(DadosEntrada)
+                Dim bytesConteudo() As Byte = System.Text.Encoding.UTF8.GetBytes(DadosEntrada)
 
                 L_CMSAssinaturaDist.CreateNew(bytesConteudo, 0, bytesConteudo.Length)
                 L_CMSAssinaturaDist.Detached = bDetached

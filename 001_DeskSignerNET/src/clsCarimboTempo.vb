@@ -386,9 +386,8 @@ Public Class clsCarimboTempo
                 If Hash <> "" Then
                     hashSBBGen = Hash_HexFromByte(Hash)
                 Else
-                    ' Dados is encoded as ASCII before hashing, so every non-ASCII character
-                    ' becomes '?'. For example, "é" and "ê" hash the same.
-                    hashSBBGen = RetornaHashFromByte(System.Text.Encoding.ASCII.GetBytes(Dados), HTTPTSPClien.HashAlgorithm)
+                    ' Dados is hashed as its UTF-8 bytes.
+                    hashSBBGen = RetornaHashFromByte(System.Text.Encoding.UTF8.GetBytes(Dados), HTTPTSPClien.HashAlgorithm)
                 End If
 
                 ' With a thumbprint, the personal certificate chain is offered as the TLS client
@@ -423,7 +422,7 @@ Public Class clsCarimboTempo
                 If Hash <> "" Then
                     hashSBBGen = Hash_HexFromByte(Hash)
                 Else
-                    hashSBBGen = RetornaHashFromByte(System.Text.Encoding.ASCII.GetBytes(Dados), TSPParamNchiper.HashAlgorithm)
+                    hashSBBGen = RetornaHashFromByte(System.Text.Encoding.UTF8.GetBytes(Dados), TSPParamNchiper.HashAlgorithm)
                 End If
                 TSPParamNchiper.Timestamp(hashSBBGen, serResult, failureInfo, TSPToken)
             Else

@@ -75,14 +75,18 @@ Public Class CarimboTempoTests
         Dim token = New clsCarimboTempo().GerarCarimboTempo("", "<XMLParam><URL_CARIMBO_TEMPO>" & tsa.UrlHttp & "</URL_CARIMBO_TEMPO></XMLParam>", hash)
         Assert.Equal(hash, Consultar(token, "TSP_HASH_ASSINADO"), ignoreCase:=True)
         Assert.Equal("TSA stand-in", Consultar(token, "TSP_CN_NAME"))
+        token = New clsCarimboTempo().GerarCarimboTempo("Declaração", "<XMLParam><URL_CARIMBO_TEMPO>" & tsa.UrlHttp & "</URL_CARIMBO_TEMPO></XMLParam>")
+        Assert.Equal(Hex(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("Declaração"))), Consultar(token, "TSP_HASH_ASSINADO"), ignoreCase:=True)
     End Sub
 
     <Fact>
     Sub GerarCarimboTempo_NCipherPorTcp_ConsultaDevolveOHashDosDados()
-        Dim token = New clsCarimboTempo().GerarCarimboTempo("Documento", "<XMLParam><URL_CARIMBO_TEMPO_THALES_NCHIPER>127.0.0.1</URL_CARIMBO_TEMPO_THALES_NCHIPER>" &
-            "<PORTA_CARIMBO_TEMPO_THALES_NCHIPER>" & tsa.PortaTcp & "</PORTA_CARIMBO_TEMPO_THALES_NCHIPER>" &
-            "<HASHOID_CARIMBO_TEMPO_THALES_NCHIPER>1.3.14.3.2.26</HASHOID_CARIMBO_TEMPO_THALES_NCHIPER></XMLParam>")
-        Assert.Equal(Hex(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes("Documento"))), Consultar(token, "TSP_HASH_ASSINADO"), ignoreCase:=True)
+        For Each dados In {"Documento", "Declaração"}
+            Dim token = New clsCarimboTempo().GerarCarimboTempo(dados, "<XMLParam><URL_CARIMBO_TEMPO_THALES_NCHIPER>127.0.0.1</URL_CARIMBO_TEMPO_THALES_NCHIPER>" &
+                "<PORTA_CARIMBO_TEMPO_THALES_NCHIPER>" & tsa.PortaTcp & "</PORTA_CARIMBO_TEMPO_THALES_NCHIPER>" &
+                "<HASHOID_CARIMBO_TEMPO_THALES_NCHIPER>1.3.14.3.2.26</HASHOID_CARIMBO_TEMPO_THALES_NCHIPER></XMLParam>")
+            Assert.Equal(Hex(SHA1.Create().ComputeHash(Encoding.UTF8.GetBytes(dados))), Consultar(token, "TSP_HASH_ASSINADO"), ignoreCase:=True)
+        Next
     End Sub
 
     <Fact>

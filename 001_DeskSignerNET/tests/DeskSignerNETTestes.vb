@@ -46,9 +46,11 @@ Public Class DeskSignerNETTestes
 
     <Fact>
     Sub GerarAssinatura_PacoteValido()
-        Dim cms = New clsAssinatura().GerarAssinatura("Dados", Thumb, False, False, "")
+        Dim cms = New clsAssinatura().GerarAssinatura("Declaração", Thumb, False, False, "")
         Assert.NotNull(cms)
-        Assert.Equal("VALIDA", Valor(Verificar(cms), "//ASSINATURA"))
+        Dim verif = Verificar(cms)
+        Assert.Equal("VALIDA", Valor(verif, "//ASSINATURA"))
+        Assert.Equal("Declaração", Encoding.UTF8.GetString(Convert.FromBase64String(Valor(verif, "//TEXTO_ASSINADOB64"))))
     End Sub
 
     Private Shared Function CompletarDistribuido(pre As String) As String
