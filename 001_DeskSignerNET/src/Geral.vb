@@ -2265,6 +2265,7 @@ Module Geral
 
         Catch ex As Exception
             Log.TRACE("Helena -  " & ex.Message)
+            Throw ex
         End Try
     End Sub
 

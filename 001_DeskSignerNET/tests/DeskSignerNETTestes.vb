@@ -121,6 +121,14 @@ Public Class DeskSignerNETTestes
     End Sub
 
     <Fact>
+    Sub AcumularPacotes_ArquivoFaltandoLancaErro()
+        Dim primeiro = Path.Combine(Pasta, "primeiro.p7s"), acumulado = Path.Combine(Pasta, "acumulado.p7s")
+        File.WriteAllBytes(primeiro, Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, Params, Nothing, Nothing, 1, Nothing)))
+        Assert.Throws(Of FileNotFoundException)(Sub() Geral.AcumularPacoteAssinadoGERAL(New List(Of String) From {primeiro, Path.Combine(Pasta, "nao-existe.p7s")}, acumulado))
+        Assert.False(File.Exists(acumulado))
+    End Sub
+
+    <Fact>
     Sub VerificarAssinaturaDocumento_OriginalEAlterado()
         Dim cms = Pacote(Geral.AssinarGERAL(Conteudo("Documento original"), "", Thumb, "<PARAMETROS><DETACHED>SIM</DETACHED></PARAMETROS>", Nothing, Nothing, 1, Nothing))
         Dim x As New clsXMLSaida, r As String = Nothing
