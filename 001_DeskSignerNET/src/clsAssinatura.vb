@@ -308,7 +308,9 @@ Imports SBCMS
                     AddHandler L_HTTPClient.OnCertificateValidate, AddressOf Geral.OnCertificateValidate
 
                     L_HTTPTSPClient.HTTPClient = L_HTTPClient
-                    L_HTTPTSPClient.URL = XMLParametros
+                    Dim objXMLParam As New clsXMLParam
+                    objXMLParam.IniciaXMLReader(XMLParametros)
+                    L_HTTPTSPClient.URL = parametros.Param_URL_CARIMBO_TEMPO(objXMLParam)
                     L_HTTPTSPClient.HashAlgorithm = SB_ALGORITHM_DGST_SHA256
                     L_HTTPTSPClient.IncludeCertificates = True
                     L_CMSAssinaturaDist.Signatures(iAssIndice).AddTimestamp(L_HTTPTSPClient)

@@ -122,8 +122,7 @@ Public Class CarimboTempoTests
 
     <Fact>
     Sub GerarAssinatura_ComCarimboTempo()
-        ' GerarAssinatura recebe o endereço do servidor de carimbo em XMLParametros.
-        Assert.Equal("1", Carimbos(New clsAssinatura().GerarAssinatura("Dados", Thumb, False, True, tsa.UrlHttp)))
+        Assert.Equal("1", Carimbos(New clsAssinatura().GerarAssinatura("Dados", Thumb, False, True, "<XMLParam><URL_CARIMBO_TEMPO>" & tsa.UrlHttp & "</URL_CARIMBO_TEMPO></XMLParam>")))
     End Sub
 
     <Fact>
