@@ -211,10 +211,10 @@ Friend Class qsSORT_tamanho_Certificado
     Implements IComparer
 
     Public Function Compare(x As Object, y As Object) As Integer Implements IComparer.Compare
-        ' The Boolean result becomes -1 when x's encoded certificate is longer than y's and 0
-        ' otherwise.
-        Compare = CBool(CType(x, TElX509Certificate).CertificateBinary.Length > _
-                        CType(y, TElX509Certificate).CertificateBinary.Length)
+        ' Negative when x's encoded certificate is longer than y's, positive when shorter: longer
+        ' certificates sort first.
+        Compare = CType(y, TElX509Certificate).CertificateBinary.Length.CompareTo( _
+                  CType(x, TElX509Certificate).CertificateBinary.Length)
     End Function
 End Class
 

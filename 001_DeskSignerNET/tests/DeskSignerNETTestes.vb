@@ -193,6 +193,16 @@ Public Class DeskSignerNETTestes
     End Sub
 
     <Fact>
+    Sub OrdenarCertificadosPorTamanho_MaiorPrimeiro()
+        Dim ac As New SBX509.TElX509Certificate, pessoal As New SBX509.TElX509Certificate
+        ac.LoadFromBuffer(Convert.FromBase64String(CertACB64)) : pessoal.LoadFromBuffer(Convert.FromBase64String(CertB64))
+        Dim maior = If(ac.CertificateBinary.Length > pessoal.CertificateBinary.Length, ac, pessoal), menor = If(maior Is ac, pessoal, ac)
+        Dim c As New qsSORT_tamanho_Certificado
+        Assert.True(c.Compare(maior, menor) < 0)
+        Assert.True(c.Compare(menor, maior) > 0)
+    End Sub
+
+    <Fact>
     Sub VerificarCertificado_RaizNaoConfiavel()
         Dim status As SBX509.TSBCertificateValidity, razao As Integer, cod As String = Nothing, msg As String = Nothing
         Dim cadeia As SBX509.TElX509CertificateChain = Nothing
