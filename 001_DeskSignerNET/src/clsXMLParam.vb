@@ -39,6 +39,7 @@ Class clsXMLParam
                 outparam.Add(lNodeListF.Item(i).Name, lNodeListF.Item(i).FirstChild.InnerText)
             Next
         End If
+        Return lNodeList.Count > 0
     End Function
     ''' <summary>
     ''' Children of every matching tag, in document order. Repeated names are kept because a
@@ -59,5 +60,6 @@ Class clsXMLParam
                 Next
             Next
         End If
+        Return lNodeList.Count > 0
     End Function
 End Class

@@ -193,6 +193,15 @@ Public Class DeskSignerNETTestes
     End Sub
 
     <Fact>
+    Sub LerTAGsVALOR_VerdadeiroQuandoLeu()
+        Dim x As New clsXMLParam, um As New Dictionary(Of String, String), todos As New List(Of KeyValuePair(Of String, String))
+        x.IniciaXMLReader("<XMLParam><MULTIPART_CARIMBO_TEMPO><hash>***QSHASH***</hash></MULTIPART_CARIMBO_TEMPO></XMLParam>")
+        Assert.True(x.LerTAGsVALOR("MULTIPART_CARIMBO_TEMPO", um))
+        Assert.True(x.LerTodasTAGsVALOR("MULTIPART_CARIMBO_TEMPO", todos))
+        Assert.False(x.LerTAGsVALOR("RevocationRef", um))
+    End Sub
+
+    <Fact>
     Sub OrdenarCertificadosPorTamanho_MaiorPrimeiro()
         Dim ac As New SBX509.TElX509Certificate, pessoal As New SBX509.TElX509Certificate
         ac.LoadFromBuffer(Convert.FromBase64String(CertACB64)) : pessoal.LoadFromBuffer(Convert.FromBase64String(CertB64))
