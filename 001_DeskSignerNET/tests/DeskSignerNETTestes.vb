@@ -108,14 +108,16 @@ Public Class DeskSignerNETTestes
         Assert.Equal("VALIDA", Valor(verif, "//ASSINATURA"))
         Assert.Equal("2", Valor(verif, "//CERTIFICADOS_SIGNER/@QtdeRegistros"))
 
-        ' Com o conteúdo: um pacote destacado só com o documento que assina; em MIME, um pacote alterado não.
+        ' Com o conteúdo: um pacote destacado só com o documento que assina; em MIME, o pacote anexado segue
+        ' válido e um pacote alterado não é co-assinado.
         Dim destacado = "<PARAMETROS><DETACHED>SIM</DETACHED></PARAMETROS>"
         primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, destacado, Nothing, Nothing, 1, Nothing))
         Assert.Equal("0", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, destacado, "", New MemoryStream(primeira), 1, Nothing)))
         Assert.Equal("55", Codigo(Geral.AssinarGERAL(Conteudo("Documento alterado"), "", Thumb, destacado, "", New MemoryStream(primeira), 1, Nothing)))
-        Dim latin1 = Encoding.GetEncoding(28591)
         primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", Nothing, 1, Nothing))
-        Assert.Equal("0", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", New MemoryStream(primeira), 1, Nothing)))
+        verif = Verificar(Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", New MemoryStream(primeira), 1, Nothing)))
+        Assert.Equal("2", Valor(verif, "//CERTIFICADOS_SIGNER/@QtdeRegistros"))
+        Dim latin1 = Encoding.GetEncoding(28591)
         Dim alterada = latin1.GetBytes(latin1.GetString(primeira).Replace("DESKSIGNER", "DESKSIGNEX"))
         Assert.Equal("55", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", New MemoryStream(alterada), 1, Nothing)))
     End Sub

@@ -143,15 +143,15 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         FCMS.Open(ConteudoCMS)
 
                         detachedCMS = FCMS.Detached
-                        ' The package is checked as it was opened, before its content is replaced
-                        ' by the new MIME encoding. An invalid one stops with code 55.
+                        ' The package is checked as it was opened. An invalid one stops with code 55.
                         If Not RetornaValidadeCMS(FCMS, False) Then
                             Throw New QSException(55, "Assinatura inválida")
                         End If
                         Log.TRACE("priraVik - Assinar - 12")
-                        ' Content is re-supplied only when the opened message exposes a Content
-                        ' object.
-                        If Not IsNothing(FCMS.Content) Then
+                        ' Only a detached package is given the new MIME encoding as its content. An
+                        ' attached one keeps the MIME its signers signed, which a new encoding (date,
+                        ' message id, boundary) does not repeat.
+                        If detachedCMS Then
                             Log.TRACE("priraVik - Assinar - 121")
                             FCMS.Content.Init(ConteudoMIME, 0, ConteudoMIME.Length)
                             Log.TRACE("priraVik - Assinar - 122")
