@@ -379,7 +379,7 @@ Module Geral
                 Handler = m_CurrDoc.Signatures(i).Handler
 
                 Handler.AutoCollectRevocationInfo = False
-                Handler.IgnoreChainValidationErrors = True
+                Handler.IgnoreChainValidationErrors = False
 
                 Handler.ValidationMoment = sig.SigningTime
 
@@ -1074,7 +1074,7 @@ Module Geral
                 Log.TRACE("RetornaValidadeCMS - FCMS.Certificates(i) " & RetornaDN(FCMS.Certificates.Certificates(ki).SubjectRDN))
             Next
 
-            If FCMS.Detached = False Then
+            If FCMS.Detached = False OrElse FCMS.Content.Size > 0 Then
 
                 For contSigner = 0 To FCMS.SignatureCount - 1
 
@@ -1453,7 +1453,7 @@ Module Geral
             End If
 
 
-            conteudoDECODED = New System.IO.MemoryStream(data, 0, tamconteudoAssinado)
+            conteudoDECODED = New System.IO.MemoryStream(data, 0, dataLen)
 
             Log.TRACE("RetornarMIMEdecodedFromByte - conteudoDECODED.Length=" & conteudoDECODED.Length)
 
@@ -2271,6 +2271,7 @@ Module Geral
 
         Catch ex As Exception
             Log.TRACE("Helena -  " & ex.Message)
+            Throw ex
         End Try
     End Sub
 

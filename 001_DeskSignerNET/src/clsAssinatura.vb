@@ -191,7 +191,7 @@ Imports SBCMS
             Geral.SetarLicencaELDOS()
 
             'transformar Conteudo em Stream
-            Dim bytesConteudo() As Byte = Encoding.ASCII.GetBytes(Conteudo)
+            Dim bytesConteudo() As Byte = Encoding.UTF8.GetBytes(Conteudo)
             Try
                 L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
@@ -237,7 +237,7 @@ Imports SBCMS
             Geral.SetarLicencaELDOS()
 
             'transformar Conteudo em Stream
-            Dim bytesConteudo() As Byte = Encoding.ASCII.GetBytes(Conteudo)
+            Dim bytesConteudo() As Byte = Encoding.UTF8.GetBytes(Conteudo)
             Try
                 L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
@@ -289,7 +289,7 @@ Imports SBCMS
 
                 'Não irei alterar o cert storage pois o certificado deve estar com chave
 
-                Dim bytesConteudo() As Byte = System.Text.Encoding.ASCII.GetBytes(DadosEntrada)
+                Dim bytesConteudo() As Byte = System.Text.Encoding.UTF8.GetBytes(DadosEntrada)
 
                 L_CMSAssinaturaDist.CreateNew(bytesConteudo, 0, bytesConteudo.Length)
                 L_CMSAssinaturaDist.Detached = bDetached
@@ -308,7 +308,9 @@ Imports SBCMS
                     AddHandler L_HTTPClient.OnCertificateValidate, AddressOf Geral.OnCertificateValidate
 
                     L_HTTPTSPClient.HTTPClient = L_HTTPClient
-                    L_HTTPTSPClient.URL = XMLParametros
+                    Dim objXMLParam As New clsXMLParam
+                    objXMLParam.IniciaXMLReader(XMLParametros)
+                    L_HTTPTSPClient.URL = parametros.Param_URL_CARIMBO_TEMPO(objXMLParam)
                     L_HTTPTSPClient.HashAlgorithm = SB_ALGORITHM_DGST_SHA256
                     L_HTTPTSPClient.IncludeCertificates = True
                     L_CMSAssinaturaDist.Signatures(iAssIndice).AddTimestamp(L_HTTPTSPClient)

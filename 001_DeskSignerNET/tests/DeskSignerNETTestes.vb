@@ -7,6 +7,7 @@ Imports DeskSignerNET.PRIRAVIK
 ''' </summary>
 Public Class DeskSignerNETTestes
     Private Const Params As String = "<PARAMETROS><DETACHED>NAO</DETACHED><HASH_OID>2.16.840.1.101.3.4.2.1</HASH_OID></PARAMETROS>"
+    Private Const ParamsMIME As String = "<PARAMETROS><DETACHED>NAO</DETACHED><CODIFICAR_CONTEUDO_MIME>SIM</CODIFICAR_CONTEUDO_MIME><HASH_OID>2.16.840.1.101.3.4.2.1</HASH_OID></PARAMETROS>"
     Private Const ParamsDist As String = "<DADOS><SignaturePolicyIdentifier Incluir=""NAO"" Assinar=""NAO""><OID>2.16.76.1.7.1.1.1</OID></SignaturePolicyIdentifier>" &
         "<CommitmentTypeIndication Incluir=""NAO"" Assinar=""NAO""><OID>1.2.840.113549.1.9.16.6.1</OID></CommitmentTypeIndication>" &
         "<SignerLocation Incluir=""NAO"" Assinar=""NAO""><LOCALIDADE>Brasilia</LOCALIDADE><PAIS>BR</PAIS></SignerLocation>" &
@@ -45,15 +46,23 @@ Public Class DeskSignerNETTestes
 
     <Fact>
     Sub GerarAssinatura_PacoteValido()
-        Dim cms = New clsAssinatura().GerarAssinatura("Dados", Thumb, False, False, "")
+        Dim cms = New clsAssinatura().GerarAssinatura("Declaração", Thumb, False, False, "")
         Assert.NotNull(cms)
-        Assert.Equal("VALIDA", Valor(Verificar(cms), "//ASSINATURA"))
+        Dim verif = Verificar(cms)
+        Assert.Equal("VALIDA", Valor(verif, "//ASSINATURA"))
+        Assert.Equal("Declaração", Encoding.UTF8.GetString(Convert.FromBase64String(Valor(verif, "//TEXTO_ASSINADOB64"))))
     End Sub
 
     Private Shared Function CompletarDistribuido(pre As String) As String
         Dim a As New clsAssinatura
         Dim assinatura = a.Assinardistribuido_EntradaIDCertificado(Thumb, Valor(pre, "//solicitacaoAssinaturaB64"))
-        Return Valor(a.MontarPacoteAssinadoDistribuido_EntradaStringB64(Valor(pre, "//preAssinaturaB64"), Valor(assinatura, "//assinaturaDistribuidaB64"), CInt(Valor(pre, "//indiceAssinatura"))), "//pacoteAssinado")
+        Dim cms = Valor(a.MontarPacoteAssinadoDistribuido_EntradaStringB64(Valor(pre, "//preAssinaturaB64"), Valor(assinatura, "//assinaturaDistribuidaB64"), CInt(Valor(pre, "//indiceAssinatura"))), "//pacoteAssinado")
+        ' Montado num arquivo que já existe e é maior, o pacote é o mesmo.
+        Dim arquivo = Path.Combine(Pasta, "distribuido.p7s")
+        File.WriteAllBytes(arquivo, New Byte(99999) {})
+        Call New clsPRIRAVIK().MontarPacoteAssinadoDistribuido_EntradaStringB64_SaidaArquivo(Valor(pre, "//preAssinaturaB64"), Valor(assinatura, "//assinaturaDistribuidaB64"), CInt(Valor(pre, "//indiceAssinatura")), arquivo)
+        Assert.Equal(cms, Convert.ToBase64String(File.ReadAllBytes(arquivo)))
+        Return cms
     End Function
 
     <Fact>
@@ -75,11 +84,50 @@ Public Class DeskSignerNETTestes
     End Sub
 
     <Fact>
+    Sub AssinarMIME_HashDoConteudoDecodificado()
+        Dim sha256 = Function(t As String) BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(Encoding.ASCII.GetBytes(t))).Replace("-", "")
+        Dim verif = Verificar(Pacote(Geral.AssinarGERAL(Conteudo("Documento MIME"), "", Thumb, ParamsMIME, "doc.txt", Nothing, 1, Nothing)))
+        Assert.Equal(sha256("Documento MIME"), Valor(verif, "//ASSINATURA/@HashDocumento"), ignoreCase:=True)
+
+        ' Uma segunda assinatura MIME pelo mesmo clsPRIRAVIK cobre só o novo conteúdo.
+        Dim cadeia As SBX509.TElX509CertificateChain = Nothing
+        Dim cert = Certificados.RetornaCertificadoPessoal(Thumb, cadeia)
+        Dim o As New clsPRIRAVIK With {.intHashAlg = SBConstants.SB_ALGORITHM_DGST_SHA256, .NomeArquivoAssinado = "doc.txt",
+            .SignaturePolicyIdentifier = Nothing, .CommitmentTypeIndication = Nothing, .SignerLocation = Nothing}
+        For Each texto In {"Primeiro documento, o mais longo", "Segundo"}
+            o.Conteudo = Conteudo(texto)
+            o.Assinar(cert, Nothing, True, "text/plain", Nothing)
+        Next
+        Assert.Equal(sha256("Segundo"), Valor(Verificar(o.ConteudoAssinado), "//ASSINATURA/@HashDocumento"), ignoreCase:=True)
+    End Sub
+
+    <Fact>
     Sub CoAssinar_SegundoAssinanteValido()
         Dim primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, Params, Nothing, Nothing, 1, Nothing))
         Dim verif = Verificar(Pacote(Geral.AssinarGERAL(Nothing, "Co-assinatura", Thumb, Params, "", New MemoryStream(primeira), 1, Nothing)))
         Assert.Equal("VALIDA", Valor(verif, "//ASSINATURA"))
         Assert.Equal("2", Valor(verif, "//CERTIFICADOS_SIGNER/@QtdeRegistros"))
+
+        ' Com o conteúdo: um pacote destacado só com o documento que assina; em MIME, o pacote anexado segue
+        ' válido e um pacote alterado não é co-assinado.
+        Dim destacado = "<PARAMETROS><DETACHED>SIM</DETACHED></PARAMETROS>"
+        primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, destacado, Nothing, Nothing, 1, Nothing))
+        Assert.Equal("0", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, destacado, "", New MemoryStream(primeira), 1, Nothing)))
+        Assert.Equal("55", Codigo(Geral.AssinarGERAL(Conteudo("Documento alterado"), "", Thumb, destacado, "", New MemoryStream(primeira), 1, Nothing)))
+        primeira = Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", Nothing, 1, Nothing))
+        verif = Verificar(Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", New MemoryStream(primeira), 1, Nothing)))
+        Assert.Equal("2", Valor(verif, "//CERTIFICADOS_SIGNER/@QtdeRegistros"))
+        Dim latin1 = Encoding.GetEncoding(28591)
+        Dim alterada = latin1.GetBytes(latin1.GetString(primeira).Replace("DESKSIGNER", "DESKSIGNEX"))
+        Assert.Equal("55", Codigo(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, ParamsMIME, "doc.txt", New MemoryStream(alterada), 1, Nothing)))
+    End Sub
+
+    <Fact>
+    Sub AcumularPacotes_ArquivoFaltandoLancaErro()
+        Dim primeiro = Path.Combine(Pasta, "primeiro.p7s"), acumulado = Path.Combine(Pasta, "acumulado.p7s")
+        File.WriteAllBytes(primeiro, Pacote(Geral.AssinarGERAL(Conteudo("Documento"), "", Thumb, Params, Nothing, Nothing, 1, Nothing)))
+        Assert.Throws(Of FileNotFoundException)(Sub() Geral.AcumularPacoteAssinadoGERAL(New List(Of String) From {primeiro, Path.Combine(Pasta, "nao-existe.p7s")}, acumulado))
+        Assert.False(File.Exists(acumulado))
     End Sub
 
     <Fact>
@@ -105,6 +153,10 @@ Public Class DeskSignerNETTestes
         Dim assinado = Path.Combine(Pasta, "assinado.pdf")
         Assert.Equal("0", Codigo(New clsAssinaturaPDF().AssinarPDF(Pdf, assinado, "Aprovado", "", ParamsPFX(Pfx))))
         Dim v As New clsVerificaPDF
+        ' A AC de teste só é confiável depois de entrar no repositório ROOT.
+        Assert.Equal("55", Codigo(v.VerificarPDF(assinado)))
+        Dim raiz = Directory.CreateDirectory(Path.Combine(Pasta, "certstore", "ROOT")).FullName
+        File.WriteAllBytes(Path.Combine(raiz, ThumbAC & ".cer"), Convert.FromBase64String(CertACB64))
         Assert.Equal("VALIDA", Valor(v.VerificarPDF(assinado), "//ASSINATURA"))
 
         Dim saida = New clsAssinaturaPDF().AssinarPDFB64(Convert.ToBase64String(File.ReadAllBytes(Pdf)), "Aprovado B64", "", ParamsPFX(Pfx))
@@ -140,6 +192,25 @@ Public Class DeskSignerNETTestes
         Dim dadosAC As New Dictionary(Of String, String)
         Geral.RetornarDadosCertificado(terceiros.Certificates(0), dadosAC, "", Nothing)
         Assert.Equal(ThumbAC, dadosAC("IDCERTIFICADO"), ignoreCase:=True)
+    End Sub
+
+    <Fact>
+    Sub LerTAGsVALOR_VerdadeiroQuandoLeu()
+        Dim x As New clsXMLParam, um As New Dictionary(Of String, String), todos As New List(Of KeyValuePair(Of String, String))
+        x.IniciaXMLReader("<XMLParam><MULTIPART_CARIMBO_TEMPO><hash>***QSHASH***</hash></MULTIPART_CARIMBO_TEMPO></XMLParam>")
+        Assert.True(x.LerTAGsVALOR("MULTIPART_CARIMBO_TEMPO", um))
+        Assert.True(x.LerTodasTAGsVALOR("MULTIPART_CARIMBO_TEMPO", todos))
+        Assert.False(x.LerTAGsVALOR("RevocationRef", um))
+    End Sub
+
+    <Fact>
+    Sub OrdenarCertificadosPorTamanho_MaiorPrimeiro()
+        Dim ac As New SBX509.TElX509Certificate, pessoal As New SBX509.TElX509Certificate
+        ac.LoadFromBuffer(Convert.FromBase64String(CertACB64)) : pessoal.LoadFromBuffer(Convert.FromBase64String(CertB64))
+        Dim maior = If(ac.CertificateBinary.Length > pessoal.CertificateBinary.Length, ac, pessoal), menor = If(maior Is ac, pessoal, ac)
+        Dim c As New qsSORT_tamanho_Certificado
+        Assert.True(c.Compare(maior, menor) < 0)
+        Assert.True(c.Compare(menor, maior) > 0)
     End Sub
 
     <Fact>

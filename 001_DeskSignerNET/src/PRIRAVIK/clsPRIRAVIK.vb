@@ -143,10 +143,15 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         FCMS.Open(ConteudoCMS)
 
                         detachedCMS = FCMS.Detached
+                        ' The package is checked as it was opened. An invalid one stops with code 55.
+                        If Not RetornaValidadeCMS(FCMS, False) Then
+                            Throw New QSException(55, "Assinatura inválida")
+                        End If
                         Log.TRACE("priraVik - Assinar - 12")
-                        ' Content is re-supplied only when the opened message exposes a Content
-                        ' object.
-                        If Not IsNothing(FCMS.Content) Then
+                        ' Only a detached package is given the new MIME encoding as its content. An
+                        ' attached one keeps the MIME its signers signed, which a new encoding (date,
+                        ' message id, boundary) does not repeat.
+                        If detachedCMS Then
                             Log.TRACE("priraVik - Assinar - 121")
                             FCMS.Content.Init(ConteudoMIME, 0, ConteudoMIME.Length)
                             Log.TRACE("priraVik - Assinar - 122")
@@ -835,6 +840,8 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                                           Conteudo,
                                           Conteudo.Length,
                                           True)
+                ' The stream may hold an earlier call's MIME, which must not stay before or after this one.
+                ConteudoMIME.SetLength(0)
                 Dim salvouMIME As Integer = Part.Assemble(ConteudoMIME)
                 Log.TRACE("CodificarMIME - ret=" & salvouMIME)
                 ' Any non-zero result from Assemble is treated as failure and raised as code 3.
@@ -1568,7 +1575,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 preAssinatura = New MemoryStream(Convert.FromBase64String(preAssinaturaB64))
                 assinaturaDistribuida = New MemoryStream(Convert.FromBase64String(assinaturaDistribuidaB64))
                 pacoteAssinado = New FileStream(caminhoPacoteAssinadoCMS,
-                                                FileMode.OpenOrCreate,
+                                                FileMode.Create,
                                                 FileAccess.ReadWrite)
                 Me.MontarPacoteAssinadoDistribuido(preAssinatura,
                                                    assinaturaDistribuida,
