@@ -80,7 +80,7 @@ Public Class clsPDFCreatorTests
         Assert.False(File.Exists(Path.Combine(pasta, "Petição.pdf")))
 
         ' O próprio arquivo de entradas também fica na pasta temporária: fora dela não é lido nem apagado
-        Dim entradaFora As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fora)
+        Dim entradaFora As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), fora)
         File.WriteAllText(entradaFora, fora & "|" & Convert.ToBase64String(Encoding.UTF8.GetBytes("x")) & ";")
         Try
             Using gerador As New clsPDFCreator
