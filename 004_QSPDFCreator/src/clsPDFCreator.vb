@@ -359,8 +359,8 @@ Public Class clsPDFCreator
             Dim documento As String
             'Variáveis
             'Caminho base64 é a string que vai conter o arquivo do feijão
-            Dim entrada As String = CStr(CaminhoBase64)
-            Dim strDir As String = Path.GetTempPath() & ""
+            Dim entrada As String = CaminhoBase64
+            Dim strDir As String = Path.GetTempPath()
             ' objeto que irá encontrar o feijão
             If Not System.IO.File.Exists(entrada) OrElse Not CaminhoDentroDaPasta(Path.GetFullPath(entrada), strDir) Then
                 Return CStr(False)
