@@ -106,11 +106,11 @@ Public Class FrmDigitalizaDoc
     Private Sub LoadScannerList()
 
         cbxScannerList.Items.Clear()
-        For Each strCounter As Identity In Twain.Sources
-            Dim i As Integer = cbxScannerList.Items.Add(strCounter.ProductName)
+        For Each scanner As Identity In Twain.Sources
+            Dim i As Integer = cbxScannerList.Items.Add(scanner.ProductName)
             ' Each assignment replaces the previous one. After the loop the last source is current
             ' until SelectedIndex is set.
-            Twain.CurrentSource = strCounter
+            Twain.CurrentSource = scanner
         Next
 
     End Sub
