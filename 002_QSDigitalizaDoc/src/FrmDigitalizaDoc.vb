@@ -709,8 +709,8 @@ Public Class FrmDigitalizaDoc
             Me.PageViewer.Save(tempFileName)
 
             'Lendo o arquivo e atribuindo os bits à propriedade Conteudo
-            Dim byteArquivoPdf() As Byte = File.ReadAllBytes(tempFileName)
-            Dim base64EncodedImage As String = System.Convert.ToBase64String(byteArquivoPdf)
+            Dim byteArquivoTif() As Byte = File.ReadAllBytes(tempFileName)
+            Dim base64EncodedImage As String = System.Convert.ToBase64String(byteArquivoTif)
 
             Dim vetorSaida() As String = {base64EncodedImage}
 
