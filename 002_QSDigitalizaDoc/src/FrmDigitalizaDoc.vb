@@ -675,7 +675,6 @@ Public Class FrmDigitalizaDoc
             Me.strConteudo = base64EncodedPdf 'atribuindo a string á propriedade que expoe o conteudo do arquivo.
 
             nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
-            nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
         Catch ex As Exception
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             nRetorno = clQSDigitalizaDocRetornoEnum.ErrAtTransmitDoc
