@@ -106,11 +106,11 @@ Public Class FrmDigitalizaDoc
     Private Sub LoadScannerList()
 
         cbxScannerList.Items.Clear()
-        For Each strCounter As Identity In Twain.Sources
-            Dim i As Integer = cbxScannerList.Items.Add(strCounter.ProductName)
+        For Each scanner As Identity In Twain.Sources
+            Dim i As Integer = cbxScannerList.Items.Add(scanner.ProductName)
             ' Each assignment replaces the previous one. After the loop the last source is current
             ' until SelectedIndex is set.
-            Twain.CurrentSource = strCounter
+            Twain.CurrentSource = scanner
         Next
 
     End Sub
@@ -612,13 +612,13 @@ Public Class FrmDigitalizaDoc
                 For i As Integer = 0 To Me.PageViewer.Images.Count - 1
                     ' Each page goes to a temporary file of its own, so no file of the folder is
                     ' overwritten or deleted; Path.Combine keeps this rooted path as it is.
-                    Dim strTiffFileName As String = Path.GetTempFileName()
+                    Dim strJpgFileName As String = Path.GetTempFileName()
 
-                    listImageFileNames.Add(Path.Combine(strFolderName, strTiffFileName))
-                    Me.PageViewer.Images.Item(i).GetBitmapImage().Save(Path.Combine(strFolderName, strTiffFileName), Imaging.ImageFormat.Jpeg)
+                    listImageFileNames.Add(Path.Combine(strFolderName, strJpgFileName))
+                    Me.PageViewer.Images.Item(i).GetBitmapImage().Save(Path.Combine(strFolderName, strJpgFileName), Imaging.ImageFormat.Jpeg)
                     ' Every page is drawn at a fixed 1000 x 1400 px, whatever the source aspect
                     ' ratio.
-                    strFileBuilder.Append("<p><img src=""" + Path.Combine(strFolderName, strTiffFileName) + """ height='1400px' width='1000px'></p>").AppendLine()
+                    strFileBuilder.Append("<p><img src=""" + Path.Combine(strFolderName, strJpgFileName) + """ height='1400px' width='1000px'></p>").AppendLine()
 
                     ' A break paragraph goes between pages but not after the last one, so
                     ' page-break-before does not start an extra page.
@@ -675,7 +675,6 @@ Public Class FrmDigitalizaDoc
             Me.strConteudo = base64EncodedPdf 'atribuindo a string á propriedade que expoe o conteudo do arquivo.
 
             nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
-            nRetorno = clQSDigitalizaDocRetornoEnum.AllDone
         Catch ex As Exception
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             nRetorno = clQSDigitalizaDocRetornoEnum.ErrAtTransmitDoc
@@ -709,8 +708,8 @@ Public Class FrmDigitalizaDoc
             Me.PageViewer.Save(tempFileName)
 
             'Lendo o arquivo e atribuindo os bits à propriedade Conteudo
-            Dim byteArquivoPdf() As Byte = File.ReadAllBytes(tempFileName)
-            Dim base64EncodedImage As String = System.Convert.ToBase64String(byteArquivoPdf)
+            Dim byteArquivoTif() As Byte = File.ReadAllBytes(tempFileName)
+            Dim base64EncodedImage As String = System.Convert.ToBase64String(byteArquivoTif)
 
             Dim vetorSaida() As String = {base64EncodedImage}
 
