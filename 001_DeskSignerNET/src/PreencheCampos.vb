@@ -31,13 +31,13 @@ Module PreencheCampos
                 FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashValue = HexDEcode(SignaturePolicyIdentifier.HashPolicy)
                 If (SignaturePolicyIdentifier.HashPolicy.Length = 40) Then
                     ' SHA-1
-                    FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashAlgorithm = 28929
+                    FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashAlgorithm = SB_ALGORITHM_DGST_SHA1
                 ElseIf (SignaturePolicyIdentifier.HashPolicy.Length = 64) Then
                     ' SHA-256
-                    FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashAlgorithm = 28932
+                    FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashAlgorithm = SB_ALGORITHM_DGST_SHA256
                 ElseIf (SignaturePolicyIdentifier.HashPolicy.Length = 128) Then
                     ' SHA-512
-                    FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashAlgorithm = 28934
+                    FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashAlgorithm = SB_ALGORITHM_DGST_SHA512
                 Else
                     Throw New PRIRAVIK.QSException(1, "Função chamada com parâmetros incorretos. Verifique documentação. - hash da politica invalido =" & SignaturePolicyIdentifier.HashPolicy)
                 End If

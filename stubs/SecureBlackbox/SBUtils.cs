@@ -68,6 +68,9 @@ namespace SBConstants
     {
         public const int SB_ALGORITHM_DGST_SHA1 = 28929;
         public const int SB_ALGORITHM_DGST_SHA256 = 28932;
+        public const int SB_ALGORITHM_DGST_SHA384 = 28933;
+        public const int SB_ALGORITHM_DGST_SHA512 = 28934;
+        public const int SB_ALGORITHM_DGST_SHA224 = 28935;
 
         public static int GetHashAlgorithmByOID(byte[] OID) => SecureBlackbox.Alg.ByOid(SBStrUtils.__Global.OIDToStr(OID));
 

@@ -14,6 +14,7 @@ Imports SBRDN
 Imports SBTSPClient
 Imports SBTSPCommon
 Imports SBUtils
+Imports SBConstants
 Imports SBX509
 Imports SBASN1
 Imports System.Collections.Generic
@@ -246,27 +247,27 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 ' Each accepted hash is paired with the matching RSA signature algorithm. No other
                 ' key type is configured here.
                 Select Case Me.intHashAlg
-                    Case 28929 'SHA1
+                    Case SB_ALGORITHM_DGST_SHA1
 
                         FCMS.Signatures(i).PublicKeyAlgorithm = SB_CERT_ALGORITHM_SHA1_RSA_ENCRYPTION
                         Log.TRACE("priraVik - Assinar FCMS.Certificates(i) SB_CERT_ALGORITHM_SHA1_RSA_ENCRYPTION")
 
-                    Case 28933 'SHA384
+                    Case SB_ALGORITHM_DGST_SHA384
 
                         FCMS.Signatures(i).PublicKeyAlgorithm = SB_CERT_ALGORITHM_SHA384_RSA_ENCRYPTION
                         Log.TRACE("priraVik - Assinar FCMS.Certificates(i) SB_CERT_ALGORITHM_SHA384_RSA_ENCRYPTION")
 
-                    Case 28934 'SHA512
+                    Case SB_ALGORITHM_DGST_SHA512
 
                         FCMS.Signatures(i).PublicKeyAlgorithm = SB_CERT_ALGORITHM_SHA512_RSA_ENCRYPTION
                         Log.TRACE("priraVik - Assinar FCMS.Certificates(i) SB_CERT_ALGORITHM_SHA512_RSA_ENCRYPTION")
 
-                    Case 28932 'SHA256
+                    Case SB_ALGORITHM_DGST_SHA256
 
                         FCMS.Signatures(i).PublicKeyAlgorithm = SB_CERT_ALGORITHM_SHA256_RSA_ENCRYPTION
                         Log.TRACE("priraVik - Assinar FCMS.Certificates(i) SB_CERT_ALGORITHM_SHA256_RSA_ENCRYPTION")
 
-                    Case 28935 'SHA224
+                    Case SB_ALGORITHM_DGST_SHA224
 
                         FCMS.Signatures(i).PublicKeyAlgorithm = SB_CERT_ALGORITHM_SHA224_RSA_ENCRYPTION
                         Log.TRACE("priraVik - Assinar FCMS.Certificates(i) SB_CERT_ALGORITHM_SHA224_RSA_ENCRYPTION")
@@ -406,13 +407,13 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                             ' SHA-1, 32 means SHA-256, 64 means SHA-512. Any other length leaves
                             ' HashAlgorithm untouched while HashValue is still stored.
                             If LCRhash.Length = 20 Then
-                                CRLDescriptor.CRLHash.HashAlgorithm = 28929 'SHA1
+                                CRLDescriptor.CRLHash.HashAlgorithm = SB_ALGORITHM_DGST_SHA1
                                 Log.TRACE("priraVik - Assinar  - referencias LCRs passadas. sha1 hash lcr")
                             ElseIf LCRhash.Length = 32 Then
-                                CRLDescriptor.CRLHash.HashAlgorithm = 28932 'SHA256
+                                CRLDescriptor.CRLHash.HashAlgorithm = SB_ALGORITHM_DGST_SHA256
                                 Log.TRACE("priraVik - Assinar  - referencias LCRs passadas. sha256 hash lcr")
                             ElseIf LCRhash.Length = 64 Then
-                                CRLDescriptor.CRLHash.HashAlgorithm = 28934 'SHA512
+                                CRLDescriptor.CRLHash.HashAlgorithm = SB_ALGORITHM_DGST_SHA512
                                 Log.TRACE("priraVik - Assinar  - referencias LCRs passadas. sha512 hash lcr")
                             End If
                             CRLDescriptor.CRLHash.HashValue = LCRhash
@@ -917,7 +918,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 indiceAssinatura = FCMS.AddSignature
 
                 FCMS.Signatures(indiceAssinatura).SigningOptions = 3 + 4 + 16 'atributos assinados obrigatorios
-                FCMS.Signatures(indiceAssinatura).DigestAlgorithm = 28932 'SHA256
+                FCMS.Signatures(indiceAssinatura).DigestAlgorithm = SB_ALGORITHM_DGST_SHA256
                 FCMS.Signatures(indiceAssinatura).PublicKeyAlgorithm = SB_CERT_ALGORITHM_SHA256_RSA_ENCRYPTION
 
                 PreencheSignaturePolicyIdentifier(FCMS,
@@ -1005,7 +1006,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 indiceAssinatura = FCMS.AddSignature
 
                 FCMS.Signatures(indiceAssinatura).SigningOptions = 3 + 4 + 16 'atributos assinados obrigatorios
-                FCMS.Signatures(indiceAssinatura).DigestAlgorithm = 28932 'SHA256
+                FCMS.Signatures(indiceAssinatura).DigestAlgorithm = SB_ALGORITHM_DGST_SHA256
                 FCMS.Signatures(indiceAssinatura).PublicKeyAlgorithm = SB_CERT_ALGORITHM_SHA256_RSA_ENCRYPTION
 
                 PreencheSignaturePolicyIdentifier(FCMS,
