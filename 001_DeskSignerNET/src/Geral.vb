@@ -1205,7 +1205,7 @@ Module Geral
                 qslookup.SerialNumber = FCMS.Signatures(contador).Signer.SerialNumber
                 qslookup.IssuerRDN.Assign(FCMS.Signatures(contador).Signer.Issuer)
                 qslookup.Options = SBCustomCertStorage.TSBLookupOption.loUseAuthorityKeyIdentifierExt
-                qslookup.Criteria = SBCustomCertStorage.__Global.SB_CERT_CRITERIA_ISSUER_NAME_AND_SERIAL_NUMBER_OR_SUBJECT_KEY_IDENTIFIER
+                qslookup.Criteria = SBCustomCertStorage.SB_CERT_CRITERIA_ISSUER_NAME_AND_SERIAL_NUMBER_OR_SUBJECT_KEY_IDENTIFIER
             ElseIf FCMS.Signatures(contador).Signer.IssuerType = SBPKCS7Utils.TSBPKCS7IssuerType.itSubjectKeyIdentifier Then
                 Log.TRACE("RetornaCertificadodoAssinador - tipo itSubjectKeyIdentifier")
                 Log.TRACE("RetornaCertificadodoAssinador - SubjectKeyIdentifier = " & HexEncode(FCMS.Signatures(contador).Signer.SubjectKeyIdentifier))
@@ -1241,7 +1241,7 @@ Module Geral
                 qslookup.SerialNumber = FCMS.Signatures(contador).Signer.SerialNumber
                 qslookup.IssuerRDN.Assign(FCMS.Signatures(contador).Signer.Issuer)
                 qslookup.Options = SBCustomCertStorage.TSBLookupOption.loUseAuthorityKeyIdentifierExt
-                qslookup.Criteria = SBCustomCertStorage.__Global.SB_CERT_CRITERIA_ISSUER_NAME_AND_SERIAL_NUMBER_OR_SUBJECT_KEY_IDENTIFIER
+                qslookup.Criteria = SBCustomCertStorage.SB_CERT_CRITERIA_ISSUER_NAME_AND_SERIAL_NUMBER_OR_SUBJECT_KEY_IDENTIFIER
             ElseIf FCMS.Signatures(contador).Signer.IssuerType = SBPKCS7Utils.TSBPKCS7IssuerType.itSubjectKeyIdentifier Then
                 qslookup.SubjectKeyIdentifier = FCMS.Signatures(contador).Signer.SubjectKeyIdentifier
                 qslookup.Criteria = SBCustomCertStorage.TSBLookupCriteria.crSubjectKeyIdentifier

@@ -24,7 +24,7 @@ Module PreencheCampos
         If (SignaturePolicyIdentifier IsNot Nothing) Then
             FCMS.Signatures(assinaturaIndice).SignaturePolicy.Included = SignaturePolicyIdentifier.Incluir
             FCMS.Signatures(assinaturaIndice).SignaturePolicy.Signed = SignaturePolicyIdentifier.Assinar
-            FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyIdentifier = SBStrUtils.__Global.StrToOID(SignaturePolicyIdentifier.OID)
+            FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyIdentifier = SBStrUtils.StrToOID(SignaturePolicyIdentifier.OID)
             If ((Not IsNothing(SignaturePolicyIdentifier.HashPolicy) AndAlso SignaturePolicyIdentifier.HashPolicy.Length > 0) And (Not IsNothing(SignaturePolicyIdentifier.URLPolicy) AndAlso SignaturePolicyIdentifier.URLPolicy.Length > 0)) Then
                 Log.TRACE("priraVik - PreencheSignaturePolicyIdentifier.  SignaturePolicyIdentifier.HashPolicy = " & SignaturePolicyIdentifier.HashPolicy & " SignaturePolicyIdentifier.HashPolicy.Length = " & SignaturePolicyIdentifier.HashPolicy.Length)
                 Log.TRACE("priraVik - PreencheSignaturePolicyIdentifier.  SignaturePolicyIdentifier.URLPolicy = " & SignaturePolicyIdentifier.URLPolicy)
@@ -63,7 +63,7 @@ Module PreencheCampos
             FCMS.Signatures(assinaturaIndice).CommitmentTypeIndication.Included = CommitmentTypeIndication.Incluir
             FCMS.Signatures(assinaturaIndice).CommitmentTypeIndication.Signed = CommitmentTypeIndication.Assinar
             For Each valor As String In CommitmentTypeIndication.OID
-                FCMS.Signatures(assinaturaIndice).CommitmentTypeIndication.CustomIdentifiers.Add(SBStrUtils.__Global.StrToOID(valor))
+                FCMS.Signatures(assinaturaIndice).CommitmentTypeIndication.CustomIdentifiers.Add(SBStrUtils.StrToOID(valor))
             Next
         End If
     End Sub
@@ -121,8 +121,8 @@ Module PreencheCampos
         DescricaoAssinatura = "QSDECLARACAODEINTENCAO:" & DescricaoAssinatura
         FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count = FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count + 1
         entrada = FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count - 1
-        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Attributes(entrada) = SBStrUtils.__Global.StrToOID("1.3.6.1.4.1.311.88.2.2")
-        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Values(entrada).Add(SBASN1.__Global.WriteOctetString(System.Text.Encoding.Unicode.GetBytes(DescricaoAssinatura)))
+        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Attributes(entrada) = SBStrUtils.StrToOID("1.3.6.1.4.1.311.88.2.2")
+        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Values(entrada).Add(SBASN1.WriteOctetString(System.Text.Encoding.Unicode.GetBytes(DescricaoAssinatura)))
     End Sub
 
     ''' <summary>
@@ -136,8 +136,8 @@ Module PreencheCampos
         Dim entrada = 0
         FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count = FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count + 1
         entrada = FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count - 1
-        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Attributes(entrada) = SBStrUtils.__Global.StrToOID("1.3.6.1.4.1.311.88.2.1")
-        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Values(entrada).Add(SBASN1.__Global.WriteOctetString(System.Text.Encoding.Unicode.GetBytes(NomeArquivoAssinado)))
+        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Attributes(entrada) = SBStrUtils.StrToOID("1.3.6.1.4.1.311.88.2.1")
+        FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Values(entrada).Add(SBASN1.WriteOctetString(System.Text.Encoding.Unicode.GetBytes(NomeArquivoAssinado)))
     End Sub
 
     ''' <summary>
@@ -150,13 +150,13 @@ Module PreencheCampos
         Log.TRACE("priraVik - coAssinar - inserir nome do arquivo")
         Dim entrada = 0
         Dim atributoNomeARQ = 0
-        atributoNomeARQ = FCMS.Signatures(0).CustomUnsignedAttributes.FindAttribute(SBStrUtils.__Global.StrToOID("1.3.6.1.4.1.311.88.2.1"))
+        atributoNomeARQ = FCMS.Signatures(0).CustomUnsignedAttributes.FindAttribute(SBStrUtils.StrToOID("1.3.6.1.4.1.311.88.2.1"))
         Log.TRACE("priraVik - coAssinar - inserir nome do arquivo atritbutoNomeARQ = " & atributoNomeARQ)
         If (atributoNomeARQ >= 0) Then
             FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count = FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count + 1
             entrada = FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Count - 1
             Log.TRACE("priraVik - coAssinar - inserir nome do arquivo atributoAtual = " & entrada)
-            FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Attributes(entrada) = SBStrUtils.__Global.StrToOID("1.3.6.1.4.1.311.88.2.1")
+            FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Attributes(entrada) = SBStrUtils.StrToOID("1.3.6.1.4.1.311.88.2.1")
             FCMS.Signatures(assinaturaIndice).CustomUnsignedAttributes.Values(entrada).Add(FCMS.Signatures(0).CustomUnsignedAttributes.Values(atributoNomeARQ)(0))
             Log.TRACE("priraVik - coAssinar - inserir nome do arquivo inserido")
         End If

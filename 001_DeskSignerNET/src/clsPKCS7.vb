@@ -194,7 +194,7 @@ Friend Class PRIRAVIKSignerLocation
     Public Assinar As Boolean = False
     Public Pais As String = ""
     Public Localidade As String = ""
-    Public Encoding As SBCMS.TSBASN1DirectoryStringEncoding = CType(3, SBCMS.TSBASN1DirectoryStringEncoding)
+    Public Encoding As SBCMS.TSBASN1DirectoryStringEncoding = SBCMS.TSBASN1DirectoryStringEncoding.dseUTF8
 End Class
 
 Friend Class QSSignature
