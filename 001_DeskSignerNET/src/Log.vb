@@ -80,11 +80,11 @@ Module Log
                     ' Reached on any failure with the configured path; the fallback is
                     ' JALRERIA\desksignernet.log under My Documents, creating the folder if needed.
                     Dim sFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-                    sFolder = CStr(sFolder & "\JALRERIA")
+                    sFolder = sFolder & "\JALRERIA"
                     If Not (System.IO.Directory.Exists(sFolder)) Then
                         System.IO.Directory.CreateDirectory(sFolder)
                     End If
-                    sFolder = CStr(sFolder & "\desksignernet.log")
+                    sFolder = sFolder & "\desksignernet.log"
 
                     Dim arquivo As StreamWriter
 
@@ -132,10 +132,10 @@ Module Log
             ' value is absent; both mean "use the default".
             If sFile Is Nothing Then
                 sFile = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
-                sFile = CStr(sFile & "\DESKSIGNERNET.LOG")
+                sFile = sFile & "\DESKSIGNERNET.LOG"
             ElseIf sFile.Length <= 0 Then
                 sFile = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
-                sFile = CStr(sFile & "\DESKSIGNERNET.LOG")
+                sFile = sFile & "\DESKSIGNERNET.LOG"
             End If
 
         Catch ex As Exception

@@ -72,29 +72,29 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
                 Call LiberarZerar(QSObjCms)
             End Try
             If (Not IsNothing(m_ConteudoOriginal)) Then
-                Log.TRACE(String.Concat("CoAssinar - m_ConteudoOriginal = ", m_ConteudoOriginal))
+                Log.TRACE("CoAssinar - m_ConteudoOriginal = " & m_ConteudoOriginal)
                 Dim ByteArray() As Byte = Nothing
                 Dim MemoryStream As MemoryStream = Nothing
                 Dim ConteudoTexto As Boolean = False
                 'testa se veio o caminho de um arquivo ou uma string
                 If Not IsNothing(m_ConteudoOriginal) AndAlso m_ConteudoOriginal.Length > 0 Then
                     Try
-                        Log.TRACE(String.Concat("CoAssinar - tentar arquivo"))
+                        Log.TRACE("CoAssinar - tentar arquivo")
                         Validacao.ValidarArquivoCaminho(m_ConteudoOriginal, "m_ConteudoOriginal")
-                        Log.TRACE(String.Concat("CoAssinar - ret arquivo"))
+                        Log.TRACE("CoAssinar - ret arquivo")
                         MemoryStream = Nothing
                         ByteArray = Nothing
                     Catch ex As Exception
                         Try
-                            Log.TRACE(String.Concat("CoAssinar - tentar base 64"))
+                            Log.TRACE("CoAssinar - tentar base 64")
                             ByteArray = Convert.FromBase64String(m_ConteudoOriginal)
                             MemoryStream = New MemoryStream(ByteArray)
-                            Log.TRACE(String.Concat("CoAssinar - ret base 64"))
+                            Log.TRACE("CoAssinar - ret base 64")
                         Catch ex2 As Exception
                             MemoryStream = Nothing
                             ByteArray = Nothing
                             ConteudoTexto = True
-                            Log.TRACE(String.Concat("CoAssinar - assinar texto enviado"))
+                            Log.TRACE("CoAssinar - assinar texto enviado")
                         End Try
                     End Try
                 End If
@@ -102,15 +102,15 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
                 ' an empty path throws there, and the generic error XML is returned.
                 If IsNothing(MemoryStream) And IsNothing(ByteArray) And Not ConteudoTexto Then
                     'pode ser arquivo
-                    Log.TRACE(String.Concat("CoAssinar - arquivo"))
+                    Log.TRACE("CoAssinar - arquivo")
                     QSCont = New FileStream(m_ConteudoOriginal, FileMode.Open, FileAccess.Read)
                 ElseIf Not IsNothing(ByteArray) Then
                     'pode ser base64
-                    Log.TRACE(String.Concat("CoAssinar - base 64"))
+                    Log.TRACE("CoAssinar - base 64")
                     QSCont = New MemoryStream(ByteArray)
                 Else
                     'finalmente, um texto puro
-                    Log.TRACE(String.Concat("CoAssinar - texto"))
+                    Log.TRACE("CoAssinar - texto")
                     ' ASCII gives one byte per character, so the string length equals the byte
                     ' count. Characters outside ASCII become "?".
                     QSCont = New MemoryStream(New System.Text.ASCIIEncoding().GetBytes(m_ConteudoOriginal), 0, m_ConteudoOriginal.Length)
@@ -125,15 +125,15 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
                         Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
                     End If
                 Catch ex As Exception
-                    Throw New PRIRAVIK.QSException(22, String.Concat("Arquivo inválido. - ", CaminhoArquivo))
+                    Throw New PRIRAVIK.QSException(22, "Arquivo inválido. - " & CaminhoArquivo)
                 End Try
             Else
                 ' With no content, QSCont stays Nothing and is handed to AssinarGERAL as is.
-                Log.TRACE(String.Concat("CoAssinar - conteudo nao passado"))
+                Log.TRACE("CoAssinar - conteudo nao passado")
                 'deve assinar modo pré e pós verificação
                 QSCont = Nothing
             End If
-            Log.TRACE(String.Concat("CoAssinar - CMSstream.Length=", CStr(PRIRAVIKStream.Length)))
+            Log.TRACE("CoAssinar - CMSstream.Length=" & PRIRAVIKStream.Length)
             Dim QSRetorno As String = Nothing
             QSRetorno = AssinarGERAL(QSCont, Descricao, IDCertificadoPessoal, XMLParametros, "", PRIRAVIKStream, 1, Nothing)
             ' A failure while closing is only logged, so a signature already produced is still
@@ -142,7 +142,7 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
                 Try
                     QSCont.Close()
                 Catch ex As Exception
-                    Log.TRACE(String.Concat("CoAssinar - erro ao fechar stream ", ex.Message, " - ", ex.StackTrace))
+                    Log.TRACE("CoAssinar - erro ao fechar stream " & ex.Message & " - " & ex.StackTrace)
                 End Try
             End If
             Return QSRetorno

@@ -309,7 +309,7 @@ Public Class clsVerifica
             Dim x As New clsXMLSaida
             Dim retorno As String = Nothing
             '
-            Dim cert As Object = New SBX509.TElX509Certificate
+            Dim cert As New SBX509.TElX509Certificate
             ' Invalid Base64 raises a FormatException here. It ends as generic error -1, not code
             ' 62 as with the other Base64 inputs.
             Call cert.LoadFromBuffer(Convert.FromBase64String(CertificadoB64))
