@@ -1489,7 +1489,7 @@ Module Geral
         ValorFormatado = Format(DataEntrada.Year, "0000") & Format(DataEntrada.Month, "00") & Format(DataEntrada.Day, "00")
         Return ValorFormatado & Format(DataEntrada.Hour, "00") & Format(DataEntrada.Minute, "00") & Format(DataEntrada.Second, "00")
     End Function
-    Public Function RetornarDadosCertificado(ByVal tempCert As SBX509.TElX509Certificate, ByRef atributos As Dictionary(Of String, String), ByRef idCertificado As String, ByVal RootCertifcate As SBX509.TElX509Certificate) As Boolean
+    Public Function RetornarDadosCertificado(ByVal tempCert As SBX509.TElX509Certificate, ByRef atributos As Dictionary(Of String, String), ByRef idCertificado As String, ByVal RootCertificate As SBX509.TElX509Certificate) As Boolean
         If (Not IsNothing(tempCert)) Then
 
             Dim OCMS As New PRIRAVIK.clsPRIRAVIK
@@ -1537,8 +1537,8 @@ Module Geral
             atributos.Add("ID_CHAVE_AC", HexEncode(tempCert.Extensions.AuthorityKeyIdentifier.KeyIdentifier))
 
 
-            If Not IsNothing(RootCertifcate) Then
-                atributos.Add("ID_CHAVE_AC_ROOT", HexEncode(RootCertifcate.Extensions.SubjectKeyIdentifier.Value))
+            If Not IsNothing(RootCertificate) Then
+                atributos.Add("ID_CHAVE_AC_ROOT", HexEncode(RootCertificate.Extensions.SubjectKeyIdentifier.Value))
             Else
                 atributos.Add("ID_CHAVE_AC_ROOT", "")
 

@@ -19,7 +19,7 @@ Module Log
     ''' <returns>zero (0) sem erro -1 com erro</returns>
     Public Function EscreveLOG(CodErro As Integer, Obs As String, Optional objException As Exception = Nothing) As Integer
 
-        Dim strPath As String = ""
+        Dim strMensagem As String = ""
 
         Try
 
@@ -28,9 +28,9 @@ Module Log
             EscreveLOG = 0
 
             If objException Is Nothing Then
-                strPath = " versao " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString & " CodErro: " & CodErro & " - " & Obs
+                strMensagem = " versao " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString & " CodErro: " & CodErro & " - " & Obs
             Else
-                strPath = " versao " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString & " -  " & objException.TargetSite.ReflectedType.Name & " - " & objException.TargetSite.Name & " - CodErro: " & CodErro & " - " & objException.Message & " - " & objException.Source & " - " & objException.StackTrace & " - " & Obs
+                strMensagem = " versao " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString & " -  " & objException.TargetSite.ReflectedType.Name & " - " & objException.TargetSite.Name & " - CodErro: " & CodErro & " - " & objException.Message & " - " & objException.Source & " - " & objException.StackTrace & " - " & Obs
 
                 If Not IsNothing(objException.InnerException) Then
                     ' SecureBlackbox inner errors are tagged "ERRO ELDOS"; each branch has its own
@@ -39,15 +39,15 @@ Module Log
                     If TypeOf objException.InnerException Is SBUtils.ESecureBlackboxError Then
                         Try
                             Dim s As SBUtils.ESecureBlackboxError = CType(objException.InnerException, SBUtils.ESecureBlackboxError)
-                            strPath &= " - ERRO ELDOS=" & s.Message
+                            strMensagem &= " - ERRO ELDOS=" & s.Message
                         Catch ex As Exception
-                            strPath &= " - ERRO ELDOS= ERRO ao obter descricao"
+                            strMensagem &= " - ERRO ELDOS= ERRO ao obter descricao"
                         End Try
                     Else
                         Try
-                            strPath &= " - InnerException=" & objException.InnerException.Message
+                            strMensagem &= " - InnerException=" & objException.InnerException.Message
                         Catch ex As Exception
-                            strPath &= " - InnerException= ERRO ao obter descricao"
+                            strMensagem &= " - InnerException= ERRO ao obter descricao"
                         End Try
                     End If
 
@@ -69,7 +69,7 @@ Module Log
                     arquivo = File.CreateText(CaminhoLOG())
                 End If
 
-                arquivo.WriteLine(DateTime.Now.ToString & " - " & strPath)
+                arquivo.WriteLine(DateTime.Now.ToString & " - " & strMensagem)
 
                 arquivo.Close()
 
@@ -94,7 +94,7 @@ Module Log
                         arquivo = File.CreateText(sFolder)
                     End If
 
-                    arquivo.WriteLine(DateTime.Now.ToString & " - " & strPath)
+                    arquivo.WriteLine(DateTime.Now.ToString & " - " & strMensagem)
 
                     arquivo.Close()
 

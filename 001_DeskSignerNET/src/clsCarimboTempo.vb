@@ -384,7 +384,7 @@ Public Class clsCarimboTempo
                 ' A caller-supplied hex hash takes precedence over Dados. It is not checked
                 ' against HashAlgorithm, so its length must match the chosen digest.
                 If Hash <> "" Then
-                    hashSBBGen = Hash_HexFromByte(Hash)
+                    hashSBBGen = Hash_ByteFromHex(Hash)
                 Else
                     ' Dados is hashed as its UTF-8 bytes.
                     hashSBBGen = RetornaHashFromByte(System.Text.Encoding.UTF8.GetBytes(Dados), HTTPTSPClien.HashAlgorithm)
@@ -420,7 +420,7 @@ Public Class clsCarimboTempo
                 TSPParamNchiper.IncludeCertificates = True
                 Dim hashSBBGen As Byte() = Nothing
                 If Hash <> "" Then
-                    hashSBBGen = Hash_HexFromByte(Hash)
+                    hashSBBGen = Hash_ByteFromHex(Hash)
                 Else
                     hashSBBGen = RetornaHashFromByte(System.Text.Encoding.UTF8.GetBytes(Dados), TSPParamNchiper.HashAlgorithm)
                 End If
@@ -463,7 +463,7 @@ Public Class clsCarimboTempo
     ''' </summary>
     ''' <param name="Hash">Hash em hexadecimal</param>
     ''' <returns>Array de bytes</returns>
-    Private Function Hash_HexFromByte(ByVal Hash As String) As Byte()
+    Private Function Hash_ByteFromHex(ByVal Hash As String) As Byte()
         ' Converts hex text to bytes two digits at a time. An odd-length string gets a leading
         ' "0", so "abc" becomes "0abc" and yields 2 bytes, 0x0A and 0xBC.
         Dim HashAux As String = Hash

@@ -134,7 +134,7 @@ Class clsXML
         ' Libera o elemento_2
         Geral.LiberarZerar(elemento2)
     End Sub
-    Public Sub RetornaXML(ByRef NomeATRIBUTO As String)
+    Public Sub RetornaXML(ByRef XMLSaida As String)
 
         Dim lStringAux As String = Nothing
 
@@ -144,7 +144,7 @@ Class clsXML
             lStringAux = docPtr.OuterXml()
         End If
 
-        NomeATRIBUTO = lStringAux
+        XMLSaida = lStringAux
     End Sub
     ''' <summary>
     ''' All attributes are set before the single append, so a Nothing dictionary gives a plain
