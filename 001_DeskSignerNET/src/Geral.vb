@@ -179,7 +179,7 @@ Module Geral
 
         Catch Ex As Exception
             If IO.File.Exists(AssinaturaCMS) = False Then
-                Throw New PRIRAVIK.QSException(21, "PKCS7 inválido.")
+                Throw New PRIRAVIK.QSException(ERRO_PKCS7INAVALIDO, ERRO_PKCS7INAVALIDO_MSG)
             End If
             tempStream = New System.IO.FileStream(AssinaturaCMS, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         End Try
@@ -350,12 +350,12 @@ Module Geral
         If m_CurrDoc.Encrypted Then
 
             m_CurrDoc.Close(False)
-            Throw New PRIRAVIK.QSException(67, "PDF criptografado nao pode ser assinado")
+            Throw New PRIRAVIK.QSException(ERRO_PDF_CRIPTOGRAFADO, ERRO_PDF_CRIPTOGRAFADO_MSG)
 
         End If
         If m_CurrDoc.Signed = False Then
             m_CurrDoc.Close(False)
-            Throw New PRIRAVIK.QSException(68, "PDF nao esta assinado")
+            Throw New PRIRAVIK.QSException(ERRO_PDF_NAOASSIANADO, ERRO_PDF_NAOASSIANADO_MSG)
         End If
 
         Dim strTipoAssinatura As String = "INVALIDA"
@@ -435,7 +435,7 @@ Module Geral
 
                     Log.TRACE("assinatura invalida. sigValidation = " & statusAssinatura & " sigType  = " & strTipoAssinatura)
                     m_CurrDoc.Close(False)
-                    Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
+                    Throw New PRIRAVIK.QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
 
                 Else
                     statusAssinatura = "VALIDA"
@@ -451,7 +451,7 @@ Module Geral
                 Log.TRACE("assinatura do pdf nao é PAdES e nem standart")
 
                 m_CurrDoc.Close(False)
-                Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
+                Throw New PRIRAVIK.QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
 
             End If
         Next
@@ -500,7 +500,7 @@ Module Geral
                 Log.TRACE("assinatura do pdf nao é PAdES e nem standart")
 
                 m_CurrDoc.Close(False)
-                Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
+                Throw New PRIRAVIK.QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
 
             End If
 
@@ -558,7 +558,7 @@ Module Geral
                     Log.TRACE("AssinarGERALPDF  - intHashAlg = " & intHashAlg)
 
                 Catch ex As Exception
-                    Throw New PRIRAVIK.QSException(65, "Hash invalido. - " & strOIDHash)
+                    Throw New PRIRAVIK.QSException(ERRO_HASH_INVALIDO, ERRO_HASH_INVALIDO_MSG & " - " & strOIDHash)
                 End Try
             Else
                 strOIDHash = "2.16.840.1.101.3.4.2.1"
@@ -588,17 +588,17 @@ Module Geral
 
 
             If IsNothing(oCert) Then
-                Throw New PRIRAVIK.QSException(10, "Não existe. - certificado nao encontrado")
+                Throw New PRIRAVIK.QSException(ERRO_NAO_ENCONTRADO, ERRO_NAO_ENCONTRADO_MSG & " - certificado nao encontrado")
 
             End If
 
             If (Certificados.ValidarDATACertificado(oCert) = False) Then
-                Throw New PRIRAVIK.QSException(54, "Certificado vencido")
+                Throw New PRIRAVIK.QSException(ERRO_CERTIFICADO_VENCIDO, ERRO_CERTIFICADO_VENCIDO_MSG)
 
             End If
 
             If oCert.PrivateKeyExists = False Then
-                Throw New PRIRAVIK.QSException(49, "Chave privada do certificado não disponível.")
+                Throw New PRIRAVIK.QSException(ERRO_CERTIFICADO_SEM_CHAVE_PRIV, ERRO_CERTIFICADO_SEM_CHAVE_PRIV_MSG)
             End If
 
 
@@ -621,7 +621,7 @@ Module Geral
             If m_CurrDoc.Encrypted Then
 
                 m_CurrDoc.Close(False)
-                Throw New PRIRAVIK.QSException(67, "PDF criptografado nao pode ser assinado")
+                Throw New PRIRAVIK.QSException(ERRO_PDF_CRIPTOGRAFADO, ERRO_PDF_CRIPTOGRAFADO_MSG)
 
             End If
 
@@ -816,27 +816,27 @@ Module Geral
 
 
             If IsNothing(oCert) Then
-                Throw New PRIRAVIK.QSException(10, "Não existe. - certificado nao encontrado")
+                Throw New PRIRAVIK.QSException(ERRO_NAO_ENCONTRADO, ERRO_NAO_ENCONTRADO_MSG & " - certificado nao encontrado")
             End If
 
             If (TipoKeyUsage = 1) Then
                 If (oCert.Extensions.KeyUsage.DigitalSignature = False) Then
-                    Throw New PRIRAVIK.QSException(61, "Certificado digital não contém a flag assinatura digital - certificado = " & oCert.SubjectName.CommonName)
+                    Throw New PRIRAVIK.QSException(ERRO_CERTIFICADO_SEM_FLG_ASSINATURA_DIGITAL, ERRO_CERTIFICADO_SEM_FLG_ASSINATURA_DIGITAL_MSG & " - certificado = " & oCert.SubjectName.CommonName)
                 End If
             End If
 
             If (Certificados.ValidarDATACertificado(oCert) = False) Then
-                Throw New PRIRAVIK.QSException(54, "Certificado vencido")
+                Throw New PRIRAVIK.QSException(ERRO_CERTIFICADO_VENCIDO, ERRO_CERTIFICADO_VENCIDO_MSG)
             End If
 
             If oCert.PrivateKeyExists = False Then
-                Throw New PRIRAVIK.QSException(49, "Chave privada do certificado não disponível.")
+                Throw New PRIRAVIK.QSException(ERRO_CERTIFICADO_SEM_CHAVE_PRIV, ERRO_CERTIFICADO_SEM_CHAVE_PRIV_MSG)
             End If
 
 
             If Not IsNothing(Conteudo) Then
                 If Conteudo.CanRead = False Then
-                    Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
+                    Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - Conteudo nao pode ser lido")
                 End If
 
                 Conteudo.Position = 0
@@ -866,7 +866,7 @@ Module Geral
                     Log.TRACE("AssinarGeral  - intHashAlg = " & intHashAlg)
 
                 Catch ex As Exception
-                    Throw New PRIRAVIK.QSException(65, "Hash invalido. - " & strOIDHash)
+                    Throw New PRIRAVIK.QSException(ERRO_HASH_INVALIDO, ERRO_HASH_INVALIDO_MSG & " - " & strOIDHash)
                 End Try
             Else
                 strOIDHash = "1.3.14.3.2.26"
@@ -975,7 +975,7 @@ Module Geral
                 Log.TRACE("erro arquivo de saida")
 
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New PRIRAVIK.QSException(22, "Arquivo inválido. - " & ArquivoSaida)
+                Throw New PRIRAVIK.QSException(ERRO_ARQUIVO_INVALIDO, ERRO_ARQUIVO_INVALIDO_MSG & " - " & ArquivoSaida)
 
             Finally
                 LiberarZerar(p_BinaryWriter)
@@ -1296,14 +1296,14 @@ Module Geral
                     IDCertificadoPessoal = Nothing
                     qsCertificadoSigner = Nothing
                     qschain = Nothing
-                    Throw New PRIRAVIK.QSException(51, "Usuário cancelou operação.")
+                    Throw New PRIRAVIK.QSException(ERRO_USUARIO_CANCELOU, ERRO_USUARIO_CANCELOU_MSG)
 
                 End If
             Else
                 IDCertificadoPessoal = Nothing
                 qsCertificadoSigner = Nothing
                 qschain = Nothing
-                Throw New PRIRAVIK.QSException(51, "Usuário cancelou operação.")
+                Throw New PRIRAVIK.QSException(ERRO_USUARIO_CANCELOU, ERRO_USUARIO_CANCELOU_MSG)
 
             End If
 
@@ -1431,7 +1431,7 @@ Module Geral
             If qsmail.AttachmentsCount <= 0 Then
                 Log.TRACE("RetornarMIMEdecodedFromByte - nao tem atached")
 
-                Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - MIME nao tem arquivo atachado")
+                Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - MIME nao tem arquivo atachado")
 
             End If
 
@@ -1449,7 +1449,7 @@ Module Geral
             tempInt = qspart.GetData(data, dataLen)
             If tempInt <> 0 Then
                 Log.TRACE("RetornarMIMEdecodedFromByte - ret=" & tempInt)
-                Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - erro ao ler MIME")
+                Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - erro ao ler MIME")
             End If
 
 
@@ -1765,7 +1765,7 @@ Module Geral
             End If
 
             If statusAssinatura = "INVALIDA" Then
-                Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
+                Throw New PRIRAVIK.QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
 
             End If
             objSaida.InserirTAG2("ASSINATURA", statusAssinatura, atributos)
@@ -1806,7 +1806,7 @@ Module Geral
 
                 If IsNothing(oCert) Then
                     Log.TRACE("certificado do assinador invalido Contador =  " & contador)
-                    Throw New PRIRAVIK.QSException(55, "Assinatura inválida")
+                    Throw New PRIRAVIK.QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
 
                 End If
 
@@ -2095,7 +2095,7 @@ Module Geral
             Log.TRACEcomSAIDA(Nothing, AssinaturaCMS, "ASSINADO")
 
         Catch Ex As Exception
-            Throw New PRIRAVIK.QSException(21, "PKCS7 inválido.")
+            Throw New PRIRAVIK.QSException(ERRO_PKCS7INAVALIDO, ERRO_PKCS7INAVALIDO_MSG)
 
         End Try
 

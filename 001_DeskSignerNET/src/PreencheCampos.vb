@@ -39,7 +39,7 @@ Module PreencheCampos
                     ' SHA-512
                     FCMS.Signatures(assinaturaIndice).SignaturePolicy.PolicyHash.HashAlgorithm = SB_ALGORITHM_DGST_SHA512
                 Else
-                    Throw New PRIRAVIK.QSException(1, "Função chamada com parâmetros incorretos. Verifique documentação. - hash da politica invalido =" & SignaturePolicyIdentifier.HashPolicy)
+                    Throw New PRIRAVIK.QSException(ERRO_PARAMETRO_FUNCAO, ERRO_PARAMETRO_FUNCAO_MSG & " - hash da politica invalido =" & SignaturePolicyIdentifier.HashPolicy)
                 End If
                 FCMS.Signatures(assinaturaIndice).SignaturePolicy.AddQualifier()
                 FCMS.Signatures(assinaturaIndice).SignaturePolicy.Qualifiers(0).URI = SignaturePolicyIdentifier.URLPolicy

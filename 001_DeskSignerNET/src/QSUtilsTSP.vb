@@ -67,7 +67,7 @@ Public Class QSTSPClientNCHIPER
             If IsNothing(CarimboTempoBase64) OrElse CarimboTempoBase64.Length <= 0 Then
                 ServerResult = -1
                 FailureInfo = -1
-                Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - carimbo de tempo nao retornado")
+                Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - carimbo de tempo nao retornado")
             End If
 
             Dim ReplyCMS_base64 = CarimboTempoBase64
@@ -79,7 +79,7 @@ Public Class QSTSPClientNCHIPER
             Else
                 ServerResult = -1
                 FailureInfo = -1
-                Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - carimbo de tempo invalido")
+                Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - carimbo de tempo invalido")
             End If
 
             ServerResult = 0

@@ -70,7 +70,7 @@ Imports SBCMS
 
                             If L_FileInfo.Extension.Length > 0 Then
 
-                                Return Geral.RetornaXMLErro(9, "Arquivo não existe. - " + L_FileInfo.FullName)
+                                Return Geral.RetornaXMLErro(ERRO_ARQUIVO_NAO_EXISTE, ERRO_ARQUIVO_NAO_EXISTE_MSG & " - " + L_FileInfo.FullName)
 
                             End If
 
@@ -119,9 +119,9 @@ Imports SBCMS
 
             Try
                 L_Stream.Position = 0
-                If Not L_Stream.CanRead Then Throw New QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
+                If Not L_Stream.CanRead Then Throw New QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - Conteudo nao pode ser lido")
             Catch ex As Exception
-                Throw New QSException(22, "Arquivo inválido. - " + CaminhoArquivo)
+                Throw New QSException(ERRO_ARQUIVO_INVALIDO, ERRO_ARQUIVO_INVALIDO_MSG & " - " + CaminhoArquivo)
             End Try
 
             Dim retorno As String
@@ -196,9 +196,9 @@ Imports SBCMS
                 L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
                 L_Stream.Position = 0
-                If Not L_Stream.CanRead Then Throw New QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
+                If Not L_Stream.CanRead Then Throw New QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - Conteudo nao pode ser lido")
             Catch ex As Exception
-                Throw New QSException(1, "Função chamada com parâmetros incorretos. Verifique documentação. - Conteudo nulo")
+                Throw New QSException(ERRO_PARAMETRO_FUNCAO, ERRO_PARAMETRO_FUNCAO_MSG & " - Conteudo nulo")
             End Try
 
             Dim retorno As String
@@ -242,9 +242,9 @@ Imports SBCMS
                 L_Stream = New MemoryStream(bytesConteudo, 0, bytesConteudo.Length)
 
                 L_Stream.Position = 0
-                If Not L_Stream.CanRead Then Throw New QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
+                If Not L_Stream.CanRead Then Throw New QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - Conteudo nao pode ser lido")
             Catch ex As Exception
-                Throw New QSException(1, "Função chamada com parâmetros incorretos. Verifique documentação. - Conteudo nulo")
+                Throw New QSException(ERRO_PARAMETRO_FUNCAO, ERRO_PARAMETRO_FUNCAO_MSG & " - Conteudo nulo")
             End Try
 
             Dim retorno As String

@@ -47,7 +47,7 @@ Public Class clsAssinaturaHash
             Call Validacao.ValidarLicenca(m_Licenca)
 
             'Validar se o hash e valido
-            If HashBase64.Length <= 0 Then Return RetornaXMLErro(CStr(65), "Hash invalido.")
+            If HashBase64.Length <= 0 Then Return RetornaXMLErro(CStr(ERRO_HASH_INVALIDO), ERRO_HASH_INVALIDO_MSG)
 
             Dim bufHash As Byte()
             bufHash = Convert.FromBase64String(HashBase64)
@@ -89,7 +89,7 @@ Public Class clsAssinaturaHash
             Call Geral.SetarLicencaELDOS()
 
             'Validar se o hash e valido
-            If Hash.Length <= 0 Then Return RetornaXMLErro(CStr(65), "Hash invalido.")
+            If Hash.Length <= 0 Then Return RetornaXMLErro(CStr(ERRO_HASH_INVALIDO), ERRO_HASH_INVALIDO_MSG)
 
             Return Geral.AssinarGERAL(Nothing, Descricao, IDCertificadoPessoal, XMLParametros, _
                                       Nothing, Nothing, 1, Hash)

@@ -58,7 +58,7 @@ Public Class clsAssinaturaPDF
                 fileBytes = Convert.FromBase64String(ArquivoPDFEntradaB64)
             Catch ex As Exception
                 Call Log.EscreveLOG(-1, "Erro generico", ex)
-                Throw New PRIRAVIK.QSException(62, "String BASE64 inválida")
+                Throw New PRIRAVIK.QSException(ERRO_STRINGB64_INVALIDA, ERRO_STRINGB64_INVALIDA_MSG)
             End Try
 
             Dim arqTemp As String = IO.Path.GetTempFileName
@@ -89,7 +89,7 @@ Public Class clsAssinaturaPDF
         Try
             Call Validacao.ValidarArquivoCaminho(CaminhoArquivoPDFEntrada, "CaminhoArquivoPDFEntrada")
 
-            If IO.File.Exists(CaminhoArquivoPDFSaida) Then Throw New PRIRAVIK.QSException(24, "Já existe arquivo com mesmo nome neste diretório. - " & CaminhoArquivoPDFSaida)
+            If IO.File.Exists(CaminhoArquivoPDFSaida) Then Throw New PRIRAVIK.QSException(ERRO_ARQUIVO_EXISTE, ERRO_ARQUIVO_EXISTE_MSG & " - " & CaminhoArquivoPDFSaida)
             Validacao.ValidarXMLString(XMLParametros, "XMLParametros")
 
             'Setar o produto da Electronic licenca digital

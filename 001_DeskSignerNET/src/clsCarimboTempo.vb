@@ -106,7 +106,7 @@ Public Class clsCarimboTempo
                 Try
                     Param_URL_CARIMBO_TEMPO_THALES_NCHIPER = parametros.Param_URL_CARIMBO_TEMPO_THALES_NCHIPER(objXMLParam)
                 Catch ex2 As Exception
-                    Throw New PRIRAVIK.QSException(11, "XMLParametros inválida ou faltando parâmetro. Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
+                    Throw New PRIRAVIK.QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
                 End Try
                 Try
                     Param_porta_CARIMBO_TEMPO_THALES_NCHIPER = parametros.Param_porta_CARIMBO_TEMPO_THALES_NCHIPER(objXMLParam)
@@ -183,7 +183,7 @@ Public Class clsCarimboTempo
                 TSPParamNchiper.IncludeCertificates = True
                 objPRIRAVIK.InserirCarimboTempoAssinatura(stmAssinaturaCMS, CertificadoBase64, TSPParamNchiper, stmCMSCarimbo)
             Else
-                Throw New PRIRAVIK.QSException(11, "XMLParametros inválida ou faltando parâmetro. Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
+                Throw New PRIRAVIK.QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
             End If
             Dim bytCMSCarimbo As Byte() = Nothing
             bytCMSCarimbo = stmCMSCarimbo.ToArray
@@ -289,7 +289,7 @@ Public Class clsCarimboTempo
             dicParameters.Add("TSP_TIMESTAMP_TYPE", "Generic")
             dicParameters.Add("TSP_CERTIFICADOB64", Convert.ToBase64String(clientTspInfo.Certificates.Certificates(0).CertificateBinary))
         Else
-            Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - carimbo de tempo invalido")
+            Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - carimbo de tempo invalido")
         End If
         objXMLSaida.MontarInfo()
         ' Certificado stays empty. The details are carried only by the child parameters of
@@ -340,7 +340,7 @@ Public Class clsCarimboTempo
             Try
                 Param_URL_CARIMBO_TEMPO_THALES_NCHIPER = parametros.Param_URL_CARIMBO_TEMPO_THALES_NCHIPER(objXMLParam)
             Catch ex2 As Exception
-                Throw New PRIRAVIK.QSException(11, "XMLParametros inválida ou faltando parâmetro. Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
+                Throw New PRIRAVIK.QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
             End Try
             Try
                 Param_porta_CARIMBO_TEMPO_THALES_NCHIPER = parametros.Param_porta_CARIMBO_TEMPO_THALES_NCHIPER(objXMLParam)
@@ -426,7 +426,7 @@ Public Class clsCarimboTempo
                 End If
                 TSPParamNchiper.Timestamp(hashSBBGen, serResult, failureInfo, TSPToken)
             Else
-                Throw New PRIRAVIK.QSException(11, "XMLParametros inválida ou faltando parâmetro. Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
+                Throw New PRIRAVIK.QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro URL_CARIMBO_TEMPO ou m_URL_CARIMBO_TEMPO_THALES_NCHIPER nao encontrado")
             End If
             ' Any nonzero server status or failure info is treated as failure, even if a token was
             ' returned.

@@ -64,7 +64,7 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
                 Log.TRACE("coassinar - entrada valida")
             Catch ex As Exception
                 Log.TRACE("coassinar - entrada invalida")
-                Throw New QSException(21, "PKCS7 inválido.", ex)
+                Throw New QSException(ERRO_PKCS7INAVALIDO, ERRO_PKCS7INAVALIDO_MSG, ex)
             Finally
                 ' This runs on success and on failure, so the parser objects never outlive
                 ' validation.
@@ -122,10 +122,10 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
                     QSCont.Position = 0
                     'testa se é possivel ler
                     If Not QSCont.CanRead Then
-                        Throw New PRIRAVIK.QSException(3, "Erro genérico no Windows. Verifique LOG. - Conteudo nao pode ser lido")
+                        Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - Conteudo nao pode ser lido")
                     End If
                 Catch ex As Exception
-                    Throw New PRIRAVIK.QSException(22, "Arquivo inválido. - " & CaminhoArquivo)
+                    Throw New PRIRAVIK.QSException(ERRO_ARQUIVO_INVALIDO, ERRO_ARQUIVO_INVALIDO_MSG & " - " & CaminhoArquivo)
                 End Try
             Else
                 ' With no content, QSCont stays Nothing and is handed to AssinarGERAL as is.

@@ -240,7 +240,7 @@ Public Class clsVerifica
             Try
                 arquivo = Convert.FromBase64String(DocumentoB64)
             Catch ex As Exception
-                Throw New QSException(62, "String BASE64 inválida")
+                Throw New QSException(ERRO_STRINGB64_INVALIDA, ERRO_STRINGB64_INVALIDA_MSG)
             End Try
             fs = New MemoryStream(arquivo, 0, arquivo.Length)
             '
@@ -315,7 +315,7 @@ Public Class clsVerifica
             Call cert.LoadFromBuffer(Convert.FromBase64String(CertificadoB64))
             '
             If cert.Extensions.KeyUsage.DigitalSignature = False Then
-                VerificarKeyUsage = Geral.RetornaXMLErro("61", "Certificado digital não contém a flag assinatura digital")
+                VerificarKeyUsage = Geral.RetornaXMLErro(CStr(ERRO_CERTIFICADO_SEM_FLG_ASSINATURA_DIGITAL), ERRO_CERTIFICADO_SEM_FLG_ASSINATURA_DIGITAL_MSG)
                 Exit Function
             End If
             '

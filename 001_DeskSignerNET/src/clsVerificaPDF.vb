@@ -41,7 +41,7 @@ Public Class clsVerificaPDF
                 ' The decode failure is logged here as generic and then again as code 62 by the
                 ' outer handler.
                 Call Log.EscreveLOG(-1, "Erro generico", ex2)
-                Throw New QSException(62, "String BASE64 inválida")
+                Throw New QSException(ERRO_STRINGB64_INVALIDA, ERRO_STRINGB64_INVALIDA_MSG)
             End Try
             Dim s As New MemoryStream(encBuffer)
             retorno = Geral.VerificarGERALPDF(s)

@@ -12,7 +12,7 @@ Friend Module parametros
             ' DETACHED is required, so a read failure raises instead of defaulting to False.
             Param_Detached = IIf(qsParam.LerValorTAG("DETACHED") = "SIM", True, False)
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro DETACHED")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro DETACHED")
         End Try
 
     End Function
@@ -39,11 +39,11 @@ Friend Module parametros
             qsParam.LerTodasTAGsVALOR("RevocationRef", inparam)
             If inparam.Count > 0 Then
                 If ((inparam.Count Mod 4) <> 0) Then
-                    Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro RevocationRef nao é multiplo de 4")
+                    Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro RevocationRef nao é multiplo de 4")
                 End If
             End If
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro RevocationRef")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro RevocationRef")
         End Try
 
     End Function
@@ -522,14 +522,14 @@ Friend Module parametros
                         Dim paramNode As Xml.XmlNode = Node.ChildNodes(i)
                         If paramNode.LocalName = "NumeroCopias" Then
                             If CInt(paramNode.InnerText) <= 0 Then
-                                Throw New PRIRAVIK.QSException("Numero de copias inválido", 3)
+                                Throw New PRIRAVIK.QSException("Numero de copias inválido", ERRO_GENERICO)
                             ElseIf CInt(paramNode.InnerText) > 4 Then
-                                Throw New PRIRAVIK.QSException("Numero de copias inválido", 3)
+                                Throw New PRIRAVIK.QSException("Numero de copias inválido", ERRO_GENERICO)
                             End If
                         End If
                         If paramNode.LocalName = "Automatico" Then
                             If (paramNode.InnerText <> "0" And paramNode.InnerText <> "1") Then
-                                Throw New PRIRAVIK.QSException("Automatico inválido", 3)
+                                Throw New PRIRAVIK.QSException("Automatico inválido", ERRO_GENERICO)
 
                             End If
                         End If
@@ -609,7 +609,7 @@ Friend Module parametros
             ' raise QSException 11 when the read fails. The port is returned as a string.
             Param_URL_CARIMBO_TEMPO = qsParam.LerValorTAG("URL_CARIMBO_TEMPO")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro URL_CARIMBO_TEMPO")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro URL_CARIMBO_TEMPO")
         End Try
 
     End Function
@@ -622,7 +622,7 @@ Friend Module parametros
         Try
             Param_URL_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("URL_CARIMBO_TEMPO_THALES_NCHIPER")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro URL_CARIMBO_TEMPO_THALES_NCHIPER")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro URL_CARIMBO_TEMPO_THALES_NCHIPER")
         End Try
 
     End Function
@@ -632,7 +632,7 @@ Friend Module parametros
         Try
             Param_porta_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("PORTA_CARIMBO_TEMPO_THALES_NCHIPER")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro PORTA_CARIMBO_TEMPO_THALES_NCHIPER")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro PORTA_CARIMBO_TEMPO_THALES_NCHIPER")
         End Try
 
     End Function
@@ -642,7 +642,7 @@ Friend Module parametros
         Try
             Param_policyoid_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("POLICYOID_CARIMBO_TEMPO_THALES_NCHIPER")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro POLICYOID_CARIMBO_TEMPO_THALES_NCHIPER")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro POLICYOID_CARIMBO_TEMPO_THALES_NCHIPER")
         End Try
 
     End Function
@@ -652,7 +652,7 @@ Friend Module parametros
         Try
             Param_hashoid_CARIMBO_TEMPO_THALES_NCHIPER = qsParam.LerValorTAG("HASHOID_CARIMBO_TEMPO_THALES_NCHIPER")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro HASHOID_CARIMBO_TEMPO_THALES_NCHIPER")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro HASHOID_CARIMBO_TEMPO_THALES_NCHIPER")
         End Try
 
     End Function
@@ -662,7 +662,7 @@ Friend Module parametros
         Try
             Param_porta_CARIMBO_TEMPO = qsParam.LerValorTAG("PORTA_CARIMBO_TEMPO")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro PORTA_CARIMBO_TEMPO")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro PORTA_CARIMBO_TEMPO")
         End Try
 
     End Function
@@ -672,7 +672,7 @@ Friend Module parametros
         Try
             Param_policyoid_CARIMBO_TEMPO = qsParam.LerValorTAG("POLICYOID_CARIMBO_TEMPO")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro POLICYOID_CARIMBO_TEMPO")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro POLICYOID_CARIMBO_TEMPO")
         End Try
 
     End Function
@@ -682,7 +682,7 @@ Friend Module parametros
         Try
             Param_hashoid_CARIMBO_TEMPO = qsParam.LerValorTAG("HASHOID_CARIMBO_TEMPO")
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro HASHOID_CARIMBO_TEMPO")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro HASHOID_CARIMBO_TEMPO")
         End Try
 
     End Function
@@ -697,7 +697,7 @@ Friend Module parametros
             inparam.Clear()
             qsParam.LerTAGsVALOR("MULTIPART_CARIMBO_TEMPO", inparam)
         Catch ex As Exception
-            Throw New QSException(11, "XMLParametros inválida ou faltando parâmetro. " & "Parametro MULTIPART_CARIMBO_TEMPO")
+            Throw New QSException(ERRO_XMLPARAMETROS, ERRO_XMLPARAMETROS_MSG & " Parametro MULTIPART_CARIMBO_TEMPO")
         End Try
 
     End Function

@@ -146,7 +146,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         detachedCMS = FCMS.Detached
                         ' The package is checked as it was opened. An invalid one stops with code 55.
                         If Not RetornaValidadeCMS(FCMS, False) Then
-                            Throw New QSException(55, "Assinatura inválida")
+                            Throw New QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
                         End If
                         Log.TRACE("priraVik - Assinar - 12")
                         ' Only a detached package is given the new MIME encoding as its content. An
@@ -184,7 +184,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         ' added. If they fail, QSException 55 is raised and nothing is signed.
                         If Not RetornaValidadeCMS(FCMS, False) Then
                             Log.TRACE("priraVik - Assinar - validar assinatura - INVALIDA")
-                            Throw New QSException(55, "Assinatura inválida")
+                            Throw New QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
 
                         Else
                             Log.TRACE("priraVik - Assinar - validar assinatura - VALIDA")
@@ -202,7 +202,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                     ' A package co-signed without its content is still checked first. An invalid
                     ' one stops with code 55.
                     If Not RetornaValidadeCMS(FCMS, False) Then
-                        Throw New QSException(55, "Assinatura inválida")
+                        Throw New QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
                     End If
                     Log.TRACE("priraVik - Assinar - 20")
                     FCMS.Detached = detachedCMS
@@ -273,7 +273,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         Log.TRACE("priraVik - Assinar FCMS.Certificates(i) SB_CERT_ALGORITHM_SHA224_RSA_ENCRYPTION")
 
                     Case Else
-                        Throw New QSException(65, "Hash invalido. - intHashAlg =" & Me.intHashAlg)
+                        Throw New QSException(ERRO_HASH_INVALIDO, ERRO_HASH_INVALIDO_MSG & " - intHashAlg =" & Me.intHashAlg)
 
                 End Select
                 PreencheSignaturePolicyIdentifier(FCMS, SignaturePolicyIdentifier, i)
@@ -444,9 +444,9 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 Log.TRACEcomSAIDA(Nothing, Me.ConteudoAssinado, "ConteudoAssinado")
 
             Catch ex As ESecureBlackboxError
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 Throw ex
             Catch ex As Exception
@@ -497,7 +497,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 ' Timestamps are added only to a package whose signatures pass RetornaValidadeCMS.
                 ' Otherwise code 55 is raised.
                 If Not RetornaValidadeCMS(FCMS, False) Then
-                    Throw New QSException(55, "Assinatura inválida")
+                    Throw New QSException(ERRO_ASSINATURA_INVALIDA, ERRO_ASSINATURA_INVALIDA_MSG)
                 Else
                     FCMSStreamOUT.Position = 0 'importantissimo
 
@@ -506,7 +506,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         ' does not target. Otherwise the whole call fails with code 6.
                         cert = RetornaCertificadodoAssinador(FCMS, i)
                         If IsNothing(cert) Then
-                            Throw New QSException(6, "Certificado Digital não encontrado.")
+                            Throw New QSException(ERRO_CERTIFICADO_NAO_ENCONTRADO, ERRO_CERTIFICADO_NAO_ENCONTRADO_MSG)
                         End If
                         Log.TRACE("InserirCarimboTempoAssinatura - efetuar carimbo na assinatura do certificado =" & UCase(ThumbPrintCert))
                         If ThumbPrintCert = "***TODOS***" Or ThumbPrintCert.Length = 0 Or UCase(DigestToStr160(cert.GetHashSHA1, False)) = UCase(ThumbPrintCert) Then
@@ -523,9 +523,9 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                                 carimbou = True
                                 Log.TRACEcomSAIDA(Nothing, TSPClient.TSPInfo.CMS, "CarimboTempo")
                             Catch ex As ESecureBlackboxError
-                                Throw New QSException(56, "Erro ao inserir carimbo de tempo", ex)
+                                Throw New QSException(ERRO_INSERIR_CARIMBO_TEMPO, ERRO_INSERIR_CARIMBO_TEMPO_MSG, ex)
                             Catch ex As SocketException
-                                Throw New QSException(56, "Erro ao inserir carimbo de tempo", ex)
+                                Throw New QSException(ERRO_INSERIR_CARIMBO_TEMPO, ERRO_INSERIR_CARIMBO_TEMPO_MSG, ex)
                             Catch ex As Exception
                                 Throw ex
                             End Try
@@ -537,16 +537,16 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                     If carimbou Then
                         FCMS.Save(FCMSStreamOUT)
                     Else
-                        Throw New QSException(6, "Certificado Digital não encontrado.")
+                        Throw New QSException(ERRO_CERTIFICADO_NAO_ENCONTRADO, ERRO_CERTIFICADO_NAO_ENCONTRADO_MSG)
                     End If
                 End If
                 ' The caller's input stream is closed on success.
                 FCMSStream.Close()
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
-                Throw New QSException(56, "Erro ao inserir carimbo de tempo", ex)
+                Throw New QSException(ERRO_INSERIR_CARIMBO_TEMPO, ERRO_INSERIR_CARIMBO_TEMPO_MSG, ex)
             Catch ex As SocketException
-                Throw New QSException(56, "Erro ao inserir carimbo de tempo", ex)
+                Throw New QSException(ERRO_INSERIR_CARIMBO_TEMPO, ERRO_INSERIR_CARIMBO_TEMPO_MSG, ex)
             Catch ex As QSException
                 Throw ex
             Catch ex As Exception
@@ -590,9 +590,9 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 FCMSStream.Close()
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
-                Throw New QSException(58, "Erro ao listar carimbo de tempo", ex)
+                Throw New QSException(ERRO_LISTAR_CARIMBO_TEMPO, ERRO_LISTAR_CARIMBO_TEMPO_MSG, ex)
             Catch ex As SocketException
-                Throw New QSException(58, "Erro ao listar carimbo de tempo", ex)
+                Throw New QSException(ERRO_LISTAR_CARIMBO_TEMPO, ERRO_LISTAR_CARIMBO_TEMPO_MSG, ex)
             Catch ex As QSException
                 Throw ex
             Catch ex As Exception
@@ -625,9 +625,9 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 FCMSStream.Position = 0 'importantissimo
                 FCMS.Open(FCMSStream)
             Catch ex As ESecureBlackboxError
-                Throw New QSException(21, "PKCS7 inválido.", ex)
+                Throw New QSException(ERRO_PKCS7INAVALIDO, ERRO_PKCS7INAVALIDO_MSG, ex)
             Catch ex As SocketException
-                Throw New QSException(21, "PKCS7 inválido.", ex)
+                Throw New QSException(ERRO_PKCS7INAVALIDO, ERRO_PKCS7INAVALIDO_MSG, ex)
             Catch ex As QSException
                 Throw ex
             Catch ex As Exception
@@ -847,7 +847,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 Log.TRACE("CodificarMIME - ret=" & salvouMIME)
                 ' Any non-zero result from Assemble is treated as failure and raised as code 3.
                 If salvouMIME <> 0 Then
-                    Throw New QSException(3, "Erro genérico no Windows. Verifique LOG. - erro ao codificar MIME")
+                    Throw New QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - erro ao codificar MIME")
                 End If
                 Log.TRACE("CodificarMIME - ConteudoMIME.Length=" & ConteudoMIME.Length)
                 Log.TRACEcomSAIDA(ConteudoMIME, Nothing, "MIME")
@@ -955,10 +955,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1000,7 +1000,7 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                         bufferOriginal.Position = 0
                         FCMS.Content.Init(bufferOriginal, 0, bufferOriginal.Length)
                     Else
-                        Throw New QSException(47, "Assinatura não anexada ao documento, documento não disponível.")
+                        Throw New QSException(ERRO_ASSINATURA_NAO_ANEXADO_DOC, ERRO_ASSINATURA_NAO_ANEXADO_DOC_MSG)
                     End If
                 End If
                 indiceAssinatura = FCMS.AddSignature
@@ -1038,10 +1038,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1087,10 +1087,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 SerialCertif = HexEncode(certificadoAssinador.SerialNumber)
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1134,10 +1134,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1196,10 +1196,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1255,10 +1255,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1319,10 +1319,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1384,10 +1384,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1455,10 +1455,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 CertificadoB64 = ""
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1510,10 +1510,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 assinaturaDistribuidaB64 = Convert.ToBase64String(assinaturaDistribuida.ToArray())
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1549,10 +1549,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 pacoteAssinadoCMSB64 = ConverterMemoryStreamparaStringB64(pacoteAssinado)
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1585,10 +1585,10 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
                 pacoteAssinado.Close()
             Catch ex As ESecureBlackboxError
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
                 EscreveLOG(-1, "Erro generico", ex)
-                Throw New QSException(57, "Erro ao assinar", ex)
+                Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
                 EscreveLOG(-1, "Erro generico", ex)
                 Throw ex
@@ -1636,8 +1636,8 @@ CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
 
             Catch ex As Exception
                 ' Any failure while reading the XML is reported as QSException 8.
-                EscreveLOG(8, "String XML inválida.", ex)
-                Throw New QSException(8, "String XML inválida.", ex)
+                EscreveLOG(ERRO_XML_INVALIDO, ERRO_XML_INVALIDO_MSG, ex)
+                Throw New QSException(ERRO_XML_INVALIDO, ERRO_XML_INVALIDO_MSG, ex)
             Finally
                 LiberarZerar(ler)
             End Try
