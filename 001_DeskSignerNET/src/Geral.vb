@@ -523,7 +523,7 @@ Module Geral
         Return OutXML
 
     End Function
-        Public Function AssinarGERALPDF(ByRef m_CurrStream As IO.Stream, ByVal Descricao As String, ByVal IDCertificadoPessoal As String, ByVal XMLParametros As String, ByVal tempPath As String)
+    Public Function AssinarGERALPDF(ByRef m_CurrStream As IO.Stream, ByVal Descricao As String, ByVal IDCertificadoPessoal As String, ByVal XMLParametros As String, ByVal tempPath As String)
 
         'PDF
         Dim objParam As New clsXMLParam

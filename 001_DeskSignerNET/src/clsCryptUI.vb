@@ -77,9 +77,8 @@ Class clsCryptUI
                 QSCT.pCertContext = qsCert.CertHandle
             End If
             QSCT.szTitle = "Visualizar Certificado"
-            ' &H14 = 16 + 4, which disables adding to a store and editing properties. Export stays
-            ' enabled.
-            QSCT.dwFlags = &H14
+            ' Adding to a store and editing properties are disabled. Export stays enabled.
+            QSCT.dwFlags = CRYPTUI_DISABLE_ADDTOSTORE Or CRYPTUI_DISABLE_EDITPROPERTIES
             QSCT.nStartPage = 0
 
             Dim pfPropertiesChanged As Boolean = False

@@ -120,7 +120,7 @@ Namespace PRIRAVIK
                         CodificarMIME(Conteudo, ContentType, Me.NomeArquivoAssinado, ConteudoMIME)
                         ConteudoMIME.Position = 0
 
-CriarCMS:               Log.TRACE("priraVik - Assinar - 4")
+                        Log.TRACE("priraVik - Assinar - 4")
                         FCMS.CreateNew(ConteudoMIME, 0, ConteudoMIME.Length)
                         Log.TRACE("priraVik - Assinar - 5")
                     Else
