@@ -70,8 +70,8 @@ Public Class clsCarimboTempo
         Dim objXMLSaida As New clsXMLSaida
         Dim CertificadoBase64 As String = Nothing
         Dim dicParameters As New Dictionary(Of String, String)
-        Dim TSPClien As QSTSPClient = Nothing
-        Dim HTTPTSPClien As SBHTTPTSPClient.TElHTTPTSPClient = Nothing
+        Dim TSPClient As QSTSPClient = Nothing
+        Dim HTTPTSPClient As SBHTTPTSPClient.TElHTTPTSPClient = Nothing
         Dim TSPParamNchiper As QSTSPClientNCHIPER = Nothing
         Dim FlsHTTPSClient As SBHTTPSClient.TElHTTPSClient = Nothing
         Dim fs As FileStream = Nothing
@@ -137,35 +137,35 @@ Public Class clsCarimboTempo
             ' then the generic HTTP URL, then the hardware-module server.
             If dicParameters.Count > 0 Then
                 Log.TRACE("carimbo de tempo com multipart")
-                TSPClien = New QSTSPClient
+                TSPClient = New QSTSPClient
                 ' The multipart client always takes the generic URL. When only the hardware-module
                 ' URL was given, this value is still the empty string.
-                TSPClien.URL = Param_URL_CARIMBO_TEMPO
-                TSPClien.MultiPartPARAM = dicParameters
-                objPRIRAVIK.InserirCarimboTempoAssinatura(stmAssinaturaCMS, CertificadoBase64, TSPClien, stmCMSCarimbo)
+                TSPClient.URL = Param_URL_CARIMBO_TEMPO
+                TSPClient.MultiPartPARAM = dicParameters
+                objPRIRAVIK.InserirCarimboTempoAssinatura(stmAssinaturaCMS, CertificadoBase64, TSPClient, stmCMSCarimbo)
             ElseIf Not IsNothing(Param_URL_CARIMBO_TEMPO) AndAlso Param_URL_CARIMBO_TEMPO.Length > 0 Then
                 Log.TRACE("carimbo de tempo sem multipart generico")
                 FlsHTTPSClient = New SBHTTPSClient.TElHTTPSClient
-                HTTPTSPClien = New SBHTTPTSPClient.TElHTTPTSPClient
+                HTTPTSPClient = New SBHTTPTSPClient.TElHTTPTSPClient
                 ' The handler is detached below only when the stamp call returns. If it throws,
                 ' the client is released in Finally with the handler still attached.
                 AddHandler FlsHTTPSClient.OnCertificateValidate, AddressOf OnCertificateValidate
-                HTTPTSPClien.HTTPClient = FlsHTTPSClient
-                HTTPTSPClien.URL = Param_URL_CARIMBO_TEMPO
+                HTTPTSPClient.HTTPClient = FlsHTTPSClient
+                HTTPTSPClient.URL = Param_URL_CARIMBO_TEMPO
                 If Param_policyoid_CARIMBO_TEMPO.Length > 0 Then
-                    HTTPTSPClien.ReqPolicy = StrToOID(Param_policyoid_CARIMBO_TEMPO)
+                    HTTPTSPClient.ReqPolicy = StrToOID(Param_policyoid_CARIMBO_TEMPO)
                 End If
                 Try
                     ' IIf evaluates both arguments, so the OID conversion runs even when the OID
                     ' string is empty. The Catch keeps SHA-256 whenever that conversion throws.
-                    HTTPTSPClien.HashAlgorithm = IIf(Param_hashoid_CARIMBO_TEMPO.Length > 0, SBConstants.GetHashAlgorithmByOID(SBStrUtils.StrToOID(Param_hashoid_CARIMBO_TEMPO)), SBConstants.SB_ALGORITHM_DGST_SHA256)
+                    HTTPTSPClient.HashAlgorithm = IIf(Param_hashoid_CARIMBO_TEMPO.Length > 0, SBConstants.GetHashAlgorithmByOID(SBStrUtils.StrToOID(Param_hashoid_CARIMBO_TEMPO)), SBConstants.SB_ALGORITHM_DGST_SHA256)
                 Catch ex As Exception
-                    HTTPTSPClien.HashAlgorithm = SBConstants.SB_ALGORITHM_DGST_SHA256
+                    HTTPTSPClient.HashAlgorithm = SBConstants.SB_ALGORITHM_DGST_SHA256
                 End Try
                 ' Embedding the authority certificates lets ConsultarCarimboTempoGeral read the
                 ' signer from Certificates(0) later.
-                HTTPTSPClien.IncludeCertificates = True
-                objPRIRAVIK.InserirCarimboTempoAssinatura(stmAssinaturaCMS, CertificadoBase64, HTTPTSPClien, stmCMSCarimbo)
+                HTTPTSPClient.IncludeCertificates = True
+                objPRIRAVIK.InserirCarimboTempoAssinatura(stmAssinaturaCMS, CertificadoBase64, HTTPTSPClient, stmCMSCarimbo)
                 RemoveHandler FlsHTTPSClient.OnCertificateValidate, AddressOf OnCertificateValidate
             ElseIf Not IsNothing(Param_URL_CARIMBO_TEMPO_THALES_NCHIPER) AndAlso Param_URL_CARIMBO_TEMPO_THALES_NCHIPER.Length > 0 Then
                 Log.TRACE("carimbo de tempo sem multipart thales nchiper")
@@ -217,8 +217,8 @@ Public Class clsCarimboTempo
             Call Log.EscreveLOG(-1, "Erro generico", ex)
             Return RetornaXMLErro(ex)
         Finally
-            Call LiberarZerar(TSPClien)
-            Call LiberarZerar(HTTPTSPClien)
+            Call LiberarZerar(TSPClient)
+            Call LiberarZerar(HTTPTSPClient)
             Call LiberarZerar(FlsHTTPSClient)
             Call LiberarZerar(objXMLSaida)
             Call LiberarZerar(objPRIRAVIK)
@@ -363,22 +363,22 @@ Public Class clsCarimboTempo
         Dim serResult As Integer = 0
         Dim failureInfo As Integer = 0
         Dim FlsHTTPSClient As SBHTTPSClient.TElHTTPSClient = Nothing
-        Dim HTTPTSPClien As SBHTTPTSPClient.TElHTTPTSPClient = Nothing
+        Dim HTTPTSPClient As SBHTTPTSPClient.TElHTTPTSPClient = Nothing
         Dim TSPParamNchiper As QSTSPClientNCHIPER = Nothing
         Try
             If Not IsNothing(Param_URL_CARIMBO_TEMPO) AndAlso Param_URL_CARIMBO_TEMPO.Length > 0 Then
                 FlsHTTPSClient = New SBHTTPSClient.TElHTTPSClient
-                HTTPTSPClien = New SBHTTPTSPClient.TElHTTPTSPClient
+                HTTPTSPClient = New SBHTTPTSPClient.TElHTTPTSPClient
                 AddHandler FlsHTTPSClient.OnCertificateValidate, AddressOf OnCertificateValidate
-                HTTPTSPClien.HTTPClient = FlsHTTPSClient
-                HTTPTSPClien.URL = Param_URL_CARIMBO_TEMPO
+                HTTPTSPClient.HTTPClient = FlsHTTPSClient
+                HTTPTSPClient.URL = Param_URL_CARIMBO_TEMPO
                 If Param_policyoid_CARIMBO_TEMPO.Length > 0 Then
-                    HTTPTSPClien.ReqPolicy = StrToOID(Param_policyoid_CARIMBO_TEMPO)
+                    HTTPTSPClient.ReqPolicy = StrToOID(Param_policyoid_CARIMBO_TEMPO)
                 End If
                 Try
-                    HTTPTSPClien.HashAlgorithm = IIf(Param_hashoid_CARIMBO_TEMPO.Length > 0, SBConstants.GetHashAlgorithmByOID(SBStrUtils.StrToOID(Param_hashoid_CARIMBO_TEMPO)), SBConstants.SB_ALGORITHM_DGST_SHA256)
+                    HTTPTSPClient.HashAlgorithm = IIf(Param_hashoid_CARIMBO_TEMPO.Length > 0, SBConstants.GetHashAlgorithmByOID(SBStrUtils.StrToOID(Param_hashoid_CARIMBO_TEMPO)), SBConstants.SB_ALGORITHM_DGST_SHA256)
                 Catch ex As Exception
-                    HTTPTSPClien.HashAlgorithm = SBConstants.SB_ALGORITHM_DGST_SHA256
+                    HTTPTSPClient.HashAlgorithm = SBConstants.SB_ALGORITHM_DGST_SHA256
                 End Try
                 Dim hashSBBGen As Byte() = Nothing
                 ' A caller-supplied hex hash takes precedence over Dados. It is not checked
@@ -387,7 +387,7 @@ Public Class clsCarimboTempo
                     hashSBBGen = Hash_ByteFromHex(Hash)
                 Else
                     ' Dados is hashed as its UTF-8 bytes.
-                    hashSBBGen = RetornaHashFromByte(System.Text.Encoding.UTF8.GetBytes(Dados), HTTPTSPClien.HashAlgorithm)
+                    hashSBBGen = RetornaHashFromByte(System.Text.Encoding.UTF8.GetBytes(Dados), HTTPTSPClient.HashAlgorithm)
                 End If
 
                 ' With a thumbprint, the personal certificate chain is offered as the TLS client
@@ -397,12 +397,12 @@ Public Class clsCarimboTempo
                     Call Certificados.RetornaCertificadoPessoal(Param_THUMBPRINTCERT, certChain)
                     Dim CertStorage As New SBCustomCertStorage.TElMemoryCertStorage
                     Call Certificados.RetornarCertStorage(certChain, False, CertStorage)
-                    HTTPTSPClien.HTTPClient.ClientCertStorage = CertStorage
+                    HTTPTSPClient.HTTPClient.ClientCertStorage = CertStorage
                 End If
 
                 ' serResult and failureInfo are filled in by the call and checked below, after
                 ' either branch.
-                HTTPTSPClien.Timestamp(hashSBBGen, serResult, failureInfo, TSPToken)
+                HTTPTSPClient.Timestamp(hashSBBGen, serResult, failureInfo, TSPToken)
 
                 RemoveHandler FlsHTTPSClient.OnCertificateValidate, AddressOf OnCertificateValidate
             ElseIf Not IsNothing(Param_URL_CARIMBO_TEMPO_THALES_NCHIPER) AndAlso Param_URL_CARIMBO_TEMPO_THALES_NCHIPER.Length > 0 Then
@@ -443,7 +443,7 @@ Public Class clsCarimboTempo
             Call Log.EscreveLOG(-1, "Erro generico", ex)
             Return Nothing
         Finally
-            Call LiberarZerar(HTTPTSPClien)
+            Call LiberarZerar(HTTPTSPClient)
             Call LiberarZerar(TSPParamNchiper)
             Call LiberarZerar(FlsHTTPSClient)
         End Try
