@@ -70,8 +70,7 @@ Public Class QSTSPClientNCHIPER
                 Throw New PRIRAVIK.QSException(ERRO_GENERICO, ERRO_GENERICO_MSG & " - carimbo de tempo nao retornado")
             End If
 
-            Dim ReplyCMS_base64 = CarimboTempoBase64
-            ReplyCMS = Convert.FromBase64String(ReplyCMS_base64)
+            ReplyCMS = Convert.FromBase64String(CarimboTempoBase64)
 
             Dim ReplyCMSinfo As New TElClientTSPInfo
             If ReplyCMSinfo.ParseCMS(ReplyCMS) = 0 Then
