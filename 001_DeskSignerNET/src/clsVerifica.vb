@@ -240,7 +240,7 @@ Public Class clsVerifica
             Try
                 arquivo = Convert.FromBase64String(DocumentoB64)
             Catch ex As Exception
-                Throw New QSException(62, "String BASE64 inválida")
+                Throw New QSException(ERRO_STRINGB64_INVALIDA, ERRO_STRINGB64_INVALIDA_MSG)
             End Try
             fs = New MemoryStream(arquivo, 0, arquivo.Length)
             '
@@ -309,13 +309,13 @@ Public Class clsVerifica
             Dim x As New clsXMLSaida
             Dim retorno As String = Nothing
             '
-            Dim cert As Object = New SBX509.TElX509Certificate
+            Dim cert As New SBX509.TElX509Certificate
             ' Invalid Base64 raises a FormatException here. It ends as generic error -1, not code
             ' 62 as with the other Base64 inputs.
             Call cert.LoadFromBuffer(Convert.FromBase64String(CertificadoB64))
             '
             If cert.Extensions.KeyUsage.DigitalSignature = False Then
-                VerificarKeyUsage = Geral.RetornaXMLErro("61", "Certificado digital não contém a flag assinatura digital")
+                VerificarKeyUsage = Geral.RetornaXMLErro(CStr(ERRO_CERTIFICADO_SEM_FLG_ASSINATURA_DIGITAL), ERRO_CERTIFICADO_SEM_FLG_ASSINATURA_DIGITAL_MSG)
                 Exit Function
             End If
             '
