@@ -197,7 +197,7 @@ Module Geral
             conteudoByte.Close()
 
         Catch ex As Exception
-            EscreveLOG(-1, "Erro generico", ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             RetornaHashFromStream = ""
 
         Finally
@@ -218,7 +218,7 @@ Module Geral
             conteudoByte.Close()
 
         Catch ex As Exception
-            EscreveLOG(-1, "Erro generico", ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             RetornaHashSHA256FromStream = ""
 
         Finally
@@ -690,7 +690,7 @@ Module Geral
                 m_CurrStream = Nothing
             End If
             m_CurrStream = Nothing
-            EscreveLOG(-1, "Erro generico", Ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, Ex)
             AssinarGERALPDF = RetornaXMLErro(Ex)
 
         Finally
@@ -974,7 +974,7 @@ Module Geral
             Catch ex As Exception
                 Log.TRACE("erro arquivo de saida")
 
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New PRIRAVIK.QSException(ERRO_ARQUIVO_INVALIDO, ERRO_ARQUIVO_INVALIDO_MSG & " - " & ArquivoSaida)
 
             Finally
@@ -1015,7 +1015,7 @@ Module Geral
             AssinarGERAL = RetornaXMLErro(ex)
 
         Catch ex As Exception
-            EscreveLOG(-1, "Erro generico", ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             AssinarGERAL = RetornaXMLErro(ex)
         Finally
             LiberarZerar(objSaida)
@@ -1166,7 +1166,7 @@ Module Geral
 
 
         Catch ex As Exception
-            EscreveLOG(-1, "Erro generico", ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return False
         End Try
         Log.TRACE("RetornaValidadeCMS - Saindo de RetornaValidadeCMS - saida=" & IIf(ret, "VALIDO", "INVALIDO"))
@@ -1225,7 +1225,7 @@ Module Geral
             Return cert
 
         Catch Ex As Exception
-            EscreveLOG(-1, "Erro generico", Ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, Ex)
             Return Nothing
         End Try
 
@@ -1272,7 +1272,7 @@ Module Geral
             Return cert
 
         Catch Ex As Exception
-            EscreveLOG(-1, "Erro generico", Ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, Ex)
             Return Nothing
         End Try
 
@@ -1314,7 +1314,7 @@ Module Geral
             qschain = Nothing
             Throw ex
         Catch Ex As Exception
-            EscreveLOG(-1, "Erro generico", Ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, Ex)
             IDCertificadoPessoal = Nothing
             qsCertificadoSigner = Nothing
             qschain = Nothing
@@ -1467,7 +1467,7 @@ Module Geral
             Return False
 
         Catch Ex As Exception
-            EscreveLOG(-1, "Erro generico", Ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, Ex)
             Return False
         Finally
 
@@ -1649,7 +1649,7 @@ Module Geral
                     asciipart = UCase(System.Text.Encoding.Unicode.GetString(conteudoAssinado))
                 Catch ex2 As Exception
                     Log.TRACE("tentar com UNICODE - erro")
-                    EscreveLOG(-1, "Erro generico", ex)
+                    EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                     asciipart = Nothing
                 End Try
 
@@ -1683,7 +1683,7 @@ Module Geral
 
 
         Catch ex As Exception
-            EscreveLOG(-1, "Erro generico", ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Throw ex
         End Try
 
@@ -1966,7 +1966,7 @@ Module Geral
             Throw ex
 
         Catch Ex As Exception
-            EscreveLOG(-1, "Erro generico", Ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, Ex)
             Throw Ex
         Finally
 
@@ -2034,7 +2034,7 @@ Module Geral
             Next
 
         Catch Ex As Exception
-            EscreveLOG(-1, "Erro generico", Ex)
+            EscreveLOG(CodErroGenerico, MsgErroGenerico, Ex)
             Throw Ex
         End Try
 

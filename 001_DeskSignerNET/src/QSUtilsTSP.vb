@@ -86,7 +86,7 @@ Public Class QSTSPClientNCHIPER
             Timestamp = 0
 
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             ServerResult = -1
             FailureInfo = -1
             Timestamp = -1

@@ -136,7 +136,7 @@ Imports SBCMS
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(L_Stream)
@@ -167,7 +167,7 @@ Imports SBCMS
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(_XMLSaida)
@@ -213,7 +213,7 @@ Imports SBCMS
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(L_Stream)
@@ -259,7 +259,7 @@ Imports SBCMS
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(L_Stream)
@@ -323,7 +323,7 @@ Imports SBCMS
                 L_Stream.Position = 0
                 Return L_Stream.ToArray
             Else
-                Log.EscreveLOG(-1, ERRO_PARAMETRO_FUNCAO_MSG & " Parametro IDCertificadoAssinatura nulo", Nothing)
+                Log.EscreveLOG(CodErroGenerico, ERRO_PARAMETRO_FUNCAO_MSG & " Parametro IDCertificadoAssinatura nulo", Nothing)
                 Return Nothing
             End If
         Catch ex As QSException
@@ -377,7 +377,7 @@ Imports SBCMS
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(_XMLSaida)
@@ -422,7 +422,7 @@ Imports SBCMS
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(_XMLSaida)
@@ -461,7 +461,7 @@ Imports SBCMS
             Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(_XMLSaida)

@@ -58,7 +58,7 @@ Public Class clsAssinaturaHash
             Call EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return RetornaXMLErro(ex)
         Catch ex As System.Exception
-            Call EscreveLOG(-1, "Erro generico", ex)
+            Call EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         End Try
     End Function
@@ -98,7 +98,7 @@ Public Class clsAssinaturaHash
             Call EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return RetornaXMLErro(ex)
         Catch ex As System.Exception
-            Call EscreveLOG(-1, "Erro generico", ex)
+            Call EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         End Try
     End Function

@@ -57,7 +57,7 @@ Public Class clsAssinaturaPDF
             Try
                 fileBytes = Convert.FromBase64String(ArquivoPDFEntradaB64)
             Catch ex As Exception
-                Call Log.EscreveLOG(-1, "Erro generico", ex)
+                Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New PRIRAVIK.QSException(ERRO_STRINGB64_INVALIDA, ERRO_STRINGB64_INVALIDA_MSG)
             End Try
 
@@ -80,7 +80,7 @@ Public Class clsAssinaturaPDF
             Call EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return RetornaXMLErro(ex)
         Catch ex As System.Exception
-            Call EscreveLOG(-1, "Erro generico", ex)
+            Call EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         End Try
     End Function
@@ -120,7 +120,7 @@ Public Class clsAssinaturaPDF
             Call EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return RetornaXMLErro(ex)
         Catch ex As System.Exception
-            Call EscreveLOG(-1, "Erro generico", ex)
+            Call EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         End Try
     End Function

@@ -196,7 +196,7 @@ Public Class clsCarimboTempo
                     fs.Write(bytCMSCarimbo, 0, bytCMSCarimbo.Length)
                     fs.Close()
                 Catch ex As Exception
-                    Call Log.EscreveLOG(-1, "Erro generico", ex)
+                    Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                     Return RetornaXMLErro(ex)
                 End Try
             End If
@@ -214,7 +214,7 @@ Public Class clsCarimboTempo
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         Finally
             Call LiberarZerar(TSPClient)
@@ -252,7 +252,7 @@ Public Class clsCarimboTempo
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         End Try
     End Function
@@ -440,7 +440,7 @@ Public Class clsCarimboTempo
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Return Nothing
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Nothing
         Finally
             Call LiberarZerar(HTTPTSPClient)

@@ -99,7 +99,7 @@ Public Class clsCertificado
             ' Any other exception is wrapped and logged with code -1, so the caller still receives
             ' XML.
             Erro = New PRIRAVIK.QSException(ex)
-            Call Log.EscreveLOG(-1, "Erro generico", Erro)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Finally
             Call Geral.LiberarZerar(objXMLOut)
@@ -171,7 +171,7 @@ Public Class clsCertificado
             Return Geral.RetornaXMLErro(Erro)
         Catch ex As Exception
             Erro = New PRIRAVIK.QSException(ex)
-            Call Log.EscreveLOG(-1, "Erro generico", Erro)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Finally
             Call Geral.LiberarZerar(objXMLOut)
@@ -213,7 +213,7 @@ Public Class clsCertificado
             Log.EscreveLOG(Erro.CodErro, Erro.MsgErro, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(objXMLOut)
@@ -248,7 +248,7 @@ Public Class clsCertificado
             Log.EscreveLOG(Erro.CodErro, Erro.MsgErro, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(objXMLOut)
@@ -323,7 +323,7 @@ Public Class clsCertificado
             Log.EscreveLOG(Erro.CodErro, Erro.MsgErro, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(objXMLOut)
@@ -402,7 +402,7 @@ Public Class clsCertificado
             Log.EscreveLOG(Erro.CodErro, Erro.MsgErro, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(objXMLOut)
@@ -446,7 +446,7 @@ Public Class clsCertificado
             Log.EscreveLOG(Erro.CodErro, Erro.MsgErro, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(objXMLOut)
@@ -523,7 +523,7 @@ Public Class clsCertificado
             Log.EscreveLOG(Erro.CodErro, Erro.MsgErro, Erro)
             Return Geral.RetornaXMLErro(Erro)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(objXMLOut)

@@ -151,7 +151,7 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
             ' A QSException keeps its own code. Any other exception is logged as -1 below.
             Return RetornaXMLErro(excQS)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         Finally
             Call LiberarZerar(QSAssin)
@@ -173,7 +173,7 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
             Call Log.EscreveLOG(excQS.CodErro, excQS.MsgErro, excQS)
             Return RetornaXMLErro(excQS)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         Finally
             Call LiberarZerar(QSXMLEntrada)
@@ -193,7 +193,7 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
             Call Log.EscreveLOG(excQS.CodErro, excQS.MsgErro, excQS)
             Return RetornaXMLErro(excQS)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         Finally
             Call LiberarZerar(QSXMLEntrada)
@@ -226,7 +226,7 @@ Public Class clsCOAssinatura : Implements IclsCoAssinatura
             Call Log.EscreveLOG(excQS.CodErro, excQS.MsgErro, excQS)
             Return RetornaXMLErro(excQS)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         Finally
             Call LiberarZerar(QSXMLEntrada)

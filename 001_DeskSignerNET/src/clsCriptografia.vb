@@ -41,7 +41,7 @@ Public Class clsCriptografia : Implements IclsCriptografia
             Call Log.EscreveLOG(excQS.CodErro, excQS.MsgErro, excQS)
             Return RetornaXMLErro(excQS)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return RetornaXMLErro(ex)
         Finally
             Call LiberarZerar(QSXMLEntrada)

@@ -48,7 +48,7 @@ Class clsCryptUI
             QSCertificado.autorizacao = "YOUR_LICENSE_KEY"
             MostrarCertificado = QSCertificado.VisualizarCertificado(ID)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Throw ex
         Finally
             Call LiberarZerar(QSCertificado)
@@ -66,10 +66,10 @@ Class clsCryptUI
             ' Without a native context handle, the certificate bytes are imported into a .NET
             ' certificate to get one.
             If qsCert.CertHandle = IntPtr.Zero Then
-                Log.EscreveLOG(-1, "MostrarCertificado erro qsCert.CertHandle = 0", Nothing)
+                Log.EscreveLOG(CodErroGenerico, "MostrarCertificado erro qsCert.CertHandle = 0", Nothing)
 
                 MSCert = New System.Security.Cryptography.X509Certificates.X509Certificate(qsCert.CertificateBinary)
-                Log.EscreveLOG(-1, "MostrarCertificado erro qsMScert.Handle = " & MSCert.Handle.ToString(), Nothing)
+                Log.EscreveLOG(CodErroGenerico, "MostrarCertificado erro qsMScert.Handle = " & MSCert.Handle.ToString(), Nothing)
                 ' MSCert owns this context, so it is released only in Finally, after the dialog
                 ' has closed.
                 QSCT.pCertContext = MSCert.Handle
@@ -90,7 +90,7 @@ Class clsCryptUI
                     Return True
                 End If
 
-                Log.EscreveLOG(-1, "MostrarCertificado erro Marshal.GetLastWin32Error=" & Marshal.GetLastWin32Error().ToString(), Nothing)
+                Log.EscreveLOG(CodErroGenerico, "MostrarCertificado erro Marshal.GetLastWin32Error=" & Marshal.GetLastWin32Error().ToString(), Nothing)
                 Return False
             End If
 

@@ -58,7 +58,7 @@ Public Class clsPKCS7
             Log.EscreveLOG(exPRIRAVIK.CodErro, exPRIRAVIK.MsgErro, exPRIRAVIK)
             Return Geral.RetornaXMLErro(exPRIRAVIK)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(clsSaida)
@@ -111,7 +111,7 @@ Public Class clsPKCS7
             Log.EscreveLOG(exPRIRAVIK.CodErro, exPRIRAVIK.MsgErro, exPRIRAVIK)
             Return Geral.RetornaXMLErro(exPRIRAVIK)
         Catch ex As Exception
-            Log.EscreveLOG(-1, "Erro generico", ex)
+            Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Return Geral.RetornaXMLErro(ex)
         Finally
             Geral.LiberarZerar(clsSaida)

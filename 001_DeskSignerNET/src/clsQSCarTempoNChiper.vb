@@ -39,7 +39,7 @@ Namespace QSCarTempoThalesNCipherLib
                     Return Convert.ToBase64String(resposta.TimeStampToken.GetEncoded())
                 End Using
             Catch ex As Exception
-                Log.EscreveLOG(-1, "Erro generico", ex)
+                Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Return ""
             End Try
         End Function

@@ -71,7 +71,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Verificar = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Verificar = Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(x)
@@ -98,7 +98,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             AbrirDocumento = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             AbrirDocumento = Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(x)
@@ -136,7 +136,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             VerificarAssinaturaDocumento = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             VerificarAssinaturaDocumento = Geral.RetornaXMLErro(ex)
         Finally
             ' Runs on every path, so both streams and x are released even if VerificarGeral throws
@@ -163,7 +163,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             RetornarHashDocumento = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             RetornarHashDocumento = Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(x)
@@ -186,7 +186,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             RetornarHashStringB64 = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             RetornarHashStringB64 = Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(x)
@@ -209,7 +209,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             VerificarString = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             VerificarString = Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(x)
@@ -254,7 +254,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             VerificarAssinaturaDocumentoB64 = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             VerificarAssinaturaDocumentoB64 = Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(x)
@@ -295,7 +295,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             Verificar = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             Verificar = Geral.RetornaXMLErro(ex)
         Finally
             Call Geral.LiberarZerar(x)
@@ -326,7 +326,7 @@ Public Class clsVerifica
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             VerificarKeyUsage = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             VerificarKeyUsage = Geral.RetornaXMLErro(ex)
         End Try
     End Function

@@ -40,7 +40,7 @@ Public Class clsVerificaPDF
             Catch ex2 As Exception
                 ' The decode failure is logged here as generic and then again as code 62 by the
                 ' outer handler.
-                Call Log.EscreveLOG(-1, "Erro generico", ex2)
+                Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex2)
                 Throw New QSException(ERRO_STRINGB64_INVALIDA, ERRO_STRINGB64_INVALIDA_MSG)
             End Try
             Dim s As New MemoryStream(encBuffer)
@@ -58,7 +58,7 @@ Public Class clsVerificaPDF
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             VerificarPDFB64 = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             VerificarPDFB64 = Geral.RetornaXMLErro(ex)
         End Try
     End Function
@@ -86,7 +86,7 @@ Public Class clsVerificaPDF
             Call Log.EscreveLOG(ex.CodErro, ex.MsgErro, ex)
             VerificarPDF = Geral.RetornaXMLErro(ex)
         Catch ex As Exception
-            Call Log.EscreveLOG(-1, "Erro generico", ex)
+            Call Log.EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
             VerificarPDF = Geral.RetornaXMLErro(ex)
         End Try
     End Function

@@ -17,9 +17,9 @@ Class clsXMLSaida
     End Sub
 
     Public Sub MontarInfo(ExceptionINT As Exception)
-        ' Str(-1) gives " -1" with a leading space. Val(" -1") is still -1, so the ERRO tag is
+        ' Str(CodErroGenerico) gives "-1" and Val("-1") is -1, so the ERRO tag is
         ' always written for generic exceptions.
-        MontarInfo(Str(-1), "Erro generico", "", ExceptionINT.Message, "", "", "", "", "")
+        MontarInfo(Str(CodErroGenerico), MsgErroGenerico, "", ExceptionINT.Message, "", "", "", "", "")
     End Sub
 
     Public Sub MontarInfo(CodErro As String, MsgErro As String)

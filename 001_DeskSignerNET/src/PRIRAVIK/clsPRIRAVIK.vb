@@ -954,16 +954,16 @@ Namespace PRIRAVIK
 
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(enc)
@@ -1037,16 +1037,16 @@ Namespace PRIRAVIK
 
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(enc)
@@ -1086,16 +1086,16 @@ Namespace PRIRAVIK
                 assinaturaDistribuida.Position = 0
                 SerialCertif = HexEncode(certificadoAssinador.SerialNumber)
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(chain)
@@ -1133,16 +1133,16 @@ Namespace PRIRAVIK
                 pacoteAssinadoCMS.Position = 0
                 FCMS.Close()
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(enc)
@@ -1195,16 +1195,16 @@ Namespace PRIRAVIK
                 preAssinaturaB64 = ConverterMemoryStreamparaStringB64(preAssinatura)
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(caminhoArquivoOriginal)
@@ -1254,16 +1254,16 @@ Namespace PRIRAVIK
                 preAssinaturaB64 = ConverterMemoryStreamparaStringB64(preAssinatura)
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(streamArquivoOriginal)
@@ -1318,16 +1318,16 @@ Namespace PRIRAVIK
                 preAssinaturaB64 = ConverterMemoryStreamparaStringB64(preAssinatura)
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(caminhoArquivoOriginal)
@@ -1383,16 +1383,16 @@ Namespace PRIRAVIK
                 preAssinaturaB64 = ConverterMemoryStreamparaStringB64(preAssinatura)
                 solicitacaoAssinaturaB64 = ConverterMemoryStreamparaStringB64(solicitacaoAssinatura)
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(streamArquivoOriginal)
@@ -1454,16 +1454,16 @@ Namespace PRIRAVIK
                 assinaturaDistribuidaB64 = Convert.ToBase64String(assinaturaDistribuida.ToArray())
                 CertificadoB64 = ""
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(certificado)
@@ -1509,16 +1509,16 @@ Namespace PRIRAVIK
 
                 assinaturaDistribuidaB64 = Convert.ToBase64String(assinaturaDistribuida.ToArray())
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(certificado)
@@ -1548,16 +1548,16 @@ Namespace PRIRAVIK
                                                    pacoteAssinado)
                 pacoteAssinadoCMSB64 = ConverterMemoryStreamparaStringB64(pacoteAssinado)
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(preAssinatura)
@@ -1584,16 +1584,16 @@ Namespace PRIRAVIK
                                                    pacoteAssinado)
                 pacoteAssinado.Close()
             Catch ex As ESecureBlackboxError
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As SocketException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw New QSException(ERRO_ASSINATURA, ERRO_ASSINATURA_MSG, ex)
             Catch ex As QSException
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Catch ex As Exception
-                EscreveLOG(-1, "Erro generico", ex)
+                EscreveLOG(CodErroGenerico, MsgErroGenerico, ex)
                 Throw ex
             Finally
                 LiberarZerar(preAssinatura)
