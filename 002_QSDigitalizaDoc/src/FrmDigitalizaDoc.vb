@@ -611,14 +611,14 @@ Public Class FrmDigitalizaDoc
 
                 For i As Integer = 0 To Me.PageViewer.Images.Count - 1
                     ' Each page goes to a temporary file of its own, so no file of the folder is
-                    ' overwritten or deleted; Path.Combine keeps this rooted path as it is.
+                    ' overwritten or deleted.
                     Dim strJpgFileName As String = Path.GetTempFileName()
 
-                    listImageFileNames.Add(Path.Combine(strFolderName, strJpgFileName))
-                    Me.PageViewer.Images.Item(i).GetBitmapImage().Save(Path.Combine(strFolderName, strJpgFileName), Imaging.ImageFormat.Jpeg)
+                    listImageFileNames.Add(strJpgFileName)
+                    Me.PageViewer.Images.Item(i).GetBitmapImage().Save(strJpgFileName, Imaging.ImageFormat.Jpeg)
                     ' Every page is drawn at a fixed 1000 x 1400 px, whatever the source aspect
                     ' ratio.
-                    strFileBuilder.Append("<p><img src=""" + Path.Combine(strFolderName, strJpgFileName) + """ height='1400px' width='1000px'></p>").AppendLine()
+                    strFileBuilder.Append("<p><img src=""" + strJpgFileName + """ height='1400px' width='1000px'></p>").AppendLine()
 
                     ' A break paragraph goes between pages but not after the last one, so
                     ' page-break-before does not start an extra page.
